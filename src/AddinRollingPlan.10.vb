@@ -1,0 +1,501 @@
+Imports AddinExpress.MSO
+Imports Microsoft.Office.Core
+Imports System.Collections.Generic 'IList(Of T)
+Imports Newtonsoft
+Imports Newtonsoft.Json.Linq
+
+Imports AddinExpress.XL
+Imports AddinExpress.CP
+Imports System.Windows.Forms
+
+Imports System.Runtime.InteropServices
+Imports Microsoft.Office.Interop
+Imports Microsoft.Office.Interop.Excel
+
+Partial Public Class AddinRollingPlan
+    Inherits AddinExpress.MSO.ADXAddinModule
+
+    ''' <summary>
+    ''' Fills column F of the supply-and-demand sheet with quantity times unit value. Two pivot
+    ''' tables on the helper sheet find, for each period column, which source row each summed
+    ''' quantity belongs to. Rows with no match keep their current F value, or get 0 if that value
+    ''' is not numeric.
+    ''' </summary>
+    Public Sub CalcDemandStockConstraints()
+
+        Dim wrkTarget As Excel.Worksheet
+
+        Dim pTcache1 As PivotCache
+        Dim pTable1 As PivotTable
+        Dim pTselect1 As Excel.Range
+
+        Dim pT3select1 As Excel.Range
+        Dim pT3select2 As Excel.Range
+
+        Dim objPT3 As Excel.Range
+
+        Dim vRngval1 As Object
+        Dim vRngval2 As Object
+        Dim vRngval3 As Object
+        Dim vRngval4 As Object
+
+        Dim rngAux As Excel.Range
+        Dim rngxAux As Long
+        Dim rngxkAux As Integer
+
+        Dim rng(,) As Object
+        Dim rngpt3(,) As Object
+        Dim rngpt4(,) As Object
+
+        Dim strCriteria() As String = {"-", "H", "Q", "M", "W", "."}
+        Dim intCol1pt3 As Integer = 3
+        Dim intCol2pt3 As Integer = 1
+
+        Dim arrSelect3() As Integer
+        Dim boolSelect1 As Boolean
+        Dim strTransfer As String
+
+        Dim intX As Integer
+        Dim intY As Integer
+        Dim l1 As Long
+        Dim l3y1 As Integer
+        Dim l3y2 As Integer
+
+
+        Try
+
+            Dim ws1 As Object
+
+            ws1 = ExcelApp.ActiveWorkbook.Worksheets.Item(arrWorksheetNames(4)) 'Sheets('Supply & Demand')
+
+            If ws1 IsNot Nothing Then
+
+
+                With ws1
+
+                    .Unprotect("SHEET-PROTECTION-PASSWORD")
+
+                    ' Shows all rows so that the count and the read include rows a filter had
+                    ' hidden.
+                    If .FilterMode = True Then
+                        .ShowAllData()
+                    End If
+
+                    objPT3 = ws1.Range(ws1.Cells(1, 1), ws1.Cells(1, 1))
+
+                    If Not objPT3 Is Nothing Then
+
+                        ' Overwrites A1 with a row count. With B1 empty, a header in B2 and ten
+                        ' filled rows below it, COUNTA gives 11 and l1 becomes 12, the last data
+                        ' row.
+                        objPT3.Formula = "=COUNTA(B:B)+1"
+
+                        l1 = objPT3.Cells(1, 1).value
+
+                        ' More than 2 means at least one data row under the header in row 2.
+                        If IsNumeric(l1) AndAlso l1 > 2 Then
+
+                            ' rng is 1-based: rng(r, c) holds sheet row r + 2, column c.
+                            rng = ws1.Range(ws1.Cells(intCol1pt3, intCol2pt3), ws1.Cells(l1, intCol2pt3 + 6)).Value
+
+                            If Not rng Is Nothing Then
+
+                                rngAux = ws1.Range(ws1.Cells(2, 1), ws1.Cells(l1, intCol2pt3 + 6))
+
+                                ' Column G holds the temporary RowNum values and stays hidden
+                                ' while it does.
+                                rngAux.EntireColumn(rngAux.Columns.Count).hidden = True
+
+                                With rngAux
+
+                                    .Cells(1, 7) = "RowNum"
+
+                                    ' Numbers each data row from 1 so that RowNum equals the row's
+                                    ' first index in rng. Sheet row 3 gets 1, and with l1 = 12
+                                    ' sheet row 12 gets 10, matching rng's ten rows.
+                                    For rngxAux = 2 To l1 - 1 'exclude col names
+                                        .Cells(rngxAux, 7) = rngxAux - 1
+                                    Next
+
+                                End With
+
+                                If Not rngAux Is Nothing Then
+
+                                    ' The pivot cache reads its source through this workbook name,
+                                    ' which covers header row 2 through row l1.
+                                    rngAux.Name = "rngChache1"
+                                    pTcache1 = ExcelApp.ActiveWorkbook.PivotCaches().Add(SourceType:=XlPivotTableSourceType.xlDatabase, SourceData:="rngChache1")
+
+
+                                    If Not pTcache1 Is Nothing Then
+
+                                        wrkTarget = CType(ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(8)), Excel.Worksheet)
+
+                                        If Not wrkTarget Is Nothing Then
+
+                                            ' The helper sheet is wiped first so the counts in B3
+                                            ' and C3 see only the pivot output.
+                                            wrkTarget.Cells.Clear()
+
+                                            pTselect1 = wrkTarget.Range(wrkTarget.Cells(4, 1), wrkTarget.Cells(4, 1))
+
+                                            If Not pTselect1 Is Nothing Then
+
+                                                pTselect1.Name = "TargetRange1"
+                                                pTable1 = pTcache1.CreatePivotTable(TableDestination:=pTselect1, TableName:="PivotTable3", _
+                                                                                  ReadData:=True, DefaultVersion:=XlPivotTableVersionList.xlPivotTableVersionCurrent)
+
+                                                If Not pTable1 Is Nothing Then
+
+                                                    ' Field names come from the header row: column A is
+                                                    ' the row field, B the page filter, D the summed
+                                                    ' quantity and G the RowNum helper.
+                                                    vRngval1 = rngAux.Cells(1, 1).value
+                                                    vRngval2 = rngAux.Cells(1, 2).Value
+                                                    vRngval3 = rngAux.Cells(1, 4).value
+                                                    vRngval4 = rngAux.Cells(1, 7).value
+
+                                                    pTable1.EnableFieldList = False
+
+                                                    With pTable1.PivotFields(vRngval2)
+                                                        .Orientation = XlPivotFieldOrientation.xlPageField
+                                                        .Position = 1
+                                                    End With
+
+                                                    With pTable1.PivotFields(vRngval1)
+                                                        .Orientation = XlPivotFieldOrientation.xlRowField
+                                                        .Position = 1
+                                                    End With
+
+
+                                                    With pTable1.PivotFields(vRngval3)
+                                                        .Orientation = XlPivotFieldOrientation.xlDataField
+                                                        .Function = XlConsolidationFunction.xlSum
+                                                    End With
+
+
+                                                    pT3select1 = wrkTarget.Range(wrkTarget.Cells(3, 2), wrkTarget.Cells(3, 2))
+
+                                                    If Not pT3select1 Is Nothing Then
+
+                                                        pT3select2 = wrkTarget.Range(wrkTarget.Cells(3, 3), wrkTarget.Cells(3, 3))
+
+                                                        If Not pT3select2 Is Nothing Then
+
+
+                                                            ' B3 gives the last row and C3 the last column of
+                                                            ' the block read from A5. Calculate keeps both
+                                                            ' current even when workbook calculation is manual.
+                                                            pT3select1.Formula = "=COUNTA(A:A)+2"
+                                                            pT3select2.Formula = "=COUNTA(5:5)"
+
+                                                            pT3select1.Calculate()
+                                                            pT3select2.Calculate()
+
+                                                            rngpt3 = wrkTarget.Range(wrkTarget.Cells(5, 1), wrkTarget.Cells(wrkTarget.Cells(3, 2).value, wrkTarget.Cells(3, 3).value)).Value(XlRangeValueDataType.xlRangeValueDefault)
+
+                                                            ' ClearTable drops the field layout, so the fields
+                                                            ' are placed again in the same order to keep the
+                                                            ' second snapshot aligned with the first.
+                                                            pTable1.ClearTable()
+
+                                                            pTable1.EnableFieldList = False
+
+                                                            With pTable1.PivotFields(vRngval2)
+                                                                .Orientation = XlPivotFieldOrientation.xlPageField
+                                                                .Position = 1
+                                                            End With
+
+                                                            With pTable1.PivotFields(vRngval1)
+                                                                .Orientation = XlPivotFieldOrientation.xlRowField
+                                                                .Position = 1
+                                                            End With
+
+
+                                                            ' Same layout as the first pass but summing RowNum,
+                                                            ' so each rngpt4 cell holds the source row index
+                                                            ' behind the same rngpt3 cell. That index points at
+                                                            ' the right row only when a single source row feeds
+                                                            ' the cell.
+                                                            With pTable1.PivotFields(vRngval4)
+                                                                .Orientation = XlPivotFieldOrientation.xlDataField
+                                                                .Function = XlConsolidationFunction.xlSum
+                                                            End With
+
+                                                            pT3select1.Formula = "=COUNTA(A:A)+2"
+                                                            pT3select2.Formula = "=COUNTA(5:5)"
+
+                                                            pT3select1.Calculate()
+                                                            pT3select2.Calculate()
+
+                                                            rngpt4 = wrkTarget.Range(wrkTarget.Cells(5, 1), wrkTarget.Cells(wrkTarget.Cells(3, 2).value, wrkTarget.Cells(3, 3).value)).Value(XlRangeValueDataType.xlRangeValueDefault)
+
+                                                            ' Both snapshots are already held in arrays, so the
+                                                            ' RowNum helper column is cleared and shown again.
+                                                            rngAux.EntireColumn(rngAux.Columns.Count).Clear()
+
+                                                            rngAux.EntireColumn(rngAux.Columns.Count).hidden = False
+
+                                                            ' The two snapshots are paired cell by cell, so they
+                                                            ' are used only when their sizes agree. Otherwise no
+                                                            ' row is recalculated, but column F is still
+                                                            ' rewritten from its old values.
+                                                            If rngpt3.GetUpperBound(0) = rngpt4.GetUpperBound(0) AndAlso rngpt3.GetUpperBound(1) = rngpt4.GetUpperBound(1) Then
+
+                                                                strTransfer = ""
+
+                                                                ' A later criterion pass may overwrite a result from
+                                                                ' an earlier pass for the same row, so the last
+                                                                ' matching entry in strCriteria wins.
+                                                                For intY = LBound(strCriteria) To UBound(strCriteria)
+
+
+                                                                    ' The "-" entry works the other way round: it
+                                                                    ' selects headers without a dash, while every other
+                                                                    ' entry selects headers that contain its letter.
+                                                                    If intY = 0 Then
+
+                                                                        boolSelect1 = True
+
+                                                                        ReDim arrSelect3(0)
+
+                                                                        ' Only the columns between the first and last pivot
+                                                                        ' columns are tested against the criterion.
+                                                                        For intX = rngpt4.GetLowerBound(1) + 1 To rngpt4.GetUpperBound(1) - 1 'like between word
+
+                                                                            strTransfer = ""
+
+                                                                            ' Numeric headers become whole numbers before the
+                                                                            ' text test, so 3.7 is tested as "4" and a numeric
+                                                                            ' header never matches ".".
+                                                                            If IsNumeric(rngpt4(1, intX)) Then
+                                                                                strTransfer = CType(CType(rngpt4(1, intX), Long), String)
+                                                                            Else
+                                                                                strTransfer = rngpt4(1, intX).ToString()
+                                                                            End If
+
+                                                                            ' The first tested column can only fill slot 0;
+                                                                            ' later matches append.
+                                                                            If boolSelect1 Then
+
+                                                                                If Not strTransfer.Contains(Left(strCriteria(intY), 1)) Then
+                                                                                    arrSelect3(0) = intX
+                                                                                End If
+                                                                                boolSelect1 = False
+                                                                            Else
+                                                                                ' or
+                                                                                If Not strTransfer.Contains(Left(strCriteria(intY), 1)) Then
+
+
+                                                                                    ' A lone 0 marks an empty list. Column indexes here
+                                                                                    ' start at 2, so 0 is never a real selection.
+                                                                                    If UBound(arrSelect3) = 0 AndAlso arrSelect3(0) = 0 Then
+                                                                                        arrSelect3(UBound(arrSelect3)) = intX
+                                                                                    Else
+                                                                                        ReDim Preserve arrSelect3(UBound(arrSelect3) + 1)
+                                                                                        arrSelect3(UBound(arrSelect3)) = intX
+                                                                                    End If
+
+                                                                                End If
+                                                                            End If
+
+                                                                        Next intX
+
+                                                                    Else
+                                                                        ' and
+
+                                                                        boolSelect1 = True
+
+                                                                        ReDim arrSelect3(0)
+
+                                                                        l3y1 = rngpt4.GetLowerBound(1)
+                                                                        l3y2 = rngpt4.GetUpperBound(1)
+
+                                                                        For intX = rngpt4.GetLowerBound(1) + 1 To rngpt4.GetUpperBound(1) - 1 'like between word
+
+                                                                            strTransfer = ""
+
+                                                                            If IsNumeric(rngpt4(1, intX)) Then
+                                                                                strTransfer = CType(CType(rngpt4(1, intX), Long), String)
+                                                                            Else
+                                                                                strTransfer = rngpt4(1, intX).ToString()
+                                                                            End If
+
+                                                                            If boolSelect1 Then
+
+                                                                                If strTransfer.Contains(Left(strCriteria(intY), 1)) Then
+                                                                                    arrSelect3(0) = intX
+                                                                                End If
+                                                                                boolSelect1 = False
+                                                                            Else
+                                                                                ' or
+
+                                                                                If strTransfer.Contains(Left(strCriteria(intY), 1)) Then
+
+
+                                                                                    If UBound(arrSelect3) = 0 AndAlso arrSelect3(0) = 0 Then
+                                                                                        arrSelect3(UBound(arrSelect3)) = intX
+                                                                                    Else
+                                                                                        ReDim Preserve arrSelect3(UBound(arrSelect3) + 1)
+                                                                                        arrSelect3(UBound(arrSelect3)) = intX
+                                                                                    End If
+
+                                                                                End If
+
+                                                                            End If
+
+                                                                        Next intX
+
+                                                                    End If
+
+                                                                    ' Slot 0 above zero means at least one column
+                                                                    ' matched the criterion.
+                                                                    If arrSelect3(0) > 0 Then
+
+                                                                        Dim co1 As Long
+
+
+                                                                        For row1 As Integer = rngpt4.GetLowerBound(0) + 1 To rngpt4.GetUpperBound(0)
+
+                                                                            ' Pairs the row index in selected column k with the
+                                                                            ' summed quantity in selected column k + 1. With
+                                                                            ' only one selected column this loop runs zero
+                                                                            ' times.
+                                                                            For arrxSelect3 As Integer = LBound(arrSelect3) To UBound(arrSelect3) - 1
+
+                                                                                If Not IsNothing(rngpt4(row1, arrSelect3(arrxSelect3))) Then
+                                                                                    If IsNumeric(rngpt4(row1, arrSelect3(arrxSelect3))) Then
+                                                                                        co1 = CType(CType(rngpt4(row1, arrSelect3(arrxSelect3)), Long), Long)
+                                                                                    Else
+                                                                                        ' Nothing assigned to a Long gives 0, so blank or
+                                                                                        ' text cells fail the co1 > 0 test and leave the row
+                                                                                        ' unchanged.
+                                                                                        co1 = Nothing
+                                                                                    End If
+                                                                                Else
+                                                                                    co1 = Nothing
+                                                                                End If
+
+
+                                                                                If co1 > 0 Then
+
+                                                                                    If (Not IsNothing(rngpt3(row1, arrSelect3(arrxSelect3 + 1))) AndAlso Not IsNothing(rng(co1, 5))) Then
+
+                                                                                        If (IsNumeric(rngpt3(row1, arrSelect3(arrxSelect3 + 1))) AndAlso IsNumeric(rng(co1, 5))) Then
+                                                                                            ' Column 5 is read as the unit value. The product
+                                                                                            ' goes into column 6, which is written back to sheet
+                                                                                            ' column F.
+                                                                                            rng(co1, 6) = rngpt3(row1, arrSelect3(arrxSelect3 + 1)) * rng(co1, 5)
+                                                                                        Else
+                                                                                            rng(co1, 6) = 0
+                                                                                        End If
+
+                                                                                    Else
+                                                                                        rng(co1, 6) = 0
+                                                                                    End If
+
+                                                                                End If
+
+                                                                            Next
+
+                                                                        Next row1
+
+                                                                    End If
+
+                                                                Next intY
+
+                                                            End If
+
+                                                            ' Writing starts at sheet row 3, the row that rng
+                                                            ' index 1 came from.
+                                                            rngxkAux = intCol1pt3
+
+                                                            ' Cells are written one at a time; any value that is
+                                                            ' empty or not numeric becomes 0.
+                                                            For rngkAux1 As Integer = LBound(rng) To UBound(rng)
+
+                                                                If Not IsNothing(rng(rngkAux1, 6)) Then
+
+                                                                    If IsNumeric(rng(rngkAux1, 6)) Then
+                                                                        ws1.Cells(rngxkAux, 6) = rng(rngkAux1, 6)
+                                                                    Else
+                                                                        ws1.Cells(rngxkAux, 6) = 0
+                                                                    End If
+
+                                                                Else
+                                                                    ws1.Cells(rngxkAux, 6) = 0
+                                                                End If
+
+                                                                rngxkAux = rngxkAux + 1
+
+                                                            Next
+
+                                                            ' The helper sheet is left empty after the run.
+                                                            wrkTarget.Cells.Clear()
+
+
+                                                            MsgBox("Stock Constraints calculation done!", vbOKOnly, "Calculate Stock Constraints")
+
+                                                            ' References are released innermost first, each only
+                                                            ' on the path where it was obtained.
+                                                            Runtime.InteropServices.Marshal.ReleaseComObject(pT3select2)
+                                                        End If
+                                                        Runtime.InteropServices.Marshal.ReleaseComObject(pT3select1)
+                                                    End If
+                                                    Runtime.InteropServices.Marshal.ReleaseComObject(pTable1)
+                                                End If
+                                                Runtime.InteropServices.Marshal.ReleaseComObject(pTselect1)
+                                            End If
+                                            Runtime.InteropServices.Marshal.ReleaseComObject(wrkTarget)
+                                        End If
+                                        Runtime.InteropServices.Marshal.ReleaseComObject(pTcache1)
+                                    End If
+                                    Runtime.InteropServices.Marshal.ReleaseComObject(rngAux)
+                                End If
+                            End If
+                        End If
+                        Runtime.InteropServices.Marshal.ReleaseComObject(objPT3)
+                    End If
+
+                    ' Runs whether or not a calculation took place: everything is unlocked except
+                    ' header rows 1 and 2, then protection is restored.
+                    .Rows.Locked = False
+
+                    .Rows(1).Locked = True
+                    .Rows(2).Locked = True
+
+                    ' The fifth argument, UserInterfaceOnly, lets code keep editing the sheet
+                    ' while users are restricted. The later flags allow formatting cells and
+                    ' columns, deleting rows and columns, sorting, filtering and pivot use, but
+                    ' not formatting rows or any inserting.
+                    .Protect("SHEET-PROTECTION-PASSWORD", , , , True, True, True, False, _
+                         False, False, False, True, True, True, True, True)
+
+                    ExcelApp.DisplayAlerts = False
+
+                End With
+
+                Runtime.InteropServices.Marshal.ReleaseComObject(ws1)
+
+            End If
+
+            Erase rng
+            Erase rngpt4
+            Erase strCriteria
+
+            ' Forces the COM wrappers to be finalized so Excel is not held by lingering
+            ' references.
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+
+        Catch excError As Exception
+            ' Any error, including an unknown sheet name, ends here with its message shown.
+            MsgBox(excError.Message, vbExclamation + vbOKOnly, "Calculate Stock Constraints")
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+            Exit Sub
+        End Try
+
+    End Sub
+
+End Class

@@ -1,0 +1,162 @@
+Imports System.Resources
+Imports AddinExpress.MSO
+Imports System.IO
+Imports System.Runtime.InteropServices
+Imports Excel = Microsoft.Office.Interop.Excel
+
+Partial Public Class AddinRollingPlan
+   Inherits AddinExpress.MSO.ADXAddinModule
+
+#Region "clsPlanSetup events"
+
+   Private Sub AdxRibbonButtonSavePlan_OnClick(ByVal sender As System.Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As System.Boolean) Handles AdxRibbonButtonSavePlan.OnClick
+      Try
+         If IsEditing() Then
+            Exit Sub
+         End If
+
+         If CheckRollingPlanFileStructure(ExcelApp.ActiveWorkbook) Then
+            ExcelApp.Calculation = Excel.XlCalculation.xlCalculationManual
+
+            Dim arrSBU As Object(,) = Nothing
+            Dim arrPL As Object = Nothing
+
+            Dim arrLOB() As Long = Nothing
+            Dim arrPlanRangesBegin() As Long = Nothing
+            Dim arrPlanRangesEnd() As Long = Nothing
+
+            Dim lngLastKnownWeek As Long
+            Dim lngLastKnownYear As Long
+
+            Dim strRollingPlanName As String = ""
+            Dim strRollingPlanType As String = ""
+
+            Dim datasheet_activeRow As Integer = 5
+            Dim mappingsheet_activeRow As Integer = 4
+
+            Dim wsRollingPlan As Object = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(1))
+            If Not wsRollingPlan Is Nothing Then
+               Dim wsDefinedNames As Object = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(0))
+               If Not wsDefinedNames Is Nothing Then
+                  wsDefinedNames.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl")
+
+                  strRollingPlanName = wsDefinedNames.cells(4, 3).Value
+                  strRollingPlanType = wsDefinedNames.cells(3, 3).Value
+
+                  ' The fifth argument, UserInterfaceOnly, keeps the sheet locked for users while
+                  ' the add-in can still change it.
+                  wsDefinedNames.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl", , , , True, False, True, True, False, False, False, False, False, False, True, False)
+                  Marshal.ReleaseComObject(wsDefinedNames)
+               End If
+
+               With wsRollingPlan
+
+                  .Unprotect("plann!ngT0olsPr0tect!onPl@ns")
+
+                  ' Turn off any existing filter so the count and the name filter below start from
+                  ' an unfiltered sheet.
+                  If .AutoFilterMode = True Then .AutoFilterMode = False
+
+                  ' Cell A1 holds the count of non-empty cells in column C plus one. For example,
+                  ' 11 filled cells give 12, and writing then starts at row 13.
+                  .Range(.Cells(1, 1), .Cells(1, 1)).Formula = "=COUNTA(C:C)+1"
+                  .Range(.Cells(1, 1), .Cells(1, 1)).Calculate()
+                  Dim lngNextID = .Cells(1, 1).Value
+
+                  If IsNumeric(lngNextID) Then
+                     If strRollingPlanName <> "" Then
+                        Dim rngPlans As Excel.Range = .Range(.Cells(2, 1), .Cells(CLng(lngNextID), 9))
+                        If Not rngPlans Is Nothing Then
+                           rngPlans.AutoFilter(Field:=1, Criteria1:=strRollingPlanName, Operator:=Excel.XlAutoFilterOperator.xlAnd)
+                           ' With the filter on column 1, a visible count of 2 or less is taken to
+                           ' mean the name is not stored yet; anything more is treated as a
+                           ' duplicate.
+                           Dim lngRowCount As Integer = rngPlans.Offset(1).SpecialCells(Excel.XlCellType.xlCellTypeVisible).Rows.Count
+                           If IsNumeric(lngRowCount) Then
+                              If lngRowCount <= 2 Then
+
+                                 ' Remove the filter and recount before writing, so new rows go
+                                 ' after all stored rows and not only the visible ones.
+                                 If .AutoFilterMode = True Then .AutoFilterMode = False
+
+                                 .Range(.Cells(1, 1), .Cells(1, 1)).Formula = "=COUNTA(C:C)+1"
+                                 .Range(.Cells(1, 1), .Cells(1, 1)).Calculate()
+                                 lngNextID = .Cells(1, 1).Value
+
+                                 If GetRollingPlan(arrSBU, arrPL, arrLOB, arrPlanRangesBegin, arrPlanRangesEnd, lngLastKnownYear, lngLastKnownWeek) Then
+                                    ' An empty plan type writes nothing and shows no message.
+                                    If strRollingPlanType <> "" Then
+
+                                       Dim lngID As Long = lngNextID + 1
+
+                                       Dim i As Integer, j As Integer
+
+                                       ' Each plan range writes one row per business-unit row from
+                                       ' row 5 up. For example, 3 ranges and rows 5 to 14 give 30
+                                       ' new rows.
+                                       For i = LBound(arrPlanRangesBegin) To UBound(arrPlanRangesBegin)
+                                          For j = datasheet_activeRow To UBound(arrSBU)
+                                             .Cells(lngID, 1) = strRollingPlanName
+                                             .Cells(lngID, 2) = strRollingPlanType
+                                             ' Row 1 of the range's begin column supplies the plan
+                                             ' line label.
+                                             .Cells(lngID, 3) = arrSBU(1, arrPlanRangesBegin(i))
+                                             .Cells(lngID, 4) = arrSBU(j, 1)
+                                             .Cells(lngID, 5) = arrSBU(j, 2)
+                                             .Cells(lngID, 6) = arrSBU(j, 3)
+                                             .Cells(lngID, 7) = arrSBU(j, arrPlanRangesBegin(i))
+                                             .Cells(lngID, 8) = arrSBU(j, arrPlanRangesEnd(i))
+                                             ' The column right after the range end is stored as
+                                             ' the ninth field.
+                                             .Cells(lngID, 9) = arrSBU(j, arrPlanRangesEnd(i) + 1)
+                                             lngID = lngID + 1
+                                          Next
+                                       Next
+
+                                       MsgBox("Rolling Plan named '" & strRollingPlanName & "' of type " & strRollingPlanType & " is saved.", MsgBoxStyle.OkOnly, "Save Rolling Plan")
+
+                                       ' Re-add filter arrows without criteria, so all rows show
+                                       ' again.
+                                       .Range(.cells(2, 1), .Cells(2, 9)).AutoFilter(1, , , , True)
+                                       .Range(.cells(2, 1), .Cells(2, 9)).EntireColumn.AutoFit()
+                                    End If
+                                 End If
+                              Else
+                                 MsgBox("Existing Rolling Plan Name! Please, change the name of the Rolling Plan you would like to save!", MsgBoxStyle.OkOnly, "Save Rolling Plan")
+
+                                 If .AutoFilterMode = True Then .AutoFilterMode = False
+
+                                 .Range(.cells(2, 1), .Cells(2, 9)).AutoFilter(1, , , , True)
+                              End If
+                           End If
+                           Marshal.ReleaseComObject(rngPlans)
+                        End If
+                     End If
+                  End If
+
+                  ' The plans sheet is re-protected on every path here, including a duplicate or
+                  ' empty name.
+                  .Protect("plann!ngT0olsPr0tect!onPl@ns", , , , True, True, True, False, False, False, False, False, True, True, True, False)
+               End With
+
+               Marshal.ReleaseComObject(wsRollingPlan)
+            End If
+
+            ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
+         Else
+            MsgBox("There are missing worksheets in the Rolling Plan File. Please, rebuild!", MsgBoxStyle.Exclamation, "Build Rolling Plan")
+         End If
+
+      Catch ex As Exception
+         MsgBox(ex.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Save Rolling Plan")
+
+         ' Collect leftover COM references after a failure so Excel can release them.
+         GC.Collect()
+         GC.WaitForPendingFinalizers()
+      End Try
+   End Sub
+
+#End Region
+
+
+End Class

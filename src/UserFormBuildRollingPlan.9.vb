@@ -1,0 +1,360 @@
+Imports Excel = Microsoft.Office.Interop.Excel
+
+Partial Public Class UserFormBuildRollingPlan
+    Inherits Form
+
+    ''' <summary>
+    ''' Builds two pivot tables on the scratch sheet. The first comes from the main sheet (columns A
+    ''' to C) and is read into arrMonth. The second comes from the reference sheet (columns A to G)
+    ''' and is read into arrRecrods. Then, for each bucket and each record that IsInConstraints
+    ''' reports as not covered, it appends a row of bucket, key and value to the main sheet.
+    ''' </summary>
+    Public Sub Add2Stocks(ByRef arrBuckets As Object)
+        Try
+            Dim xlApp As Excel.Application
+            Dim xlWorksheet As Excel.Worksheet
+            Dim xlWorksheet_ref As Excel.Worksheet
+            Dim xlWorksheet_stock As Excel.Worksheet
+            Dim arrMonth(,) As Object
+            Dim arrRecrods(,) As Object
+            Dim RowId As Integer
+            Dim Row As Integer
+            Dim rngResult As Excel.Range
+            Dim rngFormulaResult As Object
+            Dim keyCount As Object
+            Dim xlRange As Excel.Range
+            Dim xlrngBrands As Excel.Range
+            Dim xlPivotCache As Excel.PivotCache
+            Dim xlPivotCell As Excel.Range
+            Dim xlPivot As Excel.PivotTable
+            Dim xlPivotField As Excel.PivotField
+            Dim rngResult_ref As Excel.Range
+            Dim keyCount_ref As Object
+            Dim rngResult_pv As Object
+            Dim keyCount_pv As Object
+            Dim xlPivotCache_pv As Excel.PivotCache
+            Dim xlPivotCell_pv As Excel.Range
+            Dim xlPivot_pv As Excel.PivotTable
+            Dim xlPivotField_pv As Excel.PivotField
+
+            ' GetActiveObject raises an error when no Excel instance is running, so this ends in
+            ' the Catch message rather than returning Nothing.
+            xlApp = System.Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            If xlApp Is Nothing = False Then
+                ' An unknown sheet name raises an error rather than returning Nothing, which also
+                ' ends in the Catch.
+                xlWorksheet_ref = xlApp.ActiveWorkbook.Worksheets(_ref_Worksheet_Name)
+                If xlWorksheet_ref Is Nothing = False Then
+                    xlWorksheet = xlApp.ActiveWorkbook.Worksheets(_Worksheet_Name)
+                    If xlWorksheet Is Nothing = False Then
+                        xlWorksheet_stock = xlApp.ActiveWorkbook.Worksheets(_Worksheet_Worksheet_Name)
+                        If xlWorksheet_stock Is Nothing = False Then
+                            Row = 3
+                            RowId = 1
+                            ' Empties the scratch sheet first, so the pivot at A4 and the count
+                            ' cells in row 3 start on a blank sheet.
+                            xlWorksheet_stock.Cells.Delete(Excel.XlDirection.xlUp)
+
+                            ' When the first bucket is Nothing, no pivot is built and nothing is
+                            ' appended; the scratch sheet is still cleared.
+                            If IsNothing(arrBuckets(0)) = False Then
+                                With xlWorksheet
+                                    ' ShowAllData raises an error when no filter is active, hence
+                                    ' the FilterMode check.
+                                    If .FilterMode Then .ShowAllData()
+                                    rngResult = .Range(.Cells(1, 1), .Cells(1, 1))
+                                    If rngResult Is Nothing = False Then
+                                        ' Overwrites A1 of the main sheet. With column B filled
+                                        ' from row 2 down to row N without gaps and B1 empty,
+                                        ' COUNTA is N-1, so this gives N, the last data row.
+                                        ' Example: B2:B10 filled gives 10.
+                                        rngResult.Cells(1, 1).Formula = "=COUNTA(B:B)+1"
+                                        rngResult.Calculate()
+                                        keyCount = rngResult.Cells(1, 1).value
+                                        If IsNumeric(keyCount) Then
+                                            ' A value above 2 means at least one data row under
+                                            ' the header in row 2. A sheet with only the header
+                                            ' (2) goes to BuildStocks instead, and a non-numeric
+                                            ' result does nothing.
+                                            If keyCount > 2 Then
+                                                xlRange = .Range(.Cells(2, 1), .Cells(CLng(keyCount), 3))
+                                                If xlRange Is Nothing = False Then
+                                                    xlRange.Name = "rngChache1"
+                                                    ' Source type 1 is xlDatabase, reading the data
+                                                    ' through the name just assigned.
+                                                    xlPivotCache = xlApp.ActiveWorkbook.PivotCaches.Add(1, "rngChache1")
+                                                    If xlPivotCache Is Nothing = False Then
+                                                        xlPivotCell = xlWorksheet_stock.Range(xlWorksheet_stock.Cells(4, 1), xlWorksheet_stock.Cells(4, 1))
+                                                        If xlPivotCell Is Nothing = False Then
+                                                            xlPivotCell.Name = "TargetRange1"
+                                                            xlPivot = xlPivotCache.CreatePivotTable(xlPivotCell,
+                                                                                                   "PivotTable3")
+                                                            If xlPivot Is Nothing = False Then
+                                                                ' Field names come from the header cells in row 2.
+                                                                ' Those headers must match the pivot field names, or
+                                                                ' PivotFields raises an error.
+                                                                rngFormulaResult = xlRange.Cells(1, 1).value
+                                                                rngResult_pv = xlRange.Cells(1, 2).Value
+                                                                With xlPivot.PivotFields(rngFormulaResult)
+                                                                    .Orientation = Excel.XlPivotFieldOrientation.xlRowField
+                                                                    .Position = 1
+                                                                End With
+
+                                                                With xlPivot.PivotFields(rngResult_pv)
+                                                                    .Orientation = Excel.XlPivotFieldOrientation.xlColumnField
+                                                                    .Position = 1
+                                                                End With
+
+                                                                ' Setting the same field as a data field adds a
+                                                                ' count of it while it stays the column field. This
+                                                                ' gives counts per row key per column value.
+                                                                With xlPivot.PivotFields(rngResult_pv)
+                                                                    .Orientation = Excel.XlPivotFieldOrientation.xlDataField
+                                                                    .function = Excel.XlConsolidationFunction.xlCount
+                                                                End With
+
+                                                                With xlPivot
+                                                                    ' Tabular layout puts each row field in its own
+                                                                    ' column, so arrRecrods column 1 holds the first row
+                                                                    ' field and column 2 the second.
+                                                                    .InGridDropZones = True
+                                                                    .RowAxisLayout(Excel.XlLayoutRowType.xlTabularRow)
+                                                                    ' Subtotals(1) is the Automatic subtotal. Turning it
+                                                                    ' off leaves only detail rows and grand totals, so
+                                                                    ' each read row is one key.
+                                                                    For Each xlPivotField In xlPivot.PivotFields()
+                                                                        xlPivotField.Subtotals(1) = False
+                                                                    Next
+                                                                End With
+                                                                With xlWorksheet_stock
+                                                                    Dim rngAgingReportCount As Excel.Range
+                                                                    Dim rngAgingReportKeys As Excel.Range
+                                                                    rngAgingReportCount = .Range(.Cells(3, 2), .Cells(3, 2))
+                                                                    If rngAgingReportCount Is Nothing = False Then
+                                                                        rngAgingReportKeys = .Range(.Cells(3, 3), .Cells(3, 3))
+                                                                        If rngAgingReportKeys Is Nothing = False Then
+                                                                            ' If column A is filled from row 4 down to row L,
+                                                                            ' COUNTA gives L-3 and this cell gives L-1. The read
+                                                                            ' below then stops one row above the last filled
+                                                                            ' row. Example: labels in A4:A20 give 17, so the
+                                                                            ' cell shows 19.
+                                                                            rngAgingReportCount.Formula = "=COUNTA(A:A)+2" 'rows calculate formula
+                                                                            ' Counts filled cells in row 5. This equals the last
+                                                                            ' column to read only while row 5 is filled from
+                                                                            ' column A without gaps.
+                                                                            rngAgingReportKeys.Formula = "=COUNTA(5:5)" 'column calculate formula
+                                                                            rngAgingReportCount.Calculate() 'calculate rows count
+                                                                            rngAgingReportKeys.Calculate() 'calculate column count
+                                                                            ' A single-cell range returns a scalar instead of an
+                                                                            ' array. The 2-D variable rejects it, and the Catch
+                                                                            ' reports the error.
+                                                                            arrMonth = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
+
+                                                                            With xlWorksheet_ref
+                                                                                ' Same FilterMode guard as on the main sheet.
+                                                                                If .FilterMode Then .ShowAllData()
+                                                                                rngResult_ref = .Range(.Cells(1, 1), .Cells(1, 1))
+                                                                                If rngResult_ref Is Nothing = False Then
+                                                                                    rngResult_ref.Cells(1, 1).Formula = "=COUNTA(B:B)+1"
+                                                                                    rngResult_ref.Calculate()
+                                                                                    keyCount_ref = rngResult_ref.Cells(1, 1).value
+                                                                                    If IsNumeric(keyCount_ref) Then
+                                                                                        If keyCount_ref > 2 Then
+                                                                                            xlrngBrands = .Range(.Cells(2, 1), .Cells(CLng(keyCount_ref), 7))
+                                                                                            If xlrngBrands Is Nothing = False Then
+                                                                                                xlrngBrands.Name = "rngChache"
+                                                                                                ' This cache takes the Range object itself, seven
+                                                                                                ' columns wide, though only columns 2 and 3 become
+                                                                                                ' fields.
+                                                                                                xlPivotCache_pv = xlApp.ActiveWorkbook.PivotCaches.Add(1, xlrngBrands)
+                                                                                                If xlPivotCache_pv Is Nothing = False Then
+                                                                                                    ' Deletes the first pivot table, which is already
+                                                                                                    ' copied into arrMonth. This frees anchor cell A4
+                                                                                                    ' and the name "PivotTable3" for the second table.
+                                                                                                    xlWorksheet_stock.Cells.Delete()
+                                                                                                    xlPivotCell_pv = xlWorksheet_stock.Range(xlWorksheet_stock.Cells(4, 1), xlWorksheet_stock.Cells(4, 1))
+                                                                                                    If xlPivotCell_pv Is Nothing = False Then
+                                                                                                        xlPivotCell_pv.Name = "TargetRange"
+                                                                                                        ' The destination is given by the name set one line
+                                                                                                        ' above.
+                                                                                                        xlPivot_pv = xlPivotCache_pv.CreatePivotTable("TargetRange",
+                                                                                                                                               "PivotTable3")
+                                                                                                        If xlPivot_pv Is Nothing = False Then
+                                                                                                            ' Reuses rngResult_pv, dropping the main sheet
+                                                                                                            ' header it held before. keyCount_pv holds the
+                                                                                                            ' column-3 header, not a count.
+                                                                                                            rngResult_pv = xlrngBrands.Cells(1, 2).value 'rows field
+                                                                                                            keyCount_pv = xlrngBrands.Cells(1, 3).Value
+
+                                                                                                            With xlPivot_pv.PivotFields(rngResult_pv)
+                                                                                                                .Orientation = Excel.XlPivotFieldOrientation.xlRowField
+                                                                                                                .Position = 1
+                                                                                                            End With
+
+                                                                                                            With xlPivot_pv.PivotFields(keyCount_pv)
+                                                                                                                .Orientation = Excel.XlPivotFieldOrientation.xlRowField
+                                                                                                                .Position = 2
+                                                                                                            End With
+
+
+                                                                                                            With xlPivot_pv.PivotFields(rngResult_pv)
+                                                                                                                .Orientation = Excel.XlPivotFieldOrientation.xlDataField
+                                                                                                                .function = Excel.XlConsolidationFunction.xlCount
+                                                                                                            End With
+
+
+                                                                                                            With xlPivot_pv
+                                                                                                                .InGridDropZones = True
+                                                                                                                .RowAxisLayout(Excel.XlLayoutRowType.xlTabularRow)
+                                                                                                                For Each xlPivotField_pv In xlPivot_pv.PivotFields()
+                                                                                                                    xlPivotField_pv.Subtotals(1) = False
+                                                                                                                Next
+                                                                                                            End With
+
+
+                                                                                                            With xlWorksheet_stock
+                                                                                                                Dim rngAgingReportCount_pv As Excel.Range
+                                                                                                                Dim rngAgingReportKeys_pv As Excel.Range
+                                                                                                                rngAgingReportCount_pv = .Range(.Cells(3, 2), .Cells(3, 2))
+                                                                                                                If rngAgingReportCount_pv Is Nothing = False Then
+                                                                                                                    rngAgingReportKeys_pv = .Range(.Cells(3, 3), .Cells(3, 3))
+                                                                                                                    If rngAgingReportKeys_pv Is Nothing = False Then
+                                                                                                                        ' Same counts as for arrMonth: with column A filled
+                                                                                                                        ' from row 4 to row L, the last row read is L-1, so
+                                                                                                                        ' the bottom row of column A is left out.
+                                                                                                                        rngAgingReportCount_pv.Formula = "=COUNTA(A:A)+2" 'rows
+                                                                                                                        rngAgingReportKeys_pv.Formula = "=COUNTA(5:5)"  'columns
+                                                                                                                        rngAgingReportCount_pv.Calculate()
+                                                                                                                        rngAgingReportKeys_pv.Calculate()
+
+                                                                                                                        arrRecrods = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
+
+                                                                                                                        If arrRecrods Is Nothing = False Then
+                                                                                                                            If arrRecrods.GetUpperBound(0) > 0 Then
+                                                                                                                                Dim startPostion As Object
+                                                                                                                                ' Appending starts on the first row below the main
+                                                                                                                                ' sheet's data; with data ending at row 10, the
+                                                                                                                                ' first written row is 11. Written rows extend
+                                                                                                                                ' column B, so the next call's count includes them.
+                                                                                                                                startPostion = keyCount + 1
+                                                                                                                                Dim i As Integer
+
+                                                                                                                                For i = LBound(arrBuckets) To UBound(arrBuckets)
+                                                                                                                                    Dim j As Integer
+                                                                                                                                    ' Arrays from Range.Value are 1-based, so starting
+                                                                                                                                    ' at lower bound + 1 skips sheet row 5, the pivot's
+                                                                                                                                    ' header row.
+                                                                                                                                    For j = arrRecrods.GetLowerBound(0) + 1 To arrRecrods.GetUpperBound(0)
+                                                                                                                                        ' Each bucket gets one row for every record it does
+                                                                                                                                        ' not cover. Output is grouped by bucket and can
+                                                                                                                                        ' reach buckets times records rows.
+                                                                                                                                        If IsInConstraints(arrBuckets(i), arrRecrods(j, 1), arrMonth) = False Then
+                                                                                                                                            xlWorksheet.Cells(startPostion, 1) = arrBuckets(i)
+                                                                                                                                            ' A blank label cell reads back as Nothing. The row
+                                                                                                                                            ' is still written, with a marker holding its own
+                                                                                                                                            ' row number in place of the key, e.g. "---Err-15".
+                                                                                                                                            If Not IsNothing(arrRecrods(j, 1)) Then
+                                                                                                                                                xlWorksheet.Cells(startPostion, 2) = arrRecrods(j, 1)
+                                                                                                                                            Else
+                                                                                                                                                xlWorksheet.Cells(startPostion, 2) = "---Err-" & startPostion
+                                                                                                                                            End If
+                                                                                                                                            xlWorksheet.Cells(startPostion, 3) = arrRecrods(j, 2)
+                                                                                                                                            startPostion += 1
+                                                                                                                                        End If
+                                                                                                                                    Next
+                                                                                                                                Next
+
+                                                                                                                            End If
+                                                                                                                        End If
+                                                                                                                        ' Releases run innermost first, each only on the
+                                                                                                                        ' path where its object was obtained.
+                                                                                                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngAgingReportKeys_pv)
+                                                                                                                    End If
+
+                                                                                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rngAgingReportCount_pv)
+
+                                                                                                                End If
+                                                                                                            End With
+
+                                                                                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivot_pv)
+                                                                                                        End If
+
+                                                                                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivotCell_pv)
+                                                                                                    End If
+
+                                                                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivotCache_pv)
+                                                                                                End If
+
+                                                                                                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlrngBrands)
+                                                                                            End If
+                                                                                        End If
+                                                                                    End If
+
+                                                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rngResult_ref)
+                                                                                End If
+                                                                            End With
+
+                                                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(rngAgingReportKeys)
+                                                                        End If
+
+                                                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngAgingReportCount)
+                                                                    End If
+                                                                End With
+
+                                                                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivot)
+                                                            End If
+
+                                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivotCell)
+                                                        End If
+
+                                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivotCache)
+                                                    End If
+
+                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xlRange)
+                                                End If
+                                            Else
+                                                BuildStocks(arrBuckets)
+                                            End If
+                                        End If
+
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngResult)
+
+                                    End If
+                                End With
+                            End If
+
+                            ' Empties the scratch sheet again on the way out, including when
+                            ' arrBuckets(0) is Nothing. Nothing built on it is kept.
+                            xlWorksheet_stock.Cells.Delete()
+                            System.Runtime.InteropServices.Marshal.ReleaseComObject(xlWorksheet_stock)
+                            arrRecrods = Nothing
+                            arrMonth = Nothing
+                            ' Collecting and waiting for finalizers frees wrappers that were never
+                            ' released explicitly, such as the intermediate Cells and Range
+                            ' objects.
+                            GC.Collect()
+                            GC.WaitForPendingFinalizers()
+                        End If
+
+                        ' Autofits columns after the appended rows are written.
+                        xlWorksheet.Cells.EntireColumn.AutoFit()
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(xlWorksheet)
+                    End If
+
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xlWorksheet_ref)
+                End If
+
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlApp)
+            End If
+
+        Catch ex As Exception
+            ' Rows appended before a failure stay on the main sheet; nothing is rolled back.
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Add Stocks")
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+        End Try
+
+
+    End Sub
+
+End Class
