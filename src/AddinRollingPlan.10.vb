@@ -438,23 +438,23 @@ Partial Public Class AddinRollingPlan
 
                                                             ' References are released innermost first, each only
                                                             ' on the path where it was obtained.
-                                                            Runtime.InteropServices.Marshal.ReleaseComObject(pT3select2)
+                                                            ReleaseComObject(pT3select2)
                                                         End If
-                                                        Runtime.InteropServices.Marshal.ReleaseComObject(pT3select1)
+                                                        ReleaseComObject(pT3select1)
                                                     End If
-                                                    Runtime.InteropServices.Marshal.ReleaseComObject(pTable1)
+                                                    ReleaseComObject(pTable1)
                                                 End If
-                                                Runtime.InteropServices.Marshal.ReleaseComObject(pTselect1)
+                                                ReleaseComObject(pTselect1)
                                             End If
-                                            Runtime.InteropServices.Marshal.ReleaseComObject(wrkTarget)
+                                            ReleaseComObject(wrkTarget)
                                         End If
-                                        Runtime.InteropServices.Marshal.ReleaseComObject(pTcache1)
+                                        ReleaseComObject(pTcache1)
                                     End If
-                                    Runtime.InteropServices.Marshal.ReleaseComObject(rngAux)
+                                    ReleaseComObject(rngAux)
                                 End If
                             End If
                         End If
-                        Runtime.InteropServices.Marshal.ReleaseComObject(objPT3)
+                        ReleaseComObject(objPT3)
                     End If
 
                     ' Runs whether or not a calculation took place: everything is unlocked except
@@ -475,7 +475,7 @@ Partial Public Class AddinRollingPlan
 
                 End With
 
-                Runtime.InteropServices.Marshal.ReleaseComObject(ws1)
+                ReleaseComObject(ws1)
 
             End If
 

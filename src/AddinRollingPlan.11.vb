@@ -126,7 +126,7 @@ Partial Public Class AddinRollingPlan
                 End With
                 ' The values were already copied into a .NET array, so releasing the sheet here
                 ' does not affect arrDictionary.
-                Marshal.ReleaseComObject(xlDictionary)
+                ReleaseComObject(xlDictionary)
 
             Else
 

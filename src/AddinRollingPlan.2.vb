@@ -360,7 +360,7 @@ Partial Public Class AddinRollingPlan
                             ' try to remove the last visible sheet.
                             wksh.Visible = Microsoft.Office.Interop.Excel.XlSheetVisibility.xlSheetVisible
 
-                            Marshal.ReleaseComObject(wksh)
+                            ReleaseComObject(wksh)
                         End If
                     Next k
 
@@ -370,7 +370,7 @@ Partial Public Class AddinRollingPlan
                         wksh = .Worksheets(1)
                         If Not (wksh) Is Nothing Then
                             wksh.Delete()
-                            Marshal.ReleaseComObject(wksh)
+                            ReleaseComObject(wksh)
                         End If
                     Next k
                 End If
@@ -382,7 +382,7 @@ Partial Public Class AddinRollingPlan
                 wksh = .Worksheets(2)
                 If Not (wksh) Is Nothing Then
                     wksh.Delete()
-                    Marshal.ReleaseComObject(wksh)
+                    ReleaseComObject(wksh)
                 End If
 
             End With

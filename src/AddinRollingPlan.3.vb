@@ -25,7 +25,7 @@ Partial Public Class AddinRollingPlan
                 shWrksh = ExcelApp.ActiveWorkbook.Worksheets.Add
 
                 If Not shWrksh Is Nothing Then
-                    Marshal.ReleaseComObject(shWrksh)
+                    ReleaseComObject(shWrksh)
                 End If
 
             Else
@@ -46,7 +46,7 @@ Partial Public Class AddinRollingPlan
                         shWrksh.Tab.Color = cl
                     End If
                     
-                    Marshal.ReleaseComObject(shWrksh)
+                    ReleaseComObject(shWrksh)
                 End If
 
             End If
@@ -95,11 +95,11 @@ Partial Public Class AddinRollingPlan
                                 bl = True
                                 ' Released before Exit For because the release at the end of the
                                 ' loop body is skipped on a match.
-                                Marshal.ReleaseComObject(shWrksh)
+                                ReleaseComObject(shWrksh)
                                 Exit For
                             End If
 
-                            Marshal.ReleaseComObject(shWrksh)
+                            ReleaseComObject(shWrksh)
                         Next
 
                         If Not bl Then
@@ -392,7 +392,7 @@ Partial Public Class AddinRollingPlan
 
                                 If Not rngCell Is Nothing Then
                                     rngCell.Value = arr(i, j)
-                                    Marshal.ReleaseComObject(rngCell)
+                                    ReleaseComObject(rngCell)
                                 End If
 
                             Next
@@ -414,7 +414,7 @@ Partial Public Class AddinRollingPlan
                             ' AllowFiltering in the Protect call keeps them usable.
                             rngLabels.EntireRow.AutoFilter(1, , XlAutoFilterOperator.xlAnd, , True)
 
-                            Marshal.ReleaseComObject(rngLabels)
+                            ReleaseComObject(rngLabels)
                         End If
 
                         ' UBound 67 + 2 = row 69 and UBound 2 + 1 = column 3, so this is A1:C69,
@@ -424,7 +424,7 @@ Partial Public Class AddinRollingPlan
                         If Not rngValues Is Nothing Then
                             rngValues.Columns.AutoFit()
                             rngValues.Borders.LineStyle = XlLineStyle.xlContinuous
-                            Marshal.ReleaseComObject(rngValues)
+                            ReleaseComObject(rngValues)
                         End If
 
 
@@ -483,7 +483,7 @@ Partial Public Class AddinRollingPlan
 
                             If Not rngColoring Is Nothing Then
                                 rngColoring.Interior.Color = arrColorRangesColors(i)
-                                Marshal.ReleaseComObject(rngColoring)
+                                ReleaseComObject(rngColoring)
                             End If
 
                         Next
@@ -504,7 +504,7 @@ Partial Public Class AddinRollingPlan
                             ' Runs after Protect, so it depends on UserInterfaceOnly letting code
                             ' change a protected sheet. Columns A and B stay locked.
                             rng.Cells.Locked = False
-                            Marshal.ReleaseComObject(rng)
+                            ReleaseComObject(rng)
                         End If
 
                         ' This setting is application-wide and remains False after this method

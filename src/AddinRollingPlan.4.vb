@@ -261,9 +261,9 @@ Partial Public Class AddinRollingPlan
                         rg2.Columns.AutoFit()
                         ' Released explicitly so Excel does not keep references to these ranges
                         ' after the method returns.
-                        Marshal.ReleaseComObject(rg2)
+                        ReleaseComObject(rg2)
                     End If
-                    Marshal.ReleaseComObject(rg1)
+                    ReleaseComObject(rg1)
                 End If
             End If
         Catch ex As Exception

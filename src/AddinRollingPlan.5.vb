@@ -44,10 +44,10 @@ Partial Public Class AddinRollingPlan
                         rngTo.Columns.AutoFit()
 
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(rngTo)
+                        ReleaseComObject(rngTo)
                     End If
                     'release all resources
-                    Runtime.InteropServices.Marshal.ReleaseComObject(rng)
+                    ReleaseComObject(rng)
                 End If
 
 
@@ -61,10 +61,10 @@ Partial Public Class AddinRollingPlan
                         rngTo.PasteSpecial(Excel.XlPasteType.xlPasteAll, Microsoft.Office.Interop.Excel.XlPasteSpecialOperation.xlPasteSpecialOperationNone, , True)
 
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(rngTo)
+                        ReleaseComObject(rngTo)
                     End If
                     'release all resources
-                    Runtime.InteropServices.Marshal.ReleaseComObject(rng)
+                    ReleaseComObject(rng)
                 End If
 
 
@@ -81,7 +81,7 @@ Partial Public Class AddinRollingPlan
                         rngTo.Cells.HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
 
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(rngTo)
+                        ReleaseComObject(rngTo)
                     End If
                 End If
 
@@ -101,7 +101,7 @@ Partial Public Class AddinRollingPlan
                         rngTo.EntireColumn.AutoFit()
 
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(rngTo)
+                        ReleaseComObject(rngTo)
                     End If
                 End If
 
@@ -116,7 +116,7 @@ Partial Public Class AddinRollingPlan
                         rngTo.EntireColumn.AutoFit()
 
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(rngTo)
+                        ReleaseComObject(rngTo)
                     End If
                 End If
 
@@ -127,13 +127,13 @@ Partial Public Class AddinRollingPlan
                         rngTo.Borders.LineStyle = XlLineStyle.xlContinuous
 
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(rngTo)
+                        ReleaseComObject(rngTo)
                     End If
                 End If
 
                 'release all resources
                 If Not rng Is Nothing Then
-                    Runtime.InteropServices.Marshal.ReleaseComObject(rng)
+                    ReleaseComObject(rng)
                 End If
             End If
 
@@ -252,7 +252,7 @@ Partial Public Class AddinRollingPlan
                         EnableActiveWorksheetButtons(wkshTarget)
 
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(wkshTarget)
+                        ReleaseComObject(wkshTarget)
                     End If
                     Exit Sub
                 End If
@@ -261,7 +261,7 @@ Partial Public Class AddinRollingPlan
                     EnableActiveWorksheetButtons(wkshTarget)
 
                     'release all resources
-                    Runtime.InteropServices.Marshal.ReleaseComObject(wkshTarget)
+                    ReleaseComObject(wkshTarget)
                 End If
             End If
         Catch ex As Exception
@@ -384,7 +384,7 @@ Partial Public Class AddinRollingPlan
                         EnableActiveWorksheetButtons(wkshTarget)
 
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(wkshTarget)
+                        ReleaseComObject(wkshTarget)
                     End If
                     Exit Sub
                 End If
@@ -393,7 +393,7 @@ Partial Public Class AddinRollingPlan
                     EnableActiveWorksheetButtons(wkshTarget)
 
                     'release all resources
-                    Runtime.InteropServices.Marshal.ReleaseComObject(wkshTarget)
+                    ReleaseComObject(wkshTarget)
                 End If
             End If
         Catch ex As Exception
@@ -435,7 +435,7 @@ Partial Public Class AddinRollingPlan
                         EnableActiveWorksheetButtons(wkshTarget)
 
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(wkshTarget)
+                        ReleaseComObject(wkshTarget)
                     End If
                     Exit Sub
                 End If
@@ -444,7 +444,7 @@ Partial Public Class AddinRollingPlan
                     EnableActiveWorksheetButtons(wkshTarget)
 
                     'release all resources
-                    Runtime.InteropServices.Marshal.ReleaseComObject(wkshTarget)
+                    ReleaseComObject(wkshTarget)
                 End If
             End If
 
@@ -504,19 +504,19 @@ Partial Public Class AddinRollingPlan
                                     Call BuildTemplates(wksh, wkshDict, True)
 
                                     'release all resources
-                                    Runtime.InteropServices.Marshal.ReleaseComObject(wksh)
+                                    ReleaseComObject(wksh)
                                 End If
                             Next
 
                             'release all resources
-                            Runtime.InteropServices.Marshal.ReleaseComObject(wkshDict)
+                            ReleaseComObject(wkshDict)
                         End If
 
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(wkb)
+                        ReleaseComObject(wkb)
                     End If
                     'release all resources
-                    Runtime.InteropServices.Marshal.ReleaseComObject(selWshs)
+                    ReleaseComObject(selWshs)
                 End If
             Else
                 MsgBox("Please, create or open a Workbook!",  vbExclamation, "Build Rolling Plan File")
@@ -565,10 +565,10 @@ Partial Public Class AddinRollingPlan
                             Call BuildTemplates(wksh, wkshDict, False)
 
                             'release all resources
-                            Runtime.InteropServices.Marshal.ReleaseComObject(wkshDict)
+                            ReleaseComObject(wkshDict)
                         End If
                         'release all resources
-                        Runtime.InteropServices.Marshal.ReleaseComObject(wksh)
+                        ReleaseComObject(wksh)
                     End If
                 End If
                 ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic

@@ -46,7 +46,7 @@ Partial Public Class AddinRollingPlan
                   ' The fifth argument, UserInterfaceOnly, keeps the sheet locked for users while
                   ' the add-in can still change it.
                   wsDefinedNames.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl", , , , True, False, True, True, False, False, False, False, False, False, True, False)
-                  Marshal.ReleaseComObject(wsDefinedNames)
+                  ReleaseComObject(wsDefinedNames)
                End If
 
                With wsRollingPlan
@@ -129,7 +129,7 @@ Partial Public Class AddinRollingPlan
                                  .Range(.cells(2, 1), .Cells(2, 9)).AutoFilter(1, , , , True)
                               End If
                            End If
-                           Marshal.ReleaseComObject(rngPlans)
+                           ReleaseComObject(rngPlans)
                         End If
                      End If
                   End If
@@ -139,7 +139,7 @@ Partial Public Class AddinRollingPlan
                   .Protect("plann!ngT0olsPr0tect!onPl@ns", , , , True, True, True, False, False, False, False, False, True, True, True, False)
                End With
 
-               Marshal.ReleaseComObject(wsRollingPlan)
+               ReleaseComObject(wsRollingPlan)
             End If
 
             ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic

@@ -35,7 +35,7 @@ Partial Public Class AddinRollingPlan
                         objWorksheet.unProtect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl")
                         ' The reference is released and cleared once the sheet is unprotected.
                         ' The sheet stays unprotected while LoadRollingPlan runs.
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objWorksheet)
+                        ReleaseComObject(objWorksheet)
                         objWorksheet = Nothing
                         ' Forcing a collection lets any remaining wrappers for the released
                         ' COM object be finalized now rather than later.
@@ -51,7 +51,7 @@ Partial Public Class AddinRollingPlan
                         ' is blocked. Keep these in step with the other places that protect
                         ' the plan sheet.
                         objWorksheet.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl", , , , True, False, True, True, False, False, False, False, False, False, True, False)
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objWorksheet)
+                        ReleaseComObject(objWorksheet)
                         GC.Collect()
                         GC.WaitForPendingFinalizers()
                     Else
@@ -59,7 +59,7 @@ Partial Public Class AddinRollingPlan
                         ' so the sheet is fetched again before it is protected.
                         objWorksheet = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(0))
                         objWorksheet.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl", , , , True, False, True, True, False, False, False, False, False, False, True, False)
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objWorksheet)
+                        ReleaseComObject(objWorksheet)
                         GC.Collect()
                         GC.WaitForPendingFinalizers()
                     End If
@@ -129,7 +129,7 @@ Partial Public Class AddinRollingPlan
                         End Select
                     End If
 
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(objSheet)
+                    ReleaseComObject(objSheet)
                 End If
 
                 ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
@@ -164,7 +164,7 @@ Partial Public Class AddinRollingPlan
                     Dim objWorksheet = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(0))
                     If Not IsNothing(objWorksheet) Then
                         objWorksheet.unProtect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl")
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objWorksheet)
+                        ReleaseComObject(objWorksheet)
                         objWorksheet = Nothing
                         GC.Collect()
                         GC.WaitForPendingFinalizers()
@@ -174,7 +174,7 @@ Partial Public Class AddinRollingPlan
 
                     If Not IsNothing(objWorksheet) Then
                         objWorksheet.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl", , , , True, False, True, True, False, False, False, False, False, False, True, False)
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objWorksheet)
+                        ReleaseComObject(objWorksheet)
                         GC.Collect()
                         GC.WaitForPendingFinalizers()
                     Else
@@ -182,7 +182,7 @@ Partial Public Class AddinRollingPlan
                         ' fetched again for protecting.
                         objWorksheet = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(0))
                         objWorksheet.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl", , , , True, False, True, True, False, False, False, False, False, False, True, False)
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objWorksheet)
+                        ReleaseComObject(objWorksheet)
                         GC.Collect()
                         GC.WaitForPendingFinalizers()
                     End If
@@ -244,10 +244,10 @@ Partial Public Class AddinRollingPlan
                                     BuildDictionary(thisSheet)
                             End Select
 
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(inputSheet)
+                            ReleaseComObject(inputSheet)
                         End If
 
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(thisSheet)
+                        ReleaseComObject(thisSheet)
                     End If
 
                     ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
@@ -350,7 +350,7 @@ Partial Public Class AddinRollingPlan
 
                     ' The reference is released whichever case ran, including sheets that were
                     ' left unchanged.
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(thisSheet)
+                    ReleaseComObject(thisSheet)
                 End If
 
                 ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic

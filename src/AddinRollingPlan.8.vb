@@ -107,7 +107,7 @@ Partial Public Class AddinRollingPlan
 
                                 End Select
                             End With
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(wksh)
+                            ReleaseComObject(wksh)
                         End If
                         ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
                     End If
@@ -159,14 +159,14 @@ Partial Public Class AddinRollingPlan
                 If intLicensekey > 0 AndAlso intLicensekey < 3 Then
                     If Not aSheet Is Nothing Then
                         EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
-                        Marshal.ReleaseComObject(aSheet)
+                        ReleaseComObject(aSheet)
                     End If
                     Exit Sub
                 End If
             Else
                 If Not aSheet Is Nothing Then
                     EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
-                    Marshal.ReleaseComObject(aSheet)
+                    ReleaseComObject(aSheet)
                 End If
             End If
 
@@ -186,14 +186,14 @@ Partial Public Class AddinRollingPlan
                 If intLicensekey > 0 AndAlso intLicensekey < 3 Then
                     If Not aSheet Is Nothing Then
                         EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
-                        Marshal.ReleaseComObject(aSheet)
+                        ReleaseComObject(aSheet)
                     End If
                     Exit Sub
                 End If
             Else
                 If Not aSheet Is Nothing Then
                     EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
-                    Marshal.ReleaseComObject(aSheet)
+                    ReleaseComObject(aSheet)
                 End If
             End If
 
@@ -260,11 +260,11 @@ Partial Public Class AddinRollingPlan
                                     If Not rngDataToDelete Is Nothing Then
                                         rngDataToDelete.Clear()
                                         rngDataToDelete.Cells(1, 1).select()
-                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngDataToDelete)
+                                        ReleaseComObject(rngDataToDelete)
                                     End If
                                 End If
                             End If
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(rngData)
+                            ReleaseComObject(rngData)
                         End If
                     End If
                 End With

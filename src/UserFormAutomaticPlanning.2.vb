@@ -11,7 +11,7 @@ Partial Public Class UserFormAutomaticPlanning
             Dim rngTarget As Excel.Range, pvtTable As Excel.PivotTable
             Dim row As Object, col As Object, rngSort As Excel.Range
 
-            Dim app As Excel.Application = Marshal.GetActiveObject("Excel.Application")
+            Dim app As Excel.Application = AddinRollingPlan.CurrentInstance.ExcelApp
             If app IsNot Nothing Then
                 ref_Worksheet = app.ActiveWorkbook.Worksheets(_ref_Worksheet_Name)
                 If ref_Worksheet IsNot Nothing Then
@@ -35,7 +35,7 @@ Partial Public Class UserFormAutomaticPlanning
                                 .Calculate()
                                 maxRow = .Cells(1, 1).value
                             End With
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(rngCount)
+                            ReleaseComObject(rngCount)
                         End If
 
                         ' More than 2 means at least one data row under the header in row 2.
@@ -126,17 +126,17 @@ Partial Public Class UserFormAutomaticPlanning
                                                         rngSort.Sort(Key1:=.Cells(5, col + col + 2), Order1:=Excel.XlSortOrder.xlDescending, Header:=Excel.XlYesNoGuess.xlYes,
                                                                      Orientation:=Excel.XlSortOrientation.xlSortColumns, SortMethod:=Excel.XlSortMethod.xlPinYin)
                                                         arrPivotSkusAndLines = rngSort.Value(Excel.XlRangeValueDataType.xlRangeValueDefault)
-                                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngSort)
+                                                        ReleaseComObject(rngSort)
                                                     End If
                                                 End If
                                             End With
-                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(pvtTable)
+                                            ReleaseComObject(pvtTable)
                                         End If
-                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngTarget)
+                                        ReleaseComObject(rngTarget)
                                     End If
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pvtCache)
+                                    ReleaseComObject(pvtCache)
                                 End If
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(rngCache)
+                                ReleaseComObject(rngCache)
                             End If
                             ' The pivot is discarded, and only the array is kept.
                             _Worksheet.Cells.Delete()
@@ -157,11 +157,11 @@ Partial Public Class UserFormAutomaticPlanning
                                 Next
                             End If
                         End If
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(_Worksheet)
+                        ReleaseComObject(_Worksheet)
                     End If
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(ref_Worksheet)
+                    ReleaseComObject(ref_Worksheet)
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(app)
+                ReleaseComObject(app)
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Automated Planning")

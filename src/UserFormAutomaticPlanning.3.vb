@@ -871,7 +871,7 @@ Partial Public Class UserFormAutomaticPlanning
 
                 ' END OF PLANNING ALGO - LOGIC FOR PLANNING MAIN EXIT
 
-                objExcelApp = System.Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+                objExcelApp = AddinRollingPlan.CurrentInstance.ExcelApp
 
                 If Not objExcelApp Is Nothing Then
 
@@ -932,14 +932,14 @@ Partial Public Class UserFormAutomaticPlanning
 
                         ' END OF AUTOPLANNING CODE
 
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(excWorksheet)
+                        ReleaseComObject(excWorksheet)
 
                     End If
 
 
                     ' Releases this method's reference to the Excel application; Excel itself
                     ' keeps running.
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(objExcelApp)
+                    ReleaseComObject(objExcelApp)
 
 
                 End If

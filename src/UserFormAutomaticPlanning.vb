@@ -53,9 +53,7 @@ Partial Public Class UserFormAutomaticPlanning
                 Exit Sub
             End If
 
-            ' GetActiveObject attaches to an Excel instance that is already running. If none is
-            ' running it throws, and the Catch below handles that.
-            excelApp = CType(Marshal.GetActiveObject("Excel.Application"), Excel.Application)
+            excelApp = CType(AddinRollingPlan.CurrentInstance.ExcelApp, Excel.Application)
             If excelApp Is Nothing Then Exit Sub
             objWorkSheet = excelApp.ActiveWorkbook.Worksheets(_Worksheet_Name)
             If objWorkSheet IsNot Nothing Then
@@ -391,10 +389,10 @@ Partial Public Class UserFormAutomaticPlanning
 
                 ' This drops the interop reference so the add-in does not keep the worksheet
                 ' object alive.
-                Marshal.ReleaseComObject(objWorkSheet)
+                ReleaseComObject(objWorkSheet)
             End If
 
-            Marshal.ReleaseComObject(excelApp)
+            ReleaseComObject(excelApp)
 
         Catch ex As Exception
             ' Any failure, including Excel not running, shows the message and closes the form.

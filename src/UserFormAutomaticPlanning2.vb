@@ -5,7 +5,6 @@ Partial Public Class UserFormAutomaticPlanning
     ''' <summary>
     ''' These defaults refill the precision boxes whenever their constraint is unchecked.
     ''' </summary>
-    Private Const defaultCapConstrPrec As Single = 0.05
 
 
 

@@ -14,7 +14,7 @@ Partial Public Class UserFormBuildRollingPlan
             Dim xlApp As EXCEL.Application
             ' Attaches to the running Excel instance; if none is running this throws and the Catch
             ' below reports it.
-            xlApp = Marshal.GetActiveObject("Excel.Application")
+            xlApp = AddinRollingPlan.CurrentInstance.ExcelApp
             If Not xlApp Is Nothing Then
                 Dim xlRefWorksheet As EXCEL.Worksheet
                 xlRefWorksheet = xlApp.ActiveWorkbook.Worksheets(_ref_Worksheet_Name)
@@ -180,27 +180,27 @@ Partial Public Class UserFormBuildRollingPlan
                                                                         Next
                                                                     End If
 
-                                                                    Marshal.ReleaseComObject(xlSARange)
+                                                                    ReleaseComObject(xlSARange)
                                                                 End If
 
-                                                                Marshal.ReleaseComObject(xlSURange)
+                                                                ReleaseComObject(xlSURange)
                                                             End If
                                                         End With
 
-                                                        Marshal.ReleaseComObject(xlPTAllocation)
+                                                        ReleaseComObject(xlPTAllocation)
                                                     End If
 
-                                                    Marshal.ReleaseComObject(xlTargetRange)
+                                                    ReleaseComObject(xlTargetRange)
                                                 End If
 
-                                                Marshal.ReleaseComObject(xlPCache)
+                                                ReleaseComObject(xlPCache)
                                             End If
 
-                                            Marshal.ReleaseComObject(xlRangeCache)
+                                            ReleaseComObject(xlRangeCache)
                                         End If
                                     End If
 
-                                    Marshal.ReleaseComObject(xlRangeLastRow)
+                                    ReleaseComObject(xlRangeLastRow)
                                 End If
                             End If
 
@@ -208,7 +208,7 @@ Partial Public Class UserFormBuildRollingPlan
                             ' was written.
                             xlTempWorksheet.Cells.Delete()
 
-                            Marshal.ReleaseComObject(xlTempWorksheet)
+                            ReleaseComObject(xlTempWorksheet)
                             arrBallance = Nothing
 
                             ' Releases the remaining runtime wrappers, such as those from Cells
@@ -220,15 +220,15 @@ Partial Public Class UserFormBuildRollingPlan
 
                         xlWorksheet.Cells.EntireColumn.AutoFit()
 
-                        Marshal.ReleaseComObject(xlWorksheet)
+                        ReleaseComObject(xlWorksheet)
 
                     End If
 
-                    Marshal.ReleaseComObject(xlRefWorksheet)
+                    ReleaseComObject(xlRefWorksheet)
 
                 End If
 
-                Marshal.ReleaseComObject(xlApp)
+                ReleaseComObject(xlApp)
 
             End If
 

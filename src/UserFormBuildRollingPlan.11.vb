@@ -17,7 +17,7 @@ Partial Public Class UserFormBuildRollingPlan
     ''' </summary>
     Public Sub Add2Params(ByRef arrBuckets As Object)
         Try
-            Dim xlApp As Excel.Application = Marshal.GetActiveObject("Excel.Application")
+            Dim xlApp As Excel.Application = AddinRollingPlan.CurrentInstance.ExcelApp
             If Not (xlApp Is Nothing) Then
                 Dim wsStockExcel As Excel.Worksheet
                 wsStockExcel = xlApp.ActiveWorkbook.Worksheets(_ref_Worksheet_Name)
@@ -257,52 +257,52 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                         ' Each COM object is released right after its last
                                                                                                                         ' use, inner objects before the ones that produced
                                                                                                                         ' them.
-                                                                                                                        Marshal.ReleaseComObject(rFormulaCol)
+                                                                                                                        ReleaseComObject(rFormulaCol)
                                                                                                                     End If
-                                                                                                                    Marshal.ReleaseComObject(rFormulaRow)
+                                                                                                                    ReleaseComObject(rFormulaRow)
                                                                                                                 End If
                                                                                                             End With
 
-                                                                                                            Marshal.ReleaseComObject(ptbl3)
+                                                                                                            ReleaseComObject(ptbl3)
 
                                                                                                         End If
-                                                                                                        Marshal.ReleaseComObject(rTarget)
+                                                                                                        ReleaseComObject(rTarget)
                                                                                                     End If
-                                                                                                    Marshal.ReleaseComObject(pCache)
+                                                                                                    ReleaseComObject(pCache)
                                                                                                 End If
-                                                                                                Marshal.ReleaseComObject(rCache)
+                                                                                                ReleaseComObject(rCache)
 
                                                                                             End If
                                                                                         End If
                                                                                     End If
-                                                                                    Marshal.ReleaseComObject(rFormulaRow3)
+                                                                                    ReleaseComObject(rFormulaRow3)
                                                                                 End If
                                                                             End With
-                                                                            Marshal.ReleaseComObject(rFormulaCol2)
+                                                                            ReleaseComObject(rFormulaCol2)
                                                                         End If
-                                                                        Marshal.ReleaseComObject(rFormulaRow2)
+                                                                        ReleaseComObject(rFormulaRow2)
                                                                     End If
                                                                 End With
-                                                                Marshal.ReleaseComObject(ptbl1)
+                                                                ReleaseComObject(ptbl1)
                                                             End If
-                                                            Marshal.ReleaseComObject(rTarget1)
+                                                            ReleaseComObject(rTarget1)
                                                         End If
-                                                        Marshal.ReleaseComObject(pCache1)
+                                                        ReleaseComObject(pCache1)
                                                     End If
-                                                    Marshal.ReleaseComObject(rCache1)
+                                                    ReleaseComObject(rCache1)
                                                 End If
                                             Else
                                                 BuildStocks(arrBuckets)
                                             End If
                                         End If
-                                        Marshal.ReleaseComObject(rFormulaRow1)
+                                        ReleaseComObject(rFormulaRow1)
                                     End If
                                 End With
                             End If
                             ' Empties the scratch sheet again so no pivot or helper formula is
                             ' left behind.
                             wsCurrBucket.Cells.Delete()
-                            Marshal.ReleaseComObject(wsCurrBucket)
+                            ReleaseComObject(wsCurrBucket)
                             arrStockItems = Nothing
                             arrItems = Nothing
                             ' Runs collection and then waits for finalizers so leftover runtime
@@ -313,11 +313,11 @@ Partial Public Class UserFormBuildRollingPlan
                         ' Widths are refitted after the appended rows so the new values are
                         ' visible.
                         wsStockDS.Cells.EntireColumn.AutoFit()
-                        Marshal.ReleaseComObject(wsStockDS)
+                        ReleaseComObject(wsStockDS)
                     End If
-                    Marshal.ReleaseComObject(wsStockExcel)
+                    ReleaseComObject(wsStockExcel)
                 End If
-                Marshal.ReleaseComObject(xlApp)
+                ReleaseComObject(xlApp)
             End If
         Catch ex As Exception
             ' The error is shown but not rethrown, so the caller cannot tell whether the append

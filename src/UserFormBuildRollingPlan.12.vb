@@ -15,7 +15,7 @@ Partial Public Class UserFormBuildRollingPlan
             Dim xlWorkSheet As Excel.Worksheet
             Dim row = 3
 
-            xlApp = System.Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            xlApp = AddinRollingPlan.CurrentInstance.ExcelApp
             If xlApp IsNot Nothing Then
                 xlWorkSheet = xlApp.ActiveWorkbook.Worksheets(_Worksheet_Name)
                 If xlWorkSheet IsNot Nothing Then
@@ -34,9 +34,9 @@ Partial Public Class UserFormBuildRollingPlan
                         Next
                     End If
                     xlWorkSheet.Cells.EntireColumn.AutoFit()
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xlWorkSheet)
+                    ReleaseComObject(xlWorkSheet)
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlApp)
+                ReleaseComObject(xlApp)
             End If
         Catch ex As Exception
             ' References taken before the failure are not released by hand here, so a forced
@@ -61,7 +61,7 @@ Partial Public Class UserFormBuildRollingPlan
             Dim arrRows(,) As Object
             Dim row = 3
             Dim col = 1
-            xlApp = System.Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            xlApp = AddinRollingPlan.CurrentInstance.ExcelApp
             If xlApp IsNot Nothing Then
                 xlWorkSheet = xlApp.ActiveWorkbook.Worksheets(_Worksheet_Name)
                 If xlWorkSheet IsNot Nothing Then
@@ -155,38 +155,38 @@ Partial Public Class UserFormBuildRollingPlan
                                                                             r = r + 1
                                                                         End If
                                                                     Next
-                                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rngTmp2)
+                                                                    ReleaseComObject(rngTmp2)
                                                                 End If
-                                                                System.Runtime.InteropServices.Marshal.ReleaseComObject(rngTmp1)
+                                                                ReleaseComObject(rngTmp1)
                                                             End If
                                                         End With
-                                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivotTable)
+                                                        ReleaseComObject(xlPivotTable)
                                                     End If
-                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rngTarget)
+                                                    ReleaseComObject(rngTarget)
                                                 End If
-                                                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlCache1)
+                                                ReleaseComObject(xlCache1)
                                             End If
-                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(rngSource1)
+                                            ReleaseComObject(rngSource1)
                                         End If
                                     Else
                                         BuildParamsConstraints(arrBuckets, constr)
                                     End If
                                 End If
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(rng)
+                                ReleaseComObject(rng)
                             End If
                         End If
                         ' This also removes the pivot table. It runs only when the scratch sheet
                         ' was found and nothing earlier raised.
                         xlWorkSheet1.Cells.Delete()
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(xlWorkSheet1)
+                        ReleaseComObject(xlWorkSheet1)
                         arrRows = Nothing
                         GC.Collect()
                         GC.WaitForPendingFinalizers()
                     End If
                     xlWorkSheet.Cells.EntireColumn.AutoFit()
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xlWorkSheet)
+                    ReleaseComObject(xlWorkSheet)
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlApp)
+                ReleaseComObject(xlApp)
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Add Stocks")

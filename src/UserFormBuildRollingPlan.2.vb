@@ -20,9 +20,7 @@ Partial Public Class UserFormBuildRollingPlan
         Dim this_col As Integer
         Try
             Me.Cursor = Cursors.WaitCursor
-            ' GetActiveObject throws when no Excel instance is running, and that lands in the
-            ' Catch below. Nothing is started here.
-            xlApp = Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            xlApp = AddinRollingPlan.CurrentInstance.ExcelApp
             If Not (xlApp Is Nothing) Then
                 ' Flags start false on every click, so a previous successful check does not carry
                 ' over.
@@ -101,11 +99,11 @@ Partial Public Class UserFormBuildRollingPlan
                                                         number_of_buckets = number_of_buckets
                                                     End If
                                                 End If
-                                                Runtime.InteropServices.Marshal.ReleaseComObject(oRng4_dest)
+                                                ReleaseComObject(oRng4_dest)
                                             End If
                                         End If
                                     End If
-                                    Runtime.InteropServices.Marshal.ReleaseComObject(oWorksheet_dest)
+                                    ReleaseComObject(oWorksheet_dest)
                                 End If
                                 '*..............................................................................................
                             Else
@@ -115,11 +113,11 @@ Partial Public Class UserFormBuildRollingPlan
                         Else
                             Me.Close()
                         End If
-                        Runtime.InteropServices.Marshal.ReleaseComObject(oRng3)
+                        ReleaseComObject(oRng3)
                     Else
                         Me.Close()
                     End If
-                    Runtime.InteropServices.Marshal.ReleaseComObject(oWorksheet_ref)
+                    ReleaseComObject(oWorksheet_ref)
                 Else
                     Me.Close()
                 End If
@@ -404,7 +402,7 @@ Partial Public Class UserFormBuildRollingPlan
                 ' Every pass that gets Excel reaches this line, whether or not validation
                 ' succeeded. Excel is therefore left in automatic calculation.
                 xlApp.Calculation = Microsoft.Office.Interop.Excel.XlCalculation.xlCalculationAutomatic
-                Runtime.InteropServices.Marshal.ReleaseComObject(xlApp)
+                ReleaseComObject(xlApp)
             End If
         Catch ex As Exception
             ' Earlier ReleaseComObject calls may have been skipped by the exception. Collecting

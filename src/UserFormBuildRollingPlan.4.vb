@@ -31,7 +31,7 @@ Partial Public Class UserFormBuildRollingPlan
 
             Dim xlApp As Excel.Application 'current viewed excel app
             ' This throws when no Excel instance is running. The Catch below reports it.
-            xlApp = Marshal.GetActiveObject("Excel.Application")
+            xlApp = AddinRollingPlan.CurrentInstance.ExcelApp
             If Not xlApp Is Nothing Then
 
                 '--------------------------------------
@@ -195,28 +195,28 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                     ' COM references are released from inner to outer,
                                                                     ' in reverse order of acquisition.
-                                                                    Marshal.ReleaseComObject(pvtWCNameItemsRng)
+                                                                    ReleaseComObject(pvtWCNameItemsRng)
                                                                 End If
 
-                                                                Marshal.ReleaseComObject(pvtWCItemsRng)
+                                                                ReleaseComObject(pvtWCItemsRng)
                                                             End If
 
                                                         End With
 
-                                                        Marshal.ReleaseComObject(pvtTbl)
+                                                        ReleaseComObject(pvtTbl)
                                                         '-------END PIVOT
                                                     End If
-                                                    Marshal.ReleaseComObject(TargetRange)
+                                                    ReleaseComObject(TargetRange)
                                                 End If
-                                                Marshal.ReleaseComObject(pvtCch)
+                                                ReleaseComObject(pvtCch)
                                             End If
 
-                                            Marshal.ReleaseComObject(RngB2N2To)
+                                            ReleaseComObject(RngB2N2To)
                                         End If
 
                                     End If
 
-                                    Marshal.ReleaseComObject(TargetRangeB2N2)
+                                    ReleaseComObject(TargetRangeB2N2)
                                 End If
 
                             End If
@@ -225,7 +225,7 @@ Partial Public Class UserFormBuildRollingPlan
                             ' output and the count formulas.
                             wsStartTo.Cells.Delete() 'delete all content from startto worksheet and shift up
 
-                            Marshal.ReleaseComObject(wsStartTo)
+                            ReleaseComObject(wsStartTo)
 
                             ItemsRng2D = Nothing
 
@@ -238,13 +238,13 @@ Partial Public Class UserFormBuildRollingPlan
 
                         wsCache.Cells.EntireColumn.AutoFit()
 
-                        Marshal.ReleaseComObject(wsCache)
+                        ReleaseComObject(wsCache)
                     End If
 
-                    Marshal.ReleaseComObject(wsRef)
+                    ReleaseComObject(wsRef)
                 End If
 
-                Marshal.ReleaseComObject(xlApp)
+                ReleaseComObject(xlApp)
             End If
 
         Catch ex As Exception

@@ -11,9 +11,7 @@ Partial Public Class UserFormBuildRollingPlan
     Public Sub AddWCConstriants(ByRef arrBuckets As Object, ByVal constr As Single)
         Try
 
-            ' GetActiveObject throws when no Excel instance is registered, so that case
-            ' reaches the message box rather than the Nothing check.
-            Dim objExcel As Excel.Application = Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            Dim objExcel As Excel.Application = AddinRollingPlan.CurrentInstance.ExcelApp
             If Not (objExcel Is Nothing) Then
                 'Retrieve reference worksheet
                 Dim objWorksheet_f As Excel.Worksheet = objExcel.ActiveWorkbook.Worksheets(_ref_Worksheet_Name)
@@ -216,49 +214,49 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                                 Next
                                                                                                                             End If
                                                                                                                         End If
-                                                                                                                        Runtime.InteropServices.Marshal.ReleaseComObject(objRange2_B)
+                                                                                                                        ReleaseComObject(objRange2_B)
                                                                                                                     End If
-                                                                                                                    Runtime.InteropServices.Marshal.ReleaseComObject(objRange1_B)
+                                                                                                                    ReleaseComObject(objRange1_B)
                                                                                                                 End If
                                                                                                             End With
-                                                                                                            Runtime.InteropServices.Marshal.ReleaseComObject(objPivotTable_B)
+                                                                                                            ReleaseComObject(objPivotTable_B)
                                                                                                         End If
-                                                                                                        Runtime.InteropServices.Marshal.ReleaseComObject(rngTarget_B)
+                                                                                                        ReleaseComObject(rngTarget_B)
                                                                                                     End If
-                                                                                                    Runtime.InteropServices.Marshal.ReleaseComObject(objPivotCacheTable_B)
+                                                                                                    ReleaseComObject(objPivotCacheTable_B)
                                                                                                 End If
-                                                                                                Runtime.InteropServices.Marshal.ReleaseComObject(rngWCs_B)
+                                                                                                ReleaseComObject(rngWCs_B)
                                                                                             End If
                                                                                         End If
                                                                                     End If
-                                                                                    Runtime.InteropServices.Marshal.ReleaseComObject(objRange_B)
+                                                                                    ReleaseComObject(objRange_B)
                                                                                 End If
                                                                             End With
-                                                                            Runtime.InteropServices.Marshal.ReleaseComObject(objRange2)
+                                                                            ReleaseComObject(objRange2)
                                                                         End If
-                                                                        Runtime.InteropServices.Marshal.ReleaseComObject(objRange1)
+                                                                        ReleaseComObject(objRange1)
                                                                     End If
                                                                 End With
-                                                                Runtime.InteropServices.Marshal.ReleaseComObject(objPivotTable)
+                                                                ReleaseComObject(objPivotTable)
                                                             End If
-                                                            Runtime.InteropServices.Marshal.ReleaseComObject(rngTarget)
+                                                            ReleaseComObject(rngTarget)
                                                         End If
-                                                        Runtime.InteropServices.Marshal.ReleaseComObject(objPivotCacheTable)
+                                                        ReleaseComObject(objPivotCacheTable)
                                                     End If
-                                                    Runtime.InteropServices.Marshal.ReleaseComObject(rngWCs)
+                                                    ReleaseComObject(rngWCs)
                                                 End If
                                             Else
                                                 BuildWCConstraints(arrBuckets, constr)
                                             End If
                                         End If
-                                        Runtime.InteropServices.Marshal.ReleaseComObject(objRange)
+                                        ReleaseComObject(objRange)
                                     End If
                                 End With
                             End If
                             ' The second pivot table is removed as well, so the working sheet
                             ' is left empty after a run.
                             objWorksheet_constr.Cells.Delete()
-                            Runtime.InteropServices.Marshal.ReleaseComObject(objWorksheet_constr)
+                            ReleaseComObject(objWorksheet_constr)
                             arrValues_B = Nothing
                             arrValues = Nothing
                             ' Wrappers for intermediate objects such as Cells, PivotFields and
@@ -269,11 +267,11 @@ Partial Public Class UserFormBuildRollingPlan
                         End If
                         ' This runs even when the working sheet was not found.
                         objWorksheet.Cells.EntireColumn.AutoFit()
-                        Runtime.InteropServices.Marshal.ReleaseComObject(objWorksheet)
+                        ReleaseComObject(objWorksheet)
                     End If
-                    Runtime.InteropServices.Marshal.ReleaseComObject(objWorksheet_f)
+                    ReleaseComObject(objWorksheet_f)
                 End If
-                Runtime.InteropServices.Marshal.ReleaseComObject(objExcel)
+                ReleaseComObject(objExcel)
             End If
         Catch ex As Exception
             ' COM objects not yet released at the point of failure are left to the collection

@@ -181,7 +181,7 @@ Partial Public Class UserFormBuildRollingPlan
 
             ' Attaches to the running Excel instance. If none is running, this throws and ends in
             ' the message below.
-            objXL = System.Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            objXL = AddinRollingPlan.CurrentInstance.ExcelApp
 
             If Not objXL Is Nothing Then
                 wsDemandRecords = objXL.ActiveWorkbook.Worksheets(_ref_Worksheet_Name)
@@ -331,7 +331,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                         rngDemand_lastRow.Calculate()
                                                                         rngDemand_lastCol.Calculate()
 
-                                                                        arrNewDemandData = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).Value(Excel.XlRangeValueDataType.xlRangeValueDataValues)
+                                                                        arrNewDemandData = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).Value(Excel.XlRangeValueDataType.xlRangeValueDefault)
 
                                                                         If Not arrNewDemandData Is Nothing Then
 
@@ -379,30 +379,30 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                         End If
 
-                                                                        Runtime.InteropServices.Marshal.ReleaseComObject(rngDemand_lastCol)
+                                                                        ReleaseComObject(rngDemand_lastCol)
 
                                                                     End If
 
-                                                                    Runtime.InteropServices.Marshal.ReleaseComObject(rngDemand_lastRow)
+                                                                    ReleaseComObject(rngDemand_lastRow)
 
                                                                 End If
 
                                                             End With
 
 
-                                                            Runtime.InteropServices.Marshal.ReleaseComObject(pash)
+                                                            ReleaseComObject(pash)
 
                                                         End If
 
-                                                        Runtime.InteropServices.Marshal.ReleaseComObject(rngDemandTargetCell)
+                                                        ReleaseComObject(rngDemandTargetCell)
 
                                                     End If
 
-                                                    Runtime.InteropServices.Marshal.ReleaseComObject(objPivotCache)
+                                                    ReleaseComObject(objPivotCache)
 
                                                 End If
 
-                                                Runtime.InteropServices.Marshal.ReleaseComObject(rngSupplyTable)
+                                                ReleaseComObject(rngSupplyTable)
 
                                             End If
 
@@ -411,7 +411,7 @@ Partial Public Class UserFormBuildRollingPlan
                                     End If
 
 
-                                    Runtime.InteropServices.Marshal.ReleaseComObject(rngLastRowInSupply)
+                                    ReleaseComObject(rngLastRowInSupply)
 
                                 End If
 
@@ -427,7 +427,7 @@ Partial Public Class UserFormBuildRollingPlan
                             ' sheet. It removes the pivot and the scratch formulas.
                             wsDemand.Cells.Delete()
 
-                            Runtime.InteropServices.Marshal.ReleaseComObject(wsDemand)
+                            ReleaseComObject(wsDemand)
 
                             arrNewDemandData = Nothing
 
@@ -440,15 +440,15 @@ Partial Public Class UserFormBuildRollingPlan
 
                         wsSupply.Cells.EntireColumn.AutoFit()
 
-                        Runtime.InteropServices.Marshal.ReleaseComObject(wsSupply)
+                        ReleaseComObject(wsSupply)
 
                     End If
 
-                    Runtime.InteropServices.Marshal.ReleaseComObject(wsDemandRecords)
+                    ReleaseComObject(wsDemandRecords)
 
                 End If
 
-                Runtime.InteropServices.Marshal.ReleaseComObject(objXL)
+                ReleaseComObject(objXL)
 
             End If
 

@@ -41,9 +41,7 @@ Partial Public Class UserFormBuildRollingPlan
         Dim idx1, idx2 As Integer
 
         Try
-            ' GetActiveObject throws when no Excel instance is running. That error also reaches
-            ' the message box.
-            app = Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            app = AddinRollingPlan.CurrentInstance.ExcelApp
             If Not app Is Nothing Then
 
                 ' A sheet name that is not in the active workbook raises an exception, which is
@@ -286,43 +284,43 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                         End If
                                                                                                                         ' COM references are released from the innermost
                                                                                                                         ' object outward, each only after it was created.
-                                                                                                                        Runtime.InteropServices.Marshal.ReleaseComObject(rngMilestones3)
+                                                                                                                        ReleaseComObject(rngMilestones3)
                                                                                                                     End If
-                                                                                                                    Runtime.InteropServices.Marshal.ReleaseComObject(rngOper23)
+                                                                                                                    ReleaseComObject(rngOper23)
                                                                                                                 End If
                                                                                                             End With
-                                                                                                            Runtime.InteropServices.Marshal.ReleaseComObject(pivotTables3)
+                                                                                                            ReleaseComObject(pivotTables3)
                                                                                                         End If
-                                                                                                        Runtime.InteropServices.Marshal.ReleaseComObject(rngPivotTarget3)
+                                                                                                        ReleaseComObject(rngPivotTarget3)
                                                                                                     End If
-                                                                                                    Runtime.InteropServices.Marshal.ReleaseComObject(pivotCaches3)
+                                                                                                    ReleaseComObject(pivotCaches3)
                                                                                                 End If
-                                                                                                Runtime.InteropServices.Marshal.ReleaseComObject(rngCacheData2)
+                                                                                                ReleaseComObject(rngCacheData2)
                                                                                             End If
 
                                                                                         End If
                                                                                     End If
-                                                                                    Runtime.InteropServices.Marshal.ReleaseComObject(rng2)
+                                                                                    ReleaseComObject(rng2)
                                                                                 End If
                                                                             End With
-                                                                            Runtime.InteropServices.Marshal.ReleaseComObject(rngMilestones)
+                                                                            ReleaseComObject(rngMilestones)
                                                                         End If
-                                                                        Runtime.InteropServices.Marshal.ReleaseComObject(rngOper2)
+                                                                        ReleaseComObject(rngOper2)
                                                                     End If
                                                                 End With
-                                                                Runtime.InteropServices.Marshal.ReleaseComObject(pivotTables)
+                                                                ReleaseComObject(pivotTables)
                                                             End If
-                                                            Runtime.InteropServices.Marshal.ReleaseComObject(rngPivotTarget)
+                                                            ReleaseComObject(rngPivotTarget)
                                                         End If
-                                                        Runtime.InteropServices.Marshal.ReleaseComObject(pivotCaches)
+                                                        ReleaseComObject(pivotCaches)
                                                     End If
-                                                    Runtime.InteropServices.Marshal.ReleaseComObject(rngCacheData)
+                                                    ReleaseComObject(rngCacheData)
                                                 End If
                                             Else 'No multitasking or groups or milestones or demand then build ordinary one-dimension table
                                                 BuildDemand(arrBuckets, constr)
                                             End If
                                         End If
-                                        Runtime.InteropServices.Marshal.ReleaseComObject(rng)
+                                        ReleaseComObject(rng)
                                     End If
                                 End With
                             End If
@@ -330,7 +328,7 @@ Partial Public Class UserFormBuildRollingPlan
                             ' The scratch sheet is cleared again at the end. Its pivots only serve
                             ' to fill arrDemand and arrMatrix.
                             wksh4Demand.Cells.Delete()
-                            Runtime.InteropServices.Marshal.ReleaseComObject(wksh4Demand)
+                            ReleaseComObject(wksh4Demand)
                             arrDemand = Nothing
                             arrMatrix = Nothing
 
@@ -343,11 +341,11 @@ Partial Public Class UserFormBuildRollingPlan
                         End If
                         ' AutoFit runs on the plan sheet whether or not any rows were added.
                         wksh.Cells.EntireColumn.AutoFit()
-                        Runtime.InteropServices.Marshal.ReleaseComObject(wksh)
+                        ReleaseComObject(wksh)
                     End If
-                    Runtime.InteropServices.Marshal.ReleaseComObject(wkshFrom)
+                    ReleaseComObject(wkshFrom)
                 End If
-                Runtime.InteropServices.Marshal.ReleaseComObject(app)
+                ReleaseComObject(app)
             End If
 
         Catch ex As Exception

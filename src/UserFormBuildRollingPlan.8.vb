@@ -15,9 +15,7 @@ Partial Public Class UserFormBuildRollingPlan
     ''' </summary>
     Public Sub BuildStocks(ByRef arrBuckets)
         Try
-            ' This attaches to the running Excel. With none running, GetActiveObject throws and
-            ' the Catch reports it.
-            Dim wbReference As Excel.Application = Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            Dim wbReference As Excel.Application = AddinRollingPlan.CurrentInstance.ExcelApp
             If wbReference IsNot Nothing Then
                 ' A sheet name that does not exist raises an error rather than returning Nothing,
                 ' and that error lands in the Catch.
@@ -149,27 +147,27 @@ Partial Public Class UserFormBuildRollingPlan
                                                                             Next u
                                                                         Next i
                                                                     End If
-                                                                    Runtime.InteropServices.Marshal.ReleaseComObject(rngTempBuckets)
+                                                                    ReleaseComObject(rngTempBuckets)
                                                                 End If
-                                                                Runtime.InteropServices.Marshal.ReleaseComObject(rngTemp)
+                                                                ReleaseComObject(rngTemp)
                                                             End If
-                                                            Runtime.InteropServices.Marshal.ReleaseComObject(pvt)
+                                                            ReleaseComObject(pvt)
                                                         End If
-                                                        Runtime.InteropServices.Marshal.ReleaseComObject(rngLayerTargetRange)
+                                                        ReleaseComObject(rngLayerTargetRange)
                                                     End If
-                                                    Runtime.InteropServices.Marshal.ReleaseComObject(PivotCache1)
+                                                    ReleaseComObject(PivotCache1)
                                                 End If
-                                                Runtime.InteropServices.Marshal.ReleaseComObject(rng)
+                                                ReleaseComObject(rng)
                                             End If
                                         End If
                                     End If
-                                    Runtime.InteropServices.Marshal.ReleaseComObject(rngLayerTarget)
+                                    ReleaseComObject(rngLayerTarget)
                                 End If
                             End If
                             ' Clearing again after the copy leaves no pivot or counter formulas on
                             ' the helper sheet.
                             wsStock.Cells.Delete()
-                            Runtime.InteropServices.Marshal.ReleaseComObject(wsStock)
+                            ReleaseComObject(wsStock)
                             rtnArray = Nothing
                             ' These calls free the wrappers for intermediate objects, such as
                             ' Cells and Worksheets, that were never held in variables.
@@ -177,11 +175,11 @@ Partial Public Class UserFormBuildRollingPlan
                             GC.WaitForPendingFinalizers()
                         End If
                         ws.Cells.EntireColumn.AutoFit()
-                        Runtime.InteropServices.Marshal.ReleaseComObject(ws)
+                        ReleaseComObject(ws)
                     End If
-                    Runtime.InteropServices.Marshal.ReleaseComObject(wsReference)
+                    ReleaseComObject(wsReference)
                 End If
-                Runtime.InteropServices.Marshal.ReleaseComObject(wbReference)
+                ReleaseComObject(wbReference)
                 wbReference = Nothing
             End If
         Catch ex As Exception

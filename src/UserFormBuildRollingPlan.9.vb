@@ -37,9 +37,7 @@ Partial Public Class UserFormBuildRollingPlan
             Dim xlPivot_pv As Excel.PivotTable
             Dim xlPivotField_pv As Excel.PivotField
 
-            ' GetActiveObject raises an error when no Excel instance is running, so this ends in
-            ' the Catch message rather than returning Nothing.
-            xlApp = System.Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            xlApp = AddinRollingPlan.CurrentInstance.ExcelApp
             If xlApp Is Nothing = False Then
                 ' An unknown sheet name raises an error rather than returning Nothing, which also
                 ' ends in the Catch.
@@ -268,56 +266,56 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                         End If
                                                                                                                         ' Releases run innermost first, each only on the
                                                                                                                         ' path where its object was obtained.
-                                                                                                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngAgingReportKeys_pv)
+                                                                                                                        ReleaseComObject(rngAgingReportKeys_pv)
                                                                                                                     End If
 
-                                                                                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rngAgingReportCount_pv)
+                                                                                                                    ReleaseComObject(rngAgingReportCount_pv)
 
                                                                                                                 End If
                                                                                                             End With
 
-                                                                                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivot_pv)
+                                                                                                            ReleaseComObject(xlPivot_pv)
                                                                                                         End If
 
-                                                                                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivotCell_pv)
+                                                                                                        ReleaseComObject(xlPivotCell_pv)
                                                                                                     End If
 
-                                                                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivotCache_pv)
+                                                                                                    ReleaseComObject(xlPivotCache_pv)
                                                                                                 End If
 
-                                                                                                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlrngBrands)
+                                                                                                ReleaseComObject(xlrngBrands)
                                                                                             End If
                                                                                         End If
                                                                                     End If
 
-                                                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rngResult_ref)
+                                                                                    ReleaseComObject(rngResult_ref)
                                                                                 End If
                                                                             End With
 
-                                                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(rngAgingReportKeys)
+                                                                            ReleaseComObject(rngAgingReportKeys)
                                                                         End If
 
-                                                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngAgingReportCount)
+                                                                        ReleaseComObject(rngAgingReportCount)
                                                                     End If
                                                                 End With
 
-                                                                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivot)
+                                                                ReleaseComObject(xlPivot)
                                                             End If
 
-                                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivotCell)
+                                                            ReleaseComObject(xlPivotCell)
                                                         End If
 
-                                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(xlPivotCache)
+                                                        ReleaseComObject(xlPivotCache)
                                                     End If
 
-                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xlRange)
+                                                    ReleaseComObject(xlRange)
                                                 End If
                                             Else
                                                 BuildStocks(arrBuckets)
                                             End If
                                         End If
 
-                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngResult)
+                                        ReleaseComObject(rngResult)
 
                                     End If
                                 End With
@@ -326,7 +324,7 @@ Partial Public Class UserFormBuildRollingPlan
                             ' Empties the scratch sheet again on the way out, including when
                             ' arrBuckets(0) is Nothing. Nothing built on it is kept.
                             xlWorksheet_stock.Cells.Delete()
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(xlWorksheet_stock)
+                            ReleaseComObject(xlWorksheet_stock)
                             arrRecrods = Nothing
                             arrMonth = Nothing
                             ' Collecting and waiting for finalizers frees wrappers that were never
@@ -338,13 +336,13 @@ Partial Public Class UserFormBuildRollingPlan
 
                         ' Autofits columns after the appended rows are written.
                         xlWorksheet.Cells.EntireColumn.AutoFit()
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(xlWorksheet)
+                        ReleaseComObject(xlWorksheet)
                     End If
 
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xlWorksheet_ref)
+                    ReleaseComObject(xlWorksheet_ref)
                 End If
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlApp)
+                ReleaseComObject(xlApp)
             End If
 
         Catch ex As Exception

@@ -19,7 +19,7 @@ Partial Public Class UserFormBuildRollingPlan
 
             ' Attaches to an Excel instance that is already running. When none is running, the
             ' call throws and the Catch shows the message.
-            objApplication = Marshal.GetActiveObject("Excel.Application")
+            objApplication = AddinRollingPlan.CurrentInstance.ExcelApp
 
             If objApplication IsNot Nothing Then
 
@@ -111,7 +111,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                 .Calculate()
                                                 o = .Cells(1, 1).value
                                             End With
-                                            Marshal.ReleaseComObject(aRange)
+                                            ReleaseComObject(aRange)
                                         End If
 
                                         ' A value above 2 means at least one item row sits under
@@ -150,7 +150,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                 ' header, so item rows start at index 2, and columns
                                                 ' 1 to 3 are A to C.
                                                 arrMappedLines = aRange.Value(XlRangeValueDataType.xlRangeValueDefault)
-                                                Marshal.ReleaseComObject(aRange)
+                                                ReleaseComObject(aRange)
                                             End If
 
                                             ' This is the default last row for the bucket copies
@@ -227,10 +227,10 @@ Partial Public Class UserFormBuildRollingPlan
                                                                             lcol = .Cells(3, 2).value
                                                                             ncol = .Cells(3, 3).value
 
-                                                                            Marshal.ReleaseComObject(aRange4)
+                                                                            ReleaseComObject(aRange4)
                                                                         End If
 
-                                                                        Marshal.ReleaseComObject(aRange3)
+                                                                        ReleaseComObject(aRange3)
                                                                     End If
 
                                                                     .Range(.Cells(5, 1), .Cells(lcol, ncol)).Copy()
@@ -249,23 +249,23 @@ Partial Public Class UserFormBuildRollingPlan
                                                                         ' and stays on top.
                                                                         aRange3.Sort(Key1:= .Cells(5, ncol + ncol + 2), Order1:=Microsoft.Office.Interop.Excel.XlSortOrder.xlDescending, Header:=XlYesNoGuess.xlYes, Orientation:=XlSortOrientation.xlSortColumns)
                                                                         arrCurrentSKUsCurrentRows = aRange3.Value(XlRangeValueDataType.xlRangeValueDefault)
-                                                                        Marshal.ReleaseComObject(aRange3)
+                                                                        ReleaseComObject(aRange3)
                                                                     End If
 
                                                                 End With
 
-                                                                Marshal.ReleaseComObject(objPivotTable)
+                                                                ReleaseComObject(objPivotTable)
                                                             End If
 
-                                                            Marshal.ReleaseComObject(aRange2)
+                                                            ReleaseComObject(aRange2)
 
                                                         End If
 
-                                                        Marshal.ReleaseComObject(objPivotCache)
+                                                        ReleaseComObject(objPivotCache)
 
                                                     End If
 
-                                                    Marshal.ReleaseComObject(aRange)
+                                                    ReleaseComObject(aRange)
 
                                                 End If
 
@@ -590,7 +590,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                     .Interior.Color = ColorTranslator.ToOle(Color.Red)
                                                                     .StopIfTrue = False
                                                                 End With
-                                                                Marshal.ReleaseComObject(objFormatCondition)
+                                                                ReleaseComObject(objFormatCondition)
                                                             End If
 
                                                             objRollingPlansheet.Range(objRollingPlansheet.Cells(FirstRow + 1, fcol), objRollingPlansheet.Cells(FirstRow + 1, fcol + 3)).Copy()
@@ -670,7 +670,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 ' shows 0 when the sum is not above 0 or on error.
                                                                 arrFormula(8) = "=IFERROR(IF(SUMIFS(" & _Demand_Worksheet_Name & "!$F:$F" & LD & _Demand_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAdress & LD & _Demand_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$B" & (FirstRow + 1) & ")>0" & LD & "SUMIFS(" & _Demand_Worksheet_Name & "!$F:$F" & LD & _Demand_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAdress & LD & _Demand_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$B" & (FirstRow + 1) & ")" & LD & "0)" & LD & "0)"
 
-                                                                Marshal.ReleaseComObject(aRange5)
+                                                                ReleaseComObject(aRange5)
                                                             End If
 
                                                             objRollingPlansheet.Range(objRollingPlansheet.Cells(FirstRow + 1, finalcolumn + 2), objRollingPlansheet.Cells(FirstRow + 1, finalcolumn + 2)).Formula = arrFormula(8)
@@ -714,7 +714,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                 .Interior.Color = ColorTranslator.ToOle(Color.Red)
                                                                                 .StopIfTrue = False
                                                                             End With
-                                                                            Marshal.ReleaseComObject(objFormatCondition)
+                                                                            ReleaseComObject(objFormatCondition)
                                                                         End If
 
                                                                         objRollingPlansheet.Range(objRollingPlansheet.Cells(FirstRow + 1, newcolumn), objRollingPlansheet.Cells(FirstRow + 1, newcolumn + 1)).Copy()
@@ -742,7 +742,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                 .Interior.Color = ColorTranslator.ToOle(Color.Red)
                                                                                 .StopIfTrue = False
                                                                             End With
-                                                                            Marshal.ReleaseComObject(objFormatCondition)
+                                                                            ReleaseComObject(objFormatCondition)
                                                                         End If
 
                                                                         ' The dictionary formats replaced the clipboard here
@@ -821,7 +821,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                     .Interior.Color = ColorTranslator.ToOle(Color.Red)
                                                                     .StopIfTrue = False
                                                                 End With
-                                                                Marshal.ReleaseComObject(objFormatCondition)
+                                                                ReleaseComObject(objFormatCondition)
                                                             End If
                                                             objDictionarysheet.Range(objDictionarysheet.Cells(34, 3), objDictionarysheet.Cells(34, 3)).Copy()
                                                             objRollingPlansheet.Range(objRollingPlansheet.Cells(arrRows(0), fcol), objRollingPlansheet.Cells(arrRows(0), fcol + 1)).PasteSpecial(Paste:=XlPasteType.xlPasteFormats, Operation:=XlPasteSpecialOperation.xlPasteSpecialOperationNone)
@@ -868,14 +868,14 @@ Partial Public Class UserFormBuildRollingPlan
                                             End If
                                         End If
 
-                                        Marshal.ReleaseComObject(objRollingPlanRefsheet)
+                                        ReleaseComObject(objRollingPlanRefsheet)
 
                                     End If
 
                                     ' UserInterfaceOnly protection blocks edits made through the
                                     ' sheet while code can still write to it.
                                     objRefsheet.Protect("SHEET_PASSWORD_PLACEHOLDER", UserInterfaceOnly:=True, AllowFormattingCells:=True, AllowFormattingColumns:=True, AllowFormattingRows:=False, AllowInsertingColumns:=False, AllowInsertingRows:=False, AllowInsertingHyperlinks:=False, AllowDeletingColumns:=False, AllowDeletingRows:=True, AllowSorting:=True, AllowFiltering:=True, AllowUsingPivotTables:=False)
-                                    Marshal.ReleaseComObject(objRefsheet)
+                                    ReleaseComObject(objRefsheet)
                                 End If
 
                                 ' Calculation is still manual here, so the plan is calculated once
@@ -885,7 +885,7 @@ Partial Public Class UserFormBuildRollingPlan
                                 ' Leaves F6, the first production cell, selected.
                                 objRollingPlansheet.Range(objRollingPlansheet.Cells(FirstRow + 1, fcol + 2), objRollingPlansheet.Cells(FirstRow + 1, fcol + 2)).Select()
 
-                                Marshal.ReleaseComObject(objRollingPlansheet)
+                                ReleaseComObject(objRollingPlansheet)
                             End If
 
                             arrOthers = Nothing
@@ -899,7 +899,7 @@ Partial Public Class UserFormBuildRollingPlan
                             GC.Collect()
                             GC.WaitForPendingFinalizers()
 
-                            Marshal.ReleaseComObject(objDictionarysheet)
+                            ReleaseComObject(objDictionarysheet)
                         End If
 
                     Else
@@ -913,7 +913,7 @@ Partial Public Class UserFormBuildRollingPlan
                 End If
 
                 objApplication.Calculation = XlCalculation.xlCalculationAutomatic
-                Marshal.ReleaseComObject(objApplication)
+                ReleaseComObject(objApplication)
             End If
 
         Catch ex As Exception

@@ -347,7 +347,7 @@ Public Class UserFormClearPlan
             If LD <> "" Then
                 Dim xlApp As Microsoft.Office.Interop.Excel.Application
                 ' This throws when no Excel instance is running, and the Catch below reports it.
-                xlApp = Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+                xlApp = AddinRollingPlan.CurrentInstance.ExcelApp
                 If xlApp IsNot Nothing Then
                     Dim shtRlngPln As Object
                     shtRlngPln = xlApp.ActiveWorkbook.Worksheets(_Worksheet_Name)
@@ -697,10 +697,10 @@ Public Class UserFormClearPlan
                         obj = Nothing
                         ' Releases the interop reference to the sheet; obj pointed at the same
                         ' object and is cleared first.
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(shtRlngPln)
+                        ReleaseComObject(shtRlngPln)
 
                     End If
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xlApp)
+                    ReleaseComObject(xlApp)
                 End If
 
             Else

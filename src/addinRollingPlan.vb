@@ -48,12 +48,12 @@ Partial Public Class AddinRollingPlan
 
 #Region "Variables"
 
-    Private arrWorksheetNames As String()
-    Private arrWorksheetColors As Color()
-    Private arrColorRanges(,) As Integer
-    Private arrColorRangesColors As Color()
-    Private arrButtonEnableMatrix(,) As Boolean
-    Private strCombo() As String
+    Private arrWorksheetNames(9) As String
+    Private arrWorksheetColors(9) As Color
+    Private arrColorRanges(11, 1) As Integer
+    Private arrColorRangesColors(11) As Color
+    Private arrButtonEnableMatrix(9, 9) As Boolean
+    Private strCombo(5) As String
     Private blnRibonVisible As Boolean
     Private dtExcelStart As Date
 

@@ -333,9 +333,7 @@ Partial Public Class UserFormAutomaticPlanning
             Dim ExcelSheet As Object
             Dim rw4Int As Long
 
-            ' GetActiveObject throws when no Excel instance is running, and the catch below
-            ' reports it.
-            xlApp = Marshal.GetActiveObject("Excel.Application")
+            xlApp = AddinRollingPlan.CurrentInstance.ExcelApp
 
             If Not xlApp Is Nothing Then
 
@@ -370,11 +368,11 @@ Partial Public Class UserFormAutomaticPlanning
                         .Calculate()
                     End With
 
-                    Marshal.ReleaseComObject(ExcelSheet)
+                    ReleaseComObject(ExcelSheet)
                 End If
 
                 ' Release the COM references so Excel is not held open by this form.
-                Marshal.ReleaseComObject(xlApp)
+                ReleaseComObject(xlApp)
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Automated Planning")
