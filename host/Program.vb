@@ -43,7 +43,7 @@ Public Class HostWindow
     Private ReadOnly _addin As ADXAddinModule
     Private _path As String
     Private ReadOnly _ribbon As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True}
-    Private ReadOnly _sheets As New ListBox With {.Dock = DockStyle.Fill}
+    Private ReadOnly _sheets As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 300}
     Private ReadOnly _groups As New Dictionary(Of ADXRibbonGroup, GroupBox)
     Private ReadOnly _buttons As New Dictionary(Of ADXRibbonButton, Button)
     Private ReadOnly _timer As New Timer With {.Interval = 300}
@@ -58,8 +58,9 @@ Public Class HostWindow
         Dim save As New Button With {.Text = "Save workbook", .AutoSize = True}
         AddHandler save.Click, AddressOf SaveWorkbook
         Dim bottom As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True}
+        bottom.Controls.Add(New Label With {.Text = "Sheet:", .AutoSize = True})
+        bottom.Controls.Add(_sheets)
         bottom.Controls.Add(save)
-        Controls.Add(_sheets)
         Controls.Add(bottom)
         Controls.Add(_ribbon)
         For Each tab As ADXRibbonTab In addin.Components.OfType(Of ADXRibbonTab)()

@@ -1,0 +1,47 @@
+' The worked example of the jobs map, typed in the way a user would: the file built by the add-in's own
+' job, then master data written into its cells.
+Imports Microsoft.Office.Interop.Excel
+
+Public Module Example
+
+    ''' <summary>Builds the rolling-plan file from the ribbon (answering OK) and leaves Main.RollingPlan active.</summary>
+    Public Function BuildFile(s As Session) As Session
+        s.Answering("OK").Press("AdxRibbonButtonBuildRolPlanFile")
+        Return s
+    End Function
+
+    ''' <summary>Basic.WorkCentersAndSkus: WC1 makes 1001 and 1002, WC2 makes 1003.</summary>
+    Public Sub TypeWorkCentersAndSkus(s As Session)
+        Dim ws As Worksheet = s.Sheet("Basic.WorkCentersAndSkus")
+        Dim rows As Object(,) = {{"WC1", 1001, "Widget A", 100, 0.8, 1, 50},
+                                 {"WC1", 1002, "Widget B", 50, 1, 1, 20},
+                                 {"WC2", 1003, "Widget C", 200, 0.9, 1, 100}}
+        TypeRows(ws, 3, rows)
+    End Sub
+
+    Public Sub TypeRows(ws As Worksheet, firstRow As Integer, rows As Object(,))
+        For r As Integer = 0 To rows.GetUpperBound(0)
+            For c As Integer = 0 To rows.GetUpperBound(1)
+                ws.Cells(firstRow + r, c + 1) = rows(r, c)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>Fills UserFormBuildRollingPlan: bucket type (index in Year, Half Year, Quarter, Month, Week, Day),
+    ''' first year and period, number of buckets and, where the sheet has one, the default value; then OK.</summary>
+    Public Function Buckets(bucketType As Integer, year As String, first As String, count As String, Optional defaultValue As String = Nothing) As Action(Of Form)
+        Return Sub(dialog)
+                   Session.Find(Of ComboBox)(dialog, "ComboBoxTimeBucket").SelectedIndex = bucketType
+                   Session.Find(Of TextBox)(dialog, "TextBoxYearFrom").Text = year
+                   Session.Find(Of TextBox)(dialog, "TextBoxVarFrom").Text = first
+                   Session.Find(Of TextBox)(dialog, "TextBoxNumberOfBuckets").Text = count
+                   If defaultValue IsNot Nothing Then Session.Find(Of TextBox)(dialog, "TextBoxDefaultValue").Text = defaultValue
+                   Session.Find(Of Button)(dialog, "OK_Button").PerformClick()
+               End Sub
+    End Function
+
+    Public Function Value(ws As Worksheet, row As Integer, col As Integer) As Object
+        Return CType(ws.Cells(row, col), Range).Value
+    End Function
+
+End Module
