@@ -21,6 +21,9 @@ Namespace Microsoft.Office.Interop.Excel
         Public Event WindowActivate As AppEvents_WindowActivateEventHandler
         Public Event WorkbookBeforeClose As AppEvents_WorkbookBeforeCloseEventHandler
 
+        ''' <summary>The range of the last Range.Copy(); every PasteSpecial reads it until the next Copy.</summary>
+        Friend Clipboard As Range
+
         Public Property Calculation As XlCalculation = XlCalculation.xlCalculationAutomatic
         Public Property DisplayAlerts As Boolean = True
         Public Property Interactive As Boolean = True
@@ -253,19 +256,33 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Tab
+        Private ReadOnly _sheet As Worksheet
+        Friend Sub New(sheet As Worksheet)
+            _sheet = sheet
+        End Sub
+        ''' <summary>A System.Drawing.Color or an OLE colour number; reads as the OLE number, or False when none is set.</summary>
         Public Property Color As Object
+            Get
+                If _sheet.XL.TabColor Is Nothing OrElse Not _sheet.XL.TabColor.HasValue Then Return False
+                Return OleColor(_sheet.XL.TabColor)
+            End Get
+            Set(value As Object)
+                _sheet.XL.TabColor = ToXLColor(value)
+            End Set
+        End Property
     End Class
 
     Partial Public Class Worksheet
         Friend ReadOnly Book As Workbook
         Friend ReadOnly XL As IXLWorksheet
-        Private ReadOnly _tab As New Tab
+        Private ReadOnly _tab As Tab
         ''' <summary>Pivot tables whose output lies on this sheet; Cells.Delete and Cells.Clear remove them.</summary>
         Friend ReadOnly PivotTables As New List(Of PivotTable)
 
         Friend Sub New(wb As Workbook, xs As IXLWorksheet)
             Book = wb
             XL = xs
+            _tab = New Tab(Me)
         End Sub
 
         Public Property Name As String
@@ -273,8 +290,11 @@ Namespace Microsoft.Office.Interop.Excel
                 Return XL.Name
             End Get
             Set(value As String)
+                If String.IsNullOrEmpty(value) OrElse value.Length > 31 OrElse value.IndexOfAny(":\/?*[]".ToCharArray()) >= 0 OrElse value.StartsWith("'") OrElse value.EndsWith("'") Then
+                    Throw XlFailure("The name you typed is not valid for a sheet.")
+                End If
                 If Book.Sheets.Any(Function(s) s IsNot Me AndAlso String.Equals(s.Name, value, StringComparison.OrdinalIgnoreCase)) Then
-                    Throw New ArgumentException("That name is already taken. Try a different one.")
+                    Throw XlFailure("That name is already taken. Try a different one.")
                 End If
                 XL.Name = value
             End Set
@@ -282,10 +302,24 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property Visible As XlSheetVisibility
             Get
-                Return If(XL.Visibility = XLWorksheetVisibility.Visible, XlSheetVisibility.xlSheetVisible, CType(0, XlSheetVisibility))
+                Select Case XL.Visibility
+                    Case XLWorksheetVisibility.Visible : Return XlSheetVisibility.xlSheetVisible
+                    Case XLWorksheetVisibility.VeryHidden : Return CType(2, XlSheetVisibility)   ' xlSheetVeryHidden
+                    Case Else : Return CType(0, XlSheetVisibility)   ' xlSheetHidden
+                End Select
             End Get
             Set(value As XlSheetVisibility)
-                XL.Visibility = If(value = XlSheetVisibility.xlSheetVisible, XLWorksheetVisibility.Visible, XLWorksheetVisibility.Hidden)
+                Dim v As XLWorksheetVisibility
+                Select Case CInt(value)
+                    Case XlSheetVisibility.xlSheetVisible : v = XLWorksheetVisibility.Visible
+                    Case 0 : v = XLWorksheetVisibility.Hidden
+                    Case 2 : v = XLWorksheetVisibility.VeryHidden
+                    Case Else : Throw XlFailure("Unable to set the Visible property of the Worksheet class")
+                End Select
+                If v <> XLWorksheetVisibility.Visible AndAlso Not Book.Sheets.Any(Function(s) s IsNot Me AndAlso s.XL.Visibility = XLWorksheetVisibility.Visible) Then
+                    Throw XlFailure("Unable to set the Visible property of the Worksheet class")
+                End If
+                XL.Visibility = v
             End Set
         End Property
 
@@ -307,7 +341,10 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>Deletes the sheet without asking; a deleted active sheet hands the focus to its neighbour.</summary>
         Public Sub Delete()
-            If Book.Sheets.Count = 1 Then Throw New InvalidOperationException("A workbook must contain at least one visible worksheet.")
+            If Not Book.Sheets.Any(Function(s) s IsNot Me AndAlso s.XL.Visibility = XLWorksheetVisibility.Visible) Then
+                Throw XlFailure("A workbook must contain at least one visible worksheet.")
+            End If
+            If Book.App.Clipboard IsNot Nothing AndAlso Book.App.Clipboard.Sheet Is Me Then Book.App.Clipboard = Nothing
             Dim i As Integer = Book.Sheets.IndexOf(Me)
             Dim wasActive As Boolean = Book.ActiveSheet Is Me
             Book.Sheets.RemoveAt(i)
