@@ -37,6 +37,28 @@ Public Class BuildFileTests
     End Sub
 
     <Fact>
+    Public Sub RebuildsAFileWhoseSheetsHoldDataOneHidden()
+        Using s As New Session()
+            s.BehindLicence()
+            BuildFile(s)
+            TypeWorkCentersAndSkus(s)
+            s.Sheet("Basic.Demand").Cells(3, 1) = "2025-M01"
+            s.Sheet("Worksheet").Visible = CType(0, XlSheetVisibility)   ' hidden
+            s.Activate("Basic.Demand")
+            Dim shown As Integer = s.Messages.Count
+            BuildFile(s)
+            Assert.Equal({"All Worksheets in this workbook will be deleted! Would you like to proceed?"}, s.Messages.Skip(shown).ToArray())
+            Dim names As String() = s.SheetNames()
+            Assert.Equal(PlanSheets, names.Take(10).ToArray())
+            Assert.Equal(11, names.Length)
+            Assert.Equal(XlSheetVisibility.xlSheetVisible, s.Sheet("Worksheet").Visible)
+            Assert.Null(Value(s.Sheet("Basic.WorkCentersAndSkus"), 3, 1))
+            Assert.Null(Value(s.Sheet("Basic.Demand"), 3, 1))
+            Assert.Equal("Work Center", Value(s.Sheet("Basic.WorkCentersAndSkus"), 2, 1))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CancelLeavesTheWorkbookAsItWas()
         Using s As New Session()
             s.BehindLicence()

@@ -63,6 +63,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Friend Sub AddBook(wb As Workbook, opened As Boolean)
             OpenBooks.Add(wb)
+            _activeBook = wb   ' Excel raises NewWorkbook and WorkbookOpen with the new book already active
             If opened Then
                 RaiseEvent WorkbookOpen(wb)
             Else
