@@ -355,7 +355,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 End If
                                                             Next
 
-                                                            objRollingPlansheet.Cells(lrowRollingPlan, 1) = arrMappedLines(UBound(arrMappedLines, 1) - 1, 1)
+                                                            objRollingPlansheet.Cells(lrowRollingPlan, 1) = arrMappedLines(UBound(arrMappedLines, 1), 1)
                                                             objRollingPlansheet.Cells(lrowRollingPlan, 2) = objDictionarysheet.Cells(14, 3).value
                                                             arrRows(UBound(arrRows)) = lrowRollingPlan
 
