@@ -40,6 +40,15 @@ Public Module Example
         Return s.Sheet("Main.RollingPlan")
     End Function
 
+    ''' <summary>Planned quantities of the example plan typed into Main.RollingPlan: 2025-M01 (F) 50, 30, 150 and
+    ''' 2025-M02 (H) 90, 40, 150 for 1001, 1002 (rows 6, 7) and 1003 (row 9).</summary>
+    Public Sub TypeExampleQuantities(ws As Worksheet)
+        For Each q As Integer() In {New Integer() {6, 50, 90}, New Integer() {7, 30, 40}, New Integer() {9, 150, 150}}
+            ws.Cells(q(0), 6) = q(1)
+            ws.Cells(q(0), 8) = q(2)
+        Next
+    End Sub
+
     Public Sub TypeRows(ws As Worksheet, firstRow As Integer, rows As Object(,))
         For r As Integer = 0 To rows.GetUpperBound(0)
             For c As Integer = 0 To rows.GetUpperBound(1)
