@@ -98,7 +98,8 @@ Public NotInheritable Class Session
                 buttons.First(Function(b) b IsNot Nothing AndAlso b.Text = answer).PerformClick()
             ElseIf f.Modal AndAlso _dialogs.Count > 0 Then
                 _seen.Add(f)
-                _dialogs.Dequeue()(f)
+                Dim fill As Action(Of Form) = _dialogs.Dequeue()
+                f.BeginInvoke(Sub() fill(f)) ' outside the Tick, so that message boxes the dialog raises are answered too
             End If
         Next
     End Sub
