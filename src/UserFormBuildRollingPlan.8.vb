@@ -78,11 +78,11 @@ Partial Public Class UserFormBuildRollingPlan
                                                             Dim pivotFieldName As Object = rng.Cells(1, 2).value
                                                             Dim pivotFieldBucket As Object = rng.Cells(1, 3).Value
 
-                                                            With pvt.PivotFields(pivotFieldBucket)
+                                                            With pvt.PivotFields(pivotFieldName)
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                 .Position = 1
                                                             End With
-                                                            With pvt.PivotFields(pivotFieldName)
+                                                            With pvt.PivotFields(pivotFieldBucket)
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                 .Position = 2
                                                             End With
