@@ -115,8 +115,8 @@ Partial Public Class UserFormBuildRollingPlan
                                                             .Position = 1
                                                         End With
                                                         'add field 2
-                                                        With xlPivotTable.PivotFields(strVal1)
-                                                            .Orientation = XlPivotFieldOrientation.xlColumnField
+                                                        With xlPivotTable.PivotFields(strVal2)
+                                                            .Orientation = XlPivotFieldOrientation.xlDataField
                                                             .function = XlConsolidationFunction.xlCount
                                                         End With
                                                         With xlPivotTable
