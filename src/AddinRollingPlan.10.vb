@@ -148,7 +148,7 @@ Partial Public Class AddinRollingPlan
                                                 If Not pTable1 Is Nothing Then
 
                                                     ' Field names come from the header row: column A is
-                                                    ' the row field, B the page filter, D the summed
+                                                    ' the column field, B the row field, D the summed
                                                     ' quantity and G the RowNum helper.
                                                     vRngval1 = rngAux.Cells(1, 1).value
                                                     vRngval2 = rngAux.Cells(1, 2).Value
@@ -158,12 +158,12 @@ Partial Public Class AddinRollingPlan
                                                     pTable1.EnableFieldList = False
 
                                                     With pTable1.PivotFields(vRngval2)
-                                                        .Orientation = XlPivotFieldOrientation.xlPageField
+                                                        .Orientation = XlPivotFieldOrientation.xlRowField
                                                         .Position = 1
                                                     End With
 
                                                     With pTable1.PivotFields(vRngval1)
-                                                        .Orientation = XlPivotFieldOrientation.xlRowField
+                                                        .Orientation = XlPivotFieldOrientation.xlColumnField
                                                         .Position = 1
                                                     End With
 
@@ -202,12 +202,12 @@ Partial Public Class AddinRollingPlan
                                                             pTable1.EnableFieldList = False
 
                                                             With pTable1.PivotFields(vRngval2)
-                                                                .Orientation = XlPivotFieldOrientation.xlPageField
+                                                                .Orientation = XlPivotFieldOrientation.xlRowField
                                                                 .Position = 1
                                                             End With
 
                                                             With pTable1.PivotFields(vRngval1)
-                                                                .Orientation = XlPivotFieldOrientation.xlRowField
+                                                                .Orientation = XlPivotFieldOrientation.xlColumnField
                                                                 .Position = 1
                                                             End With
 

@@ -40,6 +40,22 @@ Public Module Example
                End Sub
     End Function
 
+    ''' <summary>Basic.Demand typed as in the worked example: 2025-M01…M04 × 1001-1003, coefficient 0.5;
+    ''' quantities 1001: 80, 90, 100, 70; 1002: 40 each; 1003: 150 each.</summary>
+    Public Sub TypeDemand(s As Session)
+        Dim qtty As Integer()() = {New Integer() {80, 40, 150}, New Integer() {90, 40, 150}, New Integer() {100, 40, 150}, New Integer() {70, 40, 150}}
+        Dim skus As Object(,) = {{1001, "Widget A"}, {1002, "Widget B"}, {1003, "Widget C"}}
+        Dim rows(11, 4) As Object
+        For m As Integer = 0 To 3
+            For k As Integer = 0 To 2
+                Dim r As Integer = m * 3 + k
+                rows(r, 0) = "2025-M0" & (m + 1) : rows(r, 1) = skus(k, 0) : rows(r, 2) = skus(k, 1)
+                rows(r, 3) = qtty(m)(k) : rows(r, 4) = 0.5
+            Next
+        Next
+        TypeRows(s.Sheet("Basic.Demand"), 3, rows)
+    End Sub
+
     Public Function Value(ws As Worksheet, row As Integer, col As Integer) As Object
         Return CType(ws.Cells(row, col), Range).Value
     End Function
