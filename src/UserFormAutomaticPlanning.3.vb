@@ -484,6 +484,7 @@ Partial Public Class UserFormAutomaticPlanning
 
                                                                 Next
 
+                                                                checkExitLoop1 = True ' one fill pass ends the group, also when no row is below its stock target
                                                                 If tmp_paramClosingStock1 > 0 Then
 
                                                                     ' When the needed time fits in the free time, every
@@ -815,11 +816,11 @@ Partial Public Class UserFormAutomaticPlanning
                                                             ' reverse check if planned amount is negative
                                                             If IsNumeric(arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j)))) AndAlso
                                                                 IsNumeric(arrRollingPlan1(rowCapacity_ind, _numCols + 4)) AndAlso
-                                                                arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))) < arrRollingPlan1(rowCapacity_ind, _numCols + 4) Then
+                                                                arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))) < 0 Then
 
-                                                                ' A quantity pushed below the value in _numCols + 4
-                                                                ' by the correction is lifted back to that value.
-                                                                arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(rowCapacity_ind, _numCols + 4)
+                                                                ' A quantity pushed below zero by the correction is
+                                                                ' lifted back to zero.
+                                                                arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))) = 0
 
                                                             End If
 
