@@ -4,35 +4,6 @@ Imports Microsoft.Office.Interop.Excel
 ' rows 6-7 WC1 (1001, 1002), row 8 WC1 total, row 9 WC2 (1003), row 10 WC2 total; planned columns F, H, J, L.
 Public Class AutoPlanTests
 
-    Private Shared ReadOnly Buckets As String() = {"2025-M01", "2025-M02", "2025-M03", "2025-M04"}
-
-    ' The example's master data typed into the Basic sheets, then the plan grid built from the ribbon
-    ' (Month / 2025 / 1 / 4). Stock Constraints (Demand F) typed as Calculate Stocks would fill them.
-    Private Shared Function BuildExamplePlan(s As Session, Optional wc1Capacity As Double = 1.5) As Worksheet
-        BuildFile(s)
-        TypeWorkCentersAndSkus(s)
-        Dim skus As Object(,) = {{1001, "Widget A"}, {1002, "Widget B"}, {1003, "Widget C"}}
-        Dim demand As Integer(,) = {{80, 90, 100, 70}, {40, 40, 40, 40}, {150, 150, 150, 150}}
-        Dim stockTarget As Object(,) = {{45, 50, 35, Nothing}, {20, 20, 20, Nothing}, {75, 75, 75, Nothing}}
-        Dim wcs As Worksheet = s.Sheet("Basic.WorkCentersConstraints")
-        Dim dem As Worksheet = s.Sheet("Basic.Demand")
-        Dim pc As Worksheet = s.Sheet("Basic.ParamConstraints")
-        For b As Integer = 0 To 3
-            TypeRows(wcs, 3 + 2 * b, {{Buckets(b), "WC1", wc1Capacity}, {Buckets(b), "WC2", 1.0}})
-            For k As Integer = 0 To 2
-                TypeRows(dem, 3 + 3 * b + k, {{Buckets(b), skus(k, 0), skus(k, 1), demand(k, b), 0.5, stockTarget(k, b)}})
-            Next
-            TypeRows(pc, 3 + b, {{Buckets(b), 1000}})
-        Next
-        For k As Integer = 0 To 2
-            TypeRows(s.Sheet("Basic.OpenStocks"), 3 + k, {{Buckets(0), skus(k, 0), skus(k, 1), {30, 10, 0}(k)}})
-            TypeRows(s.Sheet("Basic.Param"), 3 + k, {{Buckets(0), skus(k, 0), skus(k, 1), {2, 5, 1}(k)}})
-        Next
-        Dim plan As Worksheet = s.Activate("Main.RollingPlan")
-        s.Answering("OK").Filling(Example.Buckets(3, "2025", "1", "4")).Press("AdxRibbonButtonBuildRolPlanTemp")
-        Return plan
-    End Function
-
     ' Fills dialog D3: ticks the named check boxes (Round to Unit stays ticked), types their precision, presses OK.
     ' CheckState is set as a click sets it (Mono raises CheckStateChanged, which enables the precision box, only then).
     Private Shared Function Options(ParamArray boxesAndTexts As String()) As Action(Of Form)
@@ -136,17 +107,14 @@ Public Class AutoPlanTests
             Dim before As Integer = s.Messages.Count
             Dim colour As Drawing.Color
             Dim stayedOpen As Boolean
-            ' OK is clicked from the dialog's own message loop, so that any message box it raises gets answered.
             s.Answering("OK").Filling(Sub(dialog)
                                           Session.Find(Of CheckBox)(dialog, "CheckBoxCapacityConstraint").CheckState = CheckState.Checked
                                           Dim box As TextBox = Session.Find(Of TextBox)(dialog, "TextBoxCapacityConstraintPrecision")
                                           box.Text = "abc"
-                                          dialog.BeginInvoke(Sub()
-                                                                 Session.Find(Of Button)(dialog, "OK_Button").PerformClick()
-                                                                 colour = box.BackColor
-                                                                 stayedOpen = dialog.Visible AndAlso dialog.DialogResult = DialogResult.None
-                                                                 Session.Find(Of Button)(dialog, "Cancel_Button").PerformClick()
-                                                             End Sub)
+                                          Session.Find(Of Button)(dialog, "OK_Button").PerformClick()
+                                          colour = box.BackColor
+                                          stayedOpen = dialog.Visible AndAlso dialog.DialogResult = DialogResult.None
+                                          Session.Find(Of Button)(dialog, "Cancel_Button").PerformClick()
                                       End Sub).Press("AdxRibbonButtonAutoPlan")
             Assert.Equal(Drawing.Color.Red.ToArgb(), colour.ToArgb())
             Assert.True(stayedOpen)

@@ -2,22 +2,10 @@ Imports Microsoft.Office.Interop.Excel
 
 Public Class ClearDataTests
 
-    ' Basic.Demand of the worked example: 1001-1003 over 2025-M01..M04, stock coefficient 0.5, demand in D.
-    Private Shared Function TypeDemand(s As Session) As Worksheet
+    ' Basic.Demand of the worked example (rows 3-14) and one stock constraint in F14.
+    Private Shared Function TypeDemandRows(s As Session) As Worksheet
+        TypeDemand(s)
         Dim ws As Worksheet = s.Sheet("Basic.Demand")
-        Dim demand As Integer(,) = {{80, 90, 100, 70}, {40, 40, 40, 40}, {150, 150, 150, 150}}
-        Dim rows(11, 4) As Object
-        For m As Integer = 0 To 3
-            For k As Integer = 0 To 2
-                Dim r As Integer = 3 * m + k
-                rows(r, 0) = "2025-M0" & (m + 1)
-                rows(r, 1) = 1001 + k
-                rows(r, 2) = {"Widget A", "Widget B", "Widget C"}(k)
-                rows(r, 3) = demand(k, m)
-                rows(r, 4) = 0.5
-            Next
-        Next
-        TypeRows(ws, 3, rows)
         ws.Cells(14, 6) = 12
         Return ws
     End Function
@@ -27,7 +15,7 @@ Public Class ClearDataTests
         Using s As New Session()
             s.BehindLicence()
             BuildFile(s)
-            Dim ws As Worksheet = TypeDemand(s)
+            Dim ws As Worksheet = TypeDemandRows(s)
             s.Activate("Basic.Demand")
             Dim shown As Integer = s.Messages.Count
             s.Answering("OK").Press("AdxRibbonButtonClearConstr")
@@ -71,7 +59,7 @@ Public Class ClearDataTests
         Using s As New Session()
             s.BehindLicence()
             BuildFile(s)
-            Dim ws As Worksheet = TypeDemand(s)
+            Dim ws As Worksheet = TypeDemandRows(s)
             s.Activate("Basic.Demand")
             s.Answering("Cancel").Press("AdxRibbonButtonClearConstr")
             Assert.Equal("2025-M01", Value(ws, 3, 1))

@@ -19,22 +19,25 @@ Public Module Example
         TypeRows(ws, 3, rows)
     End Sub
 
-    ''' <summary>The example's file and master data (work-centre time WC1 1.5 and WC2 1.0 a month, demand, stock
-    ''' constraints, open stocks), then the plan grid built from the ribbon: Month / 2025 / 1 / 4 buckets.
-    ''' Returns Main.RollingPlan, left active.</summary>
-    Public Function BuildExamplePlan(s As Session) As Worksheet
+    ''' <summary>The example's file and master data (work-centre time WC1 1.5, or as given, and WC2 1.0 a month, demand,
+    ''' stock constraints as Calculate Stocks fills them, open stocks, params and their limits), then the plan grid
+    ''' built from the ribbon: Month / 2025 / 1 / 4 buckets. Returns Main.RollingPlan, left active.</summary>
+    Public Function BuildExamplePlan(s As Session, Optional wc1Capacity As Double = 1.5) As Worksheet
         BuildFile(s)
         TypeWorkCentersAndSkus(s)
+        TypeDemand(s)
         Dim months As String() = {"2025-M01", "2025-M02", "2025-M03", "2025-M04"}
-        Dim demand As Object(,) = {{1001, "Widget A", 80, 90, 100, 70}, {1002, "Widget B", 40, 40, 40, 40}, {1003, "Widget C", 150, 150, 150, 150}}
         For m As Integer = 0 To 3
-            TypeRows(s.Sheet("Basic.WorkCentersConstraints"), 3 + 2 * m, {{months(m), "WC1", 1.5}, {months(m), "WC2", 1.0}})
-            For k As Integer = 0 To 2
-                ' stock constraint = coefficient 0.5 x next month's demand (the last month repeats its own)
-                TypeRows(s.Sheet("Basic.Demand"), 3 + 3 * m + k, {{months(m), demand(k, 0), demand(k, 1), demand(k, 2 + m), 0.5, 0.5 * demand(k, 2 + Math.Min(m + 1, 3))}})
-            Next
+            TypeRows(s.Sheet("Basic.WorkCentersConstraints"), 3 + 2 * m, {{months(m), "WC1", wc1Capacity}, {months(m), "WC2", 1.0}})
+            TypeRows(s.Sheet("Basic.ParamConstraints"), 3 + m, {{months(m), 1000}})
+        Next
+        ' Stock constraint = coefficient 0.5 x next month's demand; the last month has none.
+        Dim stockTargets As Integer() = {45, 20, 75, 50, 20, 75, 35, 20, 75}
+        For i As Integer = 0 To stockTargets.Length - 1
+            s.Sheet("Basic.Demand").Cells(3 + i, 6) = stockTargets(i)
         Next
         TypeRows(s.Sheet("Basic.OpenStocks"), 3, {{"2025-M01", 1001, "Widget A", 30}, {"2025-M01", 1002, "Widget B", 10}, {"2025-M01", 1003, "Widget C", 0}})
+        TypeRows(s.Sheet("Basic.Param"), 3, {{"2025-M01", 1001, "Widget A", 2}, {"2025-M01", 1002, "Widget B", 5}, {"2025-M01", 1003, "Widget C", 1}})
         s.Activate("Main.RollingPlan")
         s.Answering("OK").Filling(Buckets(3, "2025", "1", "4")).Press("AdxRibbonButtonBuildRolPlanTemp")
         Return s.Sheet("Main.RollingPlan")
