@@ -97,11 +97,8 @@ Namespace Microsoft.Office.Interop.Excel
         Inherits _Application
     End Class
 
+    ''' <summary>A workbook's window: the add-in only tests that one exists.</summary>
     Public Class Window
-        Friend Sub New(wb As Workbook)
-            Workbook = wb
-        End Sub
-        Friend ReadOnly Property Workbook As Workbook
     End Class
 
     Public Class Workbooks
@@ -110,23 +107,17 @@ Namespace Microsoft.Office.Interop.Excel
             _app = app
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _app.OpenBooks.Count
-            End Get
-        End Property
-
         ''' <summary>A new workbook with one sheet, Sheet1.</summary>
         Public Function Add() As Workbook
             Dim xl As New XLWorkbook()
             xl.Worksheets.Add("Sheet1")
-            Dim wb As New Workbook(_app, xl, Nothing)
+            Dim wb As New Workbook(_app, xl)
             _app.AddBook(wb, False)
             Return wb
         End Function
 
         Public Function Open(Filename As String) As Workbook
-            Dim wb As New Workbook(_app, New XLWorkbook(Filename), Filename)
+            Dim wb As New Workbook(_app, New XLWorkbook(Filename))
             _app.AddBook(wb, True)
             Return wb
         End Function
@@ -142,11 +133,10 @@ Namespace Microsoft.Office.Interop.Excel
         Private _active As Worksheet
         Private _sheetCounter As Integer
 
-        Friend Sub New(app As _Application, xl As XLWorkbook, path As String)
+        Friend Sub New(app As _Application, xl As XLWorkbook)
             Me.App = app
             Me.XL = xl
-            FullName = path
-            Window = New Window(Me)
+            Window = New Window()
             For Each xs As IXLWorksheet In xl.Worksheets.OrderBy(Function(w) w.Position)
                 Sheets.Add(New Worksheet(Me, xs))
             Next
@@ -154,14 +144,6 @@ Namespace Microsoft.Office.Interop.Excel
             _active = Sheets.FirstOrDefault(Function(s) s.XL.TabActive)
             If _active Is Nothing Then _active = Sheets.FirstOrDefault()
         End Sub
-
-        Public ReadOnly Property FullName As String
-
-        Public ReadOnly Property Application As Application
-            Get
-                Return TryCast(App, Application)
-            End Get
-        End Property
 
         Public ReadOnly Property Worksheets As Sheets
             Get
@@ -327,12 +309,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Tab As Tab
             Get
                 Return _tab
-            End Get
-        End Property
-
-        Public ReadOnly Property Parent As Workbook
-            Get
-                Return Book
             End Get
         End Property
 
