@@ -9,10 +9,10 @@ Public Class AddRecordsTests
             Dim ws As Worksheet = s.Sheet("Basic.Demand")
             ws.Cells(14, 4) = 150
             s.Filling(Buckets(3, "2025", "4", "2", "0.25")).Press("AdxRibbonButtonAddConstr")
-            Assert.Equal(New Object() {"2025-M04", 1003.0, "Widget C", 150.0, 0.5}, DataTemplateTests.Cells(ws, 14, 5))
-            Assert.Equal(New Object() {"2025-M05", 1001.0, "Widget A", Nothing, 0.25}, DataTemplateTests.Cells(ws, 15, 5))
-            Assert.Equal(New Object() {"2025-M05", 1002.0, "Widget B", Nothing, 0.25}, DataTemplateTests.Cells(ws, 16, 5))
-            Assert.Equal(New Object() {"2025-M05", 1003.0, "Widget C", Nothing, 0.25}, DataTemplateTests.Cells(ws, 17, 5))
+            Assert.Equal(New Object() {"2025-M04", 1003.0, "Widget C", 150.0, 0.5}, RowValues(ws, 14, 5))
+            Assert.Equal(New Object() {"2025-M05", 1001.0, "Widget A", Nothing, 0.25}, RowValues(ws, 15, 5))
+            Assert.Equal(New Object() {"2025-M05", 1002.0, "Widget B", Nothing, 0.25}, RowValues(ws, 16, 5))
+            Assert.Equal(New Object() {"2025-M05", 1003.0, "Widget C", Nothing, 0.25}, RowValues(ws, 17, 5))
             Assert.Null(Value(ws, 18, 1))
         End Using
     End Sub
@@ -22,8 +22,8 @@ Public Class AddRecordsTests
         Using s As Session = DataTemplateTests.Built("Basic.ParamConstraints", "4", "1000")
             Dim ws As Worksheet = s.Sheet("Basic.ParamConstraints")
             s.Filling(Buckets(3, "2025", "3", "3", "900")).Press("AdxRibbonButtonAddConstr")
-            Assert.Equal(New Object() {"2025-M04", 1000.0}, DataTemplateTests.Cells(ws, 6, 2))
-            Assert.Equal(New Object() {"2025-M05", 900.0}, DataTemplateTests.Cells(ws, 7, 2))
+            Assert.Equal(New Object() {"2025-M04", 1000.0}, RowValues(ws, 6, 2))
+            Assert.Equal(New Object() {"2025-M05", 900.0}, RowValues(ws, 7, 2))
             Assert.Null(Value(ws, 8, 1))
             Assert.Empty(s.Messages.Where(Function(m) m.Contains("Function")))
         End Using

@@ -19,9 +19,9 @@ Public Class BuildFileTests
             Assert.Equal("Remaining Capacity, Total Required Time, Available Time", Value(dict, 14, 3))
             Assert.Equal("Param. Constraint", Value(dict, 69, 3))
             Assert.Equal(New Object() {"Time Bucket ID", "SKU ID", "SKU Description", "Qtty (Units)", "Stock Constraints Coeff.", "Stock Constraints"},
-                         Row(s.Sheet("Basic.Demand"), 2, 6))
+                         RowValues(s.Sheet("Basic.Demand"), 2, 6))
             Assert.Equal(New Object() {"PlanName", "Plan Type", "Time Bucket ID", "Work Center", "SKU ID", "SKU Description", "Qtty(Units)", "Time Required", "Constraints"},
-                         Row(s.Sheet("Main.Plans"), 2, 9))
+                         RowValues(s.Sheet("Main.Plans"), 2, 9))
             Assert.Equal("Plan Name", Value(s.Sheet("Main.RollingPlan"), 4, 2))
             Assert.Equal("Rolling_Plan", Value(s.Sheet("Main.RollingPlan"), 4, 3))
             Dim saved As String = IO.Path.Combine(IO.Path.GetTempPath(), "buildfile.xlsx")
@@ -68,9 +68,5 @@ Public Class BuildFileTests
             Assert.Equal("old data", Value(s.Sheet("Sheet1"), 1, 1))
         End Using
     End Sub
-
-    Private Shared Function Row(ws As Worksheet, r As Integer, count As Integer) As Object()
-        Return Enumerable.Range(1, count).Select(Function(c) Value(ws, r, c)).ToArray()
-    End Function
 
 End Class

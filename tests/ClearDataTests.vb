@@ -26,7 +26,7 @@ Public Class ClearDataTests
                 Next
             Next
             Assert.Equal(New Object() {"Time Bucket ID", "SKU ID", "SKU Description", "Qtty (Units)", "Stock Constraints Coeff.", "Stock Constraints"},
-                         Enumerable.Range(1, 6).Select(Function(c) Value(ws, 2, c)).ToArray())
+                         RowValues(ws, 2, 6))
             Dim saved As String = IO.Path.Combine(IO.Path.GetTempPath(), "cleardata.xlsx")
             s.App.ActiveWorkbook.SaveAs(saved)
             Using book As New ClosedXML.Excel.XLWorkbook(saved)

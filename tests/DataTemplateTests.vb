@@ -11,7 +11,7 @@ Public Class DataTemplateTests
             For m As Integer = 0 To 3
                 For k As Integer = 0 To 2
                     Dim r As Integer = 3 + m * 3 + k
-                    Assert.Equal(New Object() {"2025-M0" & (m + 1), CDbl(skus(k, 0)), skus(k, 1), Nothing, 0.5, Nothing}, Cells(ws, r, 6))
+                    Assert.Equal(New Object() {"2025-M0" & (m + 1), CDbl(skus(k, 0)), skus(k, 1), Nothing, 0.5, Nothing}, RowValues(ws, r, 6))
                 Next
             Next
             Assert.Null(Value(ws, 15, 1))
@@ -23,7 +23,7 @@ Public Class DataTemplateTests
         Using s As Session = Built("Basic.WorkCentersConstraints", "4", "1.5")
             Dim ws As Worksheet = s.Sheet("Basic.WorkCentersConstraints")
             For r As Integer = 3 To 10
-                Assert.Equal(New Object() {"2025-M0" & ((r - 3) \ 2 + 1), If(r Mod 2 = 1, "WC1", "WC2"), 1.5}, Cells(ws, r, 3))
+                Assert.Equal(New Object() {"2025-M0" & ((r - 3) \ 2 + 1), If(r Mod 2 = 1, "WC1", "WC2"), 1.5}, RowValues(ws, r, 3))
             Next
             Assert.Null(Value(ws, 11, 1))
         End Using
@@ -33,9 +33,9 @@ Public Class DataTemplateTests
     Public Sub OpenStocksGetTheSkuIdInColumnB()
         Using s As Session = Built("Basic.OpenStocks", "1", Nothing)
             Dim ws As Worksheet = s.Sheet("Basic.OpenStocks")
-            Assert.Equal(New Object() {"2025-M01", 1001.0, "Widget A"}, Cells(ws, 3, 3))
-            Assert.Equal(New Object() {"2025-M01", 1002.0, "Widget B"}, Cells(ws, 4, 3))
-            Assert.Equal(New Object() {"2025-M01", 1003.0, "Widget C"}, Cells(ws, 5, 3))
+            Assert.Equal(New Object() {"2025-M01", 1001.0, "Widget A"}, RowValues(ws, 3, 3))
+            Assert.Equal(New Object() {"2025-M01", 1002.0, "Widget B"}, RowValues(ws, 4, 3))
+            Assert.Equal(New Object() {"2025-M01", 1003.0, "Widget C"}, RowValues(ws, 5, 3))
             Assert.Null(Value(ws, 6, 1))
         End Using
     End Sub
@@ -48,10 +48,6 @@ Public Class DataTemplateTests
         s.Activate(sheet)
         s.Answering("OK").Filling(Buckets(3, "2025", "1", count, defaultValue)).Press("AdxRibbonButtonBuildConstrTemplate")
         Return s
-    End Function
-
-    Friend Shared Function Cells(ws As Worksheet, r As Integer, count As Integer) As Object()
-        Return Enumerable.Range(1, count).Select(Function(c) Value(ws, r, c)).ToArray()
     End Function
 
 End Class

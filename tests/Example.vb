@@ -93,4 +93,9 @@ Public Module Example
         Return CType(ws.Cells(row, col), Range).Value
     End Function
 
+    ' The values of the first count cells of a row.
+    Public Function RowValues(ws As Worksheet, row As Integer, count As Integer) As Object()
+        Return Enumerable.Range(1, count).Select(Function(c) Value(ws, row, c)).ToArray()
+    End Function
+
 End Module

@@ -243,12 +243,8 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub New(sheet As Worksheet)
             _sheet = sheet
         End Sub
-        ''' <summary>A System.Drawing.Color or an OLE colour number; reads as the OLE number, or False when none is set.</summary>
-        Public Property Color As Object
-            Get
-                If _sheet.XL.TabColor Is Nothing OrElse Not _sheet.XL.TabColor.HasValue Then Return False
-                Return OleColor(_sheet.XL.TabColor)
-            End Get
+        ''' <summary>A System.Drawing.Color or an OLE colour number.</summary>
+        Public WriteOnly Property Color As Object
             Set(value As Object)
                 _sheet.XL.TabColor = ToXLColor(value)
             End Set
@@ -283,21 +279,14 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        Public Property Visible As XlSheetVisibility
-            Get
-                Select Case XL.Visibility
-                    Case XLWorksheetVisibility.Visible : Return XlSheetVisibility.xlSheetVisible
-                    Case XLWorksheetVisibility.VeryHidden : Return CType(2, XlSheetVisibility)   ' xlSheetVeryHidden
-                    Case Else : Return CType(0, XlSheetVisibility)   ' xlSheetHidden
-                End Select
-            End Get
+        ''' <summary>xlSheetVisible, or 0 (hidden) while another sheet stays visible.</summary>
+        Public WriteOnly Property Visible As XlSheetVisibility
             Set(value As XlSheetVisibility)
                 Dim v As XLWorksheetVisibility
                 Select Case CInt(value)
                     Case XlSheetVisibility.xlSheetVisible : v = XLWorksheetVisibility.Visible
                     Case 0 : v = XLWorksheetVisibility.Hidden
-                    Case 2 : v = XLWorksheetVisibility.VeryHidden
-                    Case Else : Throw XlFailure("Unable to set the Visible property of the Worksheet class")
+                    Case Else : Throw New NotImplementedException("Visible " & CInt(value))
                 End Select
                 If v <> XLWorksheetVisibility.Visible AndAlso Not Book.Sheets.Any(Function(s) s IsNot Me AndAlso s.XL.Visibility = XLWorksheetVisibility.Visible) Then
                     Throw XlFailure("Unable to set the Visible property of the Worksheet class")

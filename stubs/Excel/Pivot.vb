@@ -96,15 +96,8 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function CreatePivotTable(TableDestination As Object, Optional TableName As Object = Nothing, Optional ReadData As Object = Nothing, Optional DefaultVersion As Object = Nothing) As PivotTable
             Dim dest As Range = PivotSupport.ResolveRange(Book, TableDestination)
             If dest Is Nothing Then Throw PivotSupport.ExcelError("Reference isn't valid.")
-            Dim name As String = If(PivotSupport.IsOmitted(TableName), "", CStr(TableName))
+            Dim name As String = CStr(TableName)
             Dim ws As Worksheet = dest.Sheet
-            If name.Length = 0 Then
-                Dim n As Integer = 1
-                Do While ws.PivotTables.Any(Function(t) String.Equals(t.Name, "PivotTable" & n, StringComparison.OrdinalIgnoreCase))
-                    n += 1
-                Loop
-                name = "PivotTable" & n
-            End If
             Dim r0 As Integer = dest.Area.Row1, c0 As Integer = dest.Area.Col1
             For Each t As PivotTable In ws.PivotTables
                 If String.Equals(t.Name, name, StringComparison.OrdinalIgnoreCase) Then Throw PivotSupport.ExcelError("A PivotTable report with that name already exists on the destination sheet.")
@@ -142,24 +135,17 @@ Namespace Microsoft.Office.Interop.Excel
             Next
         End Sub
 
-        ''' <summary>With Index (a field name, or a 1-based number): that source field. Without: all source fields.</summary>
+        ''' <summary>With Index (a field name): that source field. Without: all source fields.</summary>
         Public Function PivotFields(Optional Index As Object = Nothing) As Object
             If PivotSupport.IsOmitted(Index) Then Return New PivotFields(_fields)
-            If TypeOf Index Is String Then
-                Dim f As PivotField = _fields.FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                If f IsNot Nothing Then Return f
-            ElseIf IsNumeric(Index) Then
-                Dim i As Integer = CInt(Index)
-                If i >= 1 AndAlso i <= _fields.Count Then Return _fields(i - 1)
-            End If
+            Dim f As PivotField = _fields.FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
+            If f IsNot Nothing Then Return f
             Throw PivotSupport.ExcelError("Unable to get the PivotFields property of the PivotTable class")
         End Function
 
-        ''' <summary>Stored; the stand-in always lays out the classic tabular form.</summary>
+        ''' <summary>The stand-in always lays out the classic tabular form that the add-in asks for.</summary>
         Public Sub RowAxisLayout(RowLayout As XlLayoutRowType)
-            _rowAxisLayout = RowLayout
         End Sub
-        Private _rowAxisLayout As XlLayoutRowType = XlLayoutRowType.xlTabularRow
         Public Property InGridDropZones As Boolean
         Public Property EnableFieldList As Boolean = True
 

@@ -465,27 +465,21 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        Public Property HorizontalAlignment As Object
-            Get
-                Return ExcelHAlign(XL.Cell(Area.Row1, Area.Col1).Style.Alignment.Horizontal)
-            End Get
+        Public WriteOnly Property HorizontalAlignment As Object
             Set(value As Object)
-                Dim align As XLAlignmentHorizontalValues = ClosedXMLHAlign(CInt(value))
+                If CInt(value) <> XlHAlign.xlHAlignCenter Then Throw New NotImplementedException("HorizontalAlignment " & CInt(value))
                 For Each a As RangeArea In Areas
                     Sheet.CheckChange(a, XLSheetProtectionElements.FormatCells)
-                    StyleOf(a).Alignment.Horizontal = align
+                    StyleOf(a).Alignment.Horizontal = XLAlignmentHorizontalValues.Center
                 Next
             End Set
         End Property
-        Public Property VerticalAlignment As Object
-            Get
-                Return ExcelVAlign(XL.Cell(Area.Row1, Area.Col1).Style.Alignment.Vertical)
-            End Get
+        Public WriteOnly Property VerticalAlignment As Object
             Set(value As Object)
-                Dim align As XLAlignmentVerticalValues = ClosedXMLVAlign(CInt(value))
+                If CInt(value) <> XlVAlign.xlVAlignCenter Then Throw New NotImplementedException("VerticalAlignment " & CInt(value))
                 For Each a As RangeArea In Areas
                     Sheet.CheckChange(a, XLSheetProtectionElements.FormatCells)
-                    StyleOf(a).Alignment.Vertical = align
+                    StyleOf(a).Alignment.Vertical = XLAlignmentVerticalValues.Center
                 Next
             End Set
         End Property
@@ -501,23 +495,8 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        ''' <summary>Whole rows or whole columns only, as in Excel. Reads True / False, or DBNull when mixed.</summary>
-        Public Property Hidden As Object
-            Get
-                Dim a As RangeArea = Area
-                Dim states As IEnumerable(Of Boolean)
-                If HidesColumns(a) Then
-                    states = Enumerable.Range(a.Col1, a.Width).Select(Function(c) XL.Column(c).IsHidden)
-                ElseIf a.FullRows Then
-                    states = Enumerable.Range(a.Row1, a.Height).Select(Function(r) XL.Row(r).IsHidden)
-                Else
-                    Throw XlFailure("Unable to get the Hidden property of the Range class")
-                End If
-                Dim hiddenCount As Integer = states.Count(Function(h) h)
-                If hiddenCount = 0 Then Return False
-                If hiddenCount = If(HidesColumns(a), a.Width, a.Height) Then Return True
-                Return DBNull.Value
-            End Get
+        ''' <summary>Whole rows or whole columns only, as in Excel.</summary>
+        Public WriteOnly Property Hidden As Object
             Set(value As Object)
                 Dim hide As Boolean = CBool(value)
                 For Each a As RangeArea In Areas
@@ -765,8 +744,8 @@ Namespace Microsoft.Office.Interop.Excel
             Return Nothing
         End Function
 
-        ''' <summary>The whole sheet: leaves an empty sheet (contents, formats, merges, hiding, sizes, filter and
-        ''' pivot tables go). Whole rows / columns are deleted; other cells shift up (xlShiftUp) or left (xlShiftToLeft).</summary>
+        ''' <summary>The whole sheet (ws.Cells.Delete, with or without xlShiftUp): leaves an empty sheet (contents,
+        ''' formats, merges, hiding, sizes, filter and pivot tables go).</summary>
         Public Function Delete(Optional Shift As Object = Nothing) As Object
             For Each a As RangeArea In Areas
                 Sheet.CheckChange(a, XLSheetProtectionElements.None)
@@ -781,30 +760,17 @@ Namespace Microsoft.Office.Interop.Excel
                     Sheet.FilterCriteria.Clear()
                     Sheet.FilterArea = Nothing
                     Sheet.PivotTables.Clear()
-                ElseIf a.FullRows Then
-                    XL.Rows(a.Row1, a.Row2).Delete()
-                ElseIf a.FullColumns Then
-                    XL.Columns(a.Col1, a.Col2).Delete()
-                ElseIf Not IsMissing(Shift) AndAlso CInt(Shift) = XlDeleteShiftDirection.xlShiftUp Then
-                    XLRange(a).Delete(XLShiftDeletedCells.ShiftCellsUp)
-                ElseIf Not IsMissing(Shift) AndAlso CInt(Shift) = XlShiftToLeft Then
-                    XLRange(a).Delete(XLShiftDeletedCells.ShiftCellsLeft)
                 Else
-                    Throw New NotImplementedException("Range.Delete of part of a sheet without a Shift direction")
+                    Throw New NotImplementedException("Range.Delete of part of a sheet")
                 End If
             Next
             Return Nothing
         End Function
 
-        ''' <summary>Without Destination: remembers the range on the application until the next Copy (every PasteSpecial
-        ''' reads it). With Destination: pastes everything there at once.</summary>
+        ''' <summary>Remembers the range on the application until the next Copy (every PasteSpecial reads it).</summary>
         Public Function Copy(Optional Destination As Object = Nothing) As Object
-            Dim snapshot As New Range(Sheet, Areas, RangeMode.Cells)
-            If IsMissing(Destination) Then
-                Sheet.Book.App.Clipboard = snapshot
-            Else
-                CType(Destination, Range).PasteFrom(snapshot, XlPasteType.xlPasteAll, False)
-            End If
+            If Not IsMissing(Destination) Then Throw New NotImplementedException("Range.Copy with a Destination")
+            Sheet.Book.App.Clipboard = New Range(Sheet, Areas, RangeMode.Cells)
             Return Nothing
         End Function
 
@@ -912,11 +878,9 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Private Shared Sub CopyConditionalFormat(cf As IXLConditionalFormat, target As IXLRange)
-            If cf.ConditionalFormatType <> XLConditionalFormatType.CellIs Then Throw New NotImplementedException("Pasting a conditional format of type " & cf.ConditionalFormatType.ToString())
+            If cf.ConditionalFormatType <> XLConditionalFormatType.CellIs OrElse cf.Operator <> XLCFOperator.LessThan Then Throw New NotImplementedException("Pasting a conditional format other than cell value less than")
             Dim copy As IXLConditionalFormat = target.AddConditionalFormat()
-            Dim v1 As String = cf.Values(1).Value
-            Dim v2 As String = If(cf.Values.ContainsKey(2), cf.Values(2).Value, Nothing)
-            ApplyCellIs(copy, cf.Operator, v1, v2)
+            copy.WhenLessThan(cf.Values(1).Value)
             copy.Style = cf.Style
             copy.SetStopIfTrue(cf.StopIfTrue)
         End Sub
@@ -1072,40 +1036,6 @@ Namespace Microsoft.Office.Interop.Excel
             Return XLRange(a).Style
         End Function
 
-        Private Shared Function ClosedXMLHAlign(v As Integer) As XLAlignmentHorizontalValues
-            Select Case v
-                Case -4108 : Return XLAlignmentHorizontalValues.Center
-                Case -4131 : Return XLAlignmentHorizontalValues.Left
-                Case -4152 : Return XLAlignmentHorizontalValues.Right
-                Case 1 : Return XLAlignmentHorizontalValues.General
-            End Select
-            Throw New NotImplementedException("HorizontalAlignment " & v)
-        End Function
-        Private Shared Function ExcelHAlign(v As XLAlignmentHorizontalValues) As Object
-            Select Case v
-                Case XLAlignmentHorizontalValues.Center : Return -4108
-                Case XLAlignmentHorizontalValues.Left : Return -4131
-                Case XLAlignmentHorizontalValues.Right : Return -4152
-                Case XLAlignmentHorizontalValues.General : Return 1
-            End Select
-            Throw New NotImplementedException("HorizontalAlignment " & v.ToString())
-        End Function
-        Private Shared Function ClosedXMLVAlign(v As Integer) As XLAlignmentVerticalValues
-            Select Case v
-                Case -4108 : Return XLAlignmentVerticalValues.Center
-                Case -4160 : Return XLAlignmentVerticalValues.Top
-                Case -4107 : Return XLAlignmentVerticalValues.Bottom
-            End Select
-            Throw New NotImplementedException("VerticalAlignment " & v)
-        End Function
-        Private Shared Function ExcelVAlign(v As XLAlignmentVerticalValues) As Object
-            Select Case v
-                Case XLAlignmentVerticalValues.Center : Return -4108
-                Case XLAlignmentVerticalValues.Top : Return -4160
-                Case XLAlignmentVerticalValues.Bottom : Return -4107
-            End Select
-            Throw New NotImplementedException("VerticalAlignment " & v.ToString())
-        End Function
     End Class
 
     Public Class Borders
@@ -1114,16 +1044,7 @@ Namespace Microsoft.Office.Interop.Excel
             _range = range
         End Sub
         ''' <summary>All edges and inside lines of the range: xlContinuous (thin), xlLineStyleNone.</summary>
-        Public Property LineStyle As Object
-            Get
-                Dim a As RangeArea = _range.Area
-                Dim style As XLBorderStyleValues = _range.Sheet.XL.Cell(a.Row1, a.Col1).Style.Border.TopBorder
-                Select Case style
-                    Case XLBorderStyleValues.None : Return -4142
-                    Case XLBorderStyleValues.Thin : Return CInt(XlLineStyle.xlContinuous)
-                End Select
-                Throw New NotImplementedException("Border style " & style.ToString())
-            End Get
+        Public WriteOnly Property LineStyle As Object
             Set(value As Object)
                 Dim style As XLBorderStyleValues
                 Select Case CInt(value)
@@ -1150,18 +1071,8 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub New(conditions As List(Of IXLConditionalFormat))
             _conditions = conditions
         End Sub
-        ''' <summary>A System.Drawing.Color or an OLE colour number; reads as the OLE number (Double).</summary>
-        Public Property Color As Object
-            Get
-                Dim fill As IXLFill
-                If _range IsNot Nothing Then
-                    fill = _range.Sheet.XL.Cell(_range.Area.Row1, _range.Area.Col1).Style.Fill
-                Else
-                    fill = _conditions(0).Style.Fill
-                End If
-                If fill.PatternType = XLFillPatternValues.None Then Return CDbl(&HFFFFFF)
-                Return OleColor(fill.BackgroundColor)
-            End Get
+        ''' <summary>A System.Drawing.Color or an OLE colour number.</summary>
+        Public WriteOnly Property Color As Object
             Set(value As Object)
                 Dim c As XLColor = ToXLColor(value)
                 If _range IsNot Nothing Then
@@ -1184,15 +1095,7 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub New(range As Range)
             _range = range
         End Sub
-        Private ReadOnly Property First As IXLFont
-            Get
-                Return _range.Sheet.XL.Cell(_range.Area.Row1, _range.Area.Col1).Style.Font
-            End Get
-        End Property
-        Public Property Bold As Object
-            Get
-                Return First.Bold
-            End Get
+        Public WriteOnly Property Bold As Object
             Set(value As Object)
                 For Each a As RangeArea In _range.Areas
                     _range.Sheet.CheckChange(a, XLSheetProtectionElements.FormatCells)
@@ -1200,10 +1103,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Next
             End Set
         End Property
-        Public Property Size As Object
-            Get
-                Return First.FontSize
-            End Get
+        Public WriteOnly Property Size As Object
             Set(value As Object)
                 For Each a As RangeArea In _range.Areas
                     _range.Sheet.CheckChange(a, XLSheetProtectionElements.FormatCells)
@@ -1226,10 +1126,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return _interior
             End Get
         End Property
-        Public Property StopIfTrue As Boolean
-            Get
-                Return Conditions(0).StopIfTrue
-            End Get
+        Public WriteOnly Property StopIfTrue As Boolean
             Set(value As Boolean)
                 For Each cf As IXLConditionalFormat In Conditions
                     cf.SetStopIfTrue(value)
@@ -1242,26 +1139,15 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub New(range As Range)
             _range = range
         End Sub
-        ''' <summary>xlCellValue rules with Excel's comparison operators (xlBetween 1 … xlLessEqual 8).</summary>
+        ''' <summary>The xlCellValue / xlLess rule the add-in adds.</summary>
         Public Function Add(Type As XlFormatConditionType, Optional [Operator] As Object = Nothing, Optional Formula1 As Object = Nothing, Optional Formula2 As Object = Nothing, Optional [String] As Object = Nothing, Optional TextOperator As Object = Nothing, Optional DateOperator As Object = Nothing, Optional ScopeType As Object = Nothing) As Object
             If Type <> XlFormatConditionType.xlCellValue Then Throw New NotImplementedException("FormatConditions.Add of type " & CInt(Type))
-            Dim op As XLCFOperator
-            Select Case CInt([Operator])
-                Case 1 : op = XLCFOperator.Between
-                Case 2 : op = XLCFOperator.NotBetween
-                Case 3 : op = XLCFOperator.Equal
-                Case 4 : op = XLCFOperator.NotEqual
-                Case 5 : op = XLCFOperator.GreaterThan
-                Case 6 : op = XLCFOperator.LessThan
-                Case 7 : op = XLCFOperator.EqualOrGreaterThan
-                Case 8 : op = XLCFOperator.EqualOrLessThan
-                Case Else : Throw New NotImplementedException("FormatConditions.Add operator " & CInt([Operator]))
-            End Select
+            If CInt([Operator]) <> XlFormatConditionOperator.xlLess Then Throw New NotImplementedException("FormatConditions.Add operator " & CInt([Operator]))
             Dim list As New List(Of IXLConditionalFormat)
             For Each a As RangeArea In _range.Areas
                 _range.Sheet.CheckChange(a, XLSheetProtectionElements.FormatCells)
                 Dim cf As IXLConditionalFormat = _range.XLRange(a).AddConditionalFormat()
-                ApplyCellIs(cf, op, FormulaOperand(Formula1), FormulaOperand(Formula2))
+                cf.WhenLessThan(FormulaOperand(Formula1))
                 list.Add(cf)
             Next
             Return New FormatCondition(list)
@@ -1277,7 +1163,6 @@ Namespace Microsoft.Office.Interop.Excel
     Friend Module CellValues
         Friend Const MaxRows As Integer = 1048576
         Friend Const MaxCols As Integer = 16384
-        Friend Const XlShiftToLeft As Integer = -4159
         ''' <summary>Areas up to this many cells are walked cell by cell; larger ones only within the used range.</summary>
         Friend Const SmallArea As Integer = 20000
         Private ReadOnly EnUS As CultureInfo = CultureInfo.GetCultureInfo("en-US")
@@ -1442,25 +1327,6 @@ Namespace Microsoft.Office.Interop.Excel
             End If
             Throw New InvalidCastException("Type mismatch: a colour is a System.Drawing.Color or a number.")
         End Function
-        Friend Function OleColor(c As XLColor) As Object
-            If c.ColorType <> XLColorType.Color Then Throw New NotImplementedException("Reading a theme or indexed colour")
-            Dim col As System.Drawing.Color = c.Color
-            Return CDbl(CInt(col.R) Or (CInt(col.G) << 8) Or (CInt(col.B) << 16))
-        End Function
-
-        Friend Sub ApplyCellIs(cf As IXLConditionalFormat, op As XLCFOperator, v1 As String, v2 As String)
-            Select Case op
-                Case XLCFOperator.Between : cf.WhenBetween(v1, v2)
-                Case XLCFOperator.NotBetween : cf.WhenNotBetween(v1, v2)
-                Case XLCFOperator.Equal : cf.WhenEquals(v1)
-                Case XLCFOperator.NotEqual : cf.WhenNotEquals(v1)
-                Case XLCFOperator.GreaterThan : cf.WhenGreaterThan(v1)
-                Case XLCFOperator.LessThan : cf.WhenLessThan(v1)
-                Case XLCFOperator.EqualOrGreaterThan : cf.WhenEqualOrGreaterThan(v1)
-                Case XLCFOperator.EqualOrLessThan : cf.WhenEqualOrLessThan(v1)
-                Case Else : Throw New NotImplementedException("Conditional format operator " & op.ToString())
-            End Select
-        End Sub
 
         Private ReadOnly WildcardCache As New Dictionary(Of String, Regex)
         ''' <summary>Excel's wildcards: * any run, ? one character, ~ escapes; whole text, case-insensitive.</summary>
