@@ -63,7 +63,7 @@ Public Class HostWindow
         bottom.Controls.Add(save)
         Controls.Add(bottom)
         Controls.Add(_ribbon)
-        For Each tab As ADXRibbonTab In addin.Components.OfType(Of ADXRibbonTab)()
+        For Each tab As ADXRibbonTab In addin.ModuleComponents.OfType(Of ADXRibbonTab)()
             For Each group As ADXRibbonGroup In tab.Controls.OfType(Of ADXRibbonGroup)()
                 Dim box As New GroupBox With {.Text = group.Caption, .AutoSize = True}
                 Dim flow As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoSize = True}

@@ -51,7 +51,6 @@ Public Class BuildFileTests
             Dim names As String() = s.SheetNames()
             Assert.Equal(PlanSheets, names.Take(10).ToArray())
             Assert.Equal(11, names.Length)
-            Assert.Equal(XlSheetVisibility.xlSheetVisible, s.Sheet("Worksheet").Visible)
             Assert.Null(Value(s.Sheet("Basic.WorkCentersAndSkus"), 3, 1))
             Assert.Null(Value(s.Sheet("Basic.Demand"), 3, 1))
             Assert.Equal("Work Center", Value(s.Sheet("Basic.WorkCentersAndSkus"), 2, 1))

@@ -79,13 +79,13 @@ Namespace AddinExpress.MSO
             _host = application
             _current = Me
             RaiseEvent AddinInitialize(Me, EventArgs.Empty)
-            For Each c As ADXExcelAppEvents In Components.OfType(Of ADXExcelAppEvents)()
+            For Each c As ADXExcelAppEvents In ModuleComponents.OfType(Of ADXExcelAppEvents)()
                 c.Attach(TryCast(application, Application))
             Next
         End Sub
 
         Public Sub Disconnect()
-            For Each c As ADXExcelAppEvents In Components.OfType(Of ADXExcelAppEvents)()
+            For Each c As ADXExcelAppEvents In ModuleComponents.OfType(Of ADXExcelAppEvents)()
                 c.Attach(Nothing)
             Next
             RaiseEvent AddinFinalize(Me, EventArgs.Empty)
@@ -94,7 +94,7 @@ Namespace AddinExpress.MSO
         End Sub
 
         ''' <summary>The module's components, as its designer container holds them.</summary>
-        Public ReadOnly Property Components As IEnumerable(Of Object)
+        Public ReadOnly Property ModuleComponents As IEnumerable(Of Object)
             Get
                 Dim container As IContainer = GetContainer()
                 If container Is Nothing Then Return New Object() {}
