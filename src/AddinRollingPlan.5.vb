@@ -472,10 +472,10 @@ Partial Public Class AddinRollingPlan
             ' ActiveWindow serves as the check that a workbook is open; it is Nothing when no
             ' window exists.
             selWshs = ExcelApp.ActiveWindow
-            ' Manual calculation keeps Excel from recalculating after every sheet and cell written
-            ' during the build.
-            ExcelApp.Calculation = XlCalculation.xlCalculationManual
             If Not selWshs Is Nothing Then
+                ' Manual calculation keeps Excel from recalculating after every sheet and cell written
+                ' during the build.
+                ExcelApp.Calculation = XlCalculation.xlCalculationManual
                 'select option to WorkSheet Creation
                 If (MsgBox("All Worksheets in this workbook will be deleted! Would you like to proceed?", MsgBoxStyle.OkCancel, "Build Rolling Plan File") = MsgBoxResult.Ok) Then
                     'Object 
@@ -518,12 +518,13 @@ Partial Public Class AddinRollingPlan
                     'release all resources
                     ReleaseComObject(selWshs)
                 End If
+                ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
             Else
                 MsgBox("Please, create or open a Workbook!",  vbExclamation, "Build Rolling Plan File")
             End If
-            ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Build Rolling Plan File")
+            ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
 
             'release all resources
         Finally
@@ -577,6 +578,7 @@ Partial Public Class AddinRollingPlan
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Build Rolling Plan")
+            ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
 
             'release all resources
             GC.Collect()

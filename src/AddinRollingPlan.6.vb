@@ -149,6 +149,8 @@ Partial Public Class AddinRollingPlan
 
       Catch ex As Exception
          MsgBox(ex.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Save Rolling Plan")
+         ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(1)).Protect("plann!ngT0olsPr0tect!onPl@ns", , , , True, True, True, False, False, False, False, False, True, True, True, False)
+         ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
 
          ' Collect leftover COM references after a failure so Excel can release them.
          GC.Collect()

@@ -71,6 +71,7 @@ Partial Public Class AddinRollingPlan
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Load Rolling Plan")
+            ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -140,6 +141,7 @@ Partial Public Class AddinRollingPlan
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
+            ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -196,6 +198,7 @@ Partial Public Class AddinRollingPlan
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
+            ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -258,6 +261,7 @@ Partial Public Class AddinRollingPlan
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
+            ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -360,6 +364,7 @@ Partial Public Class AddinRollingPlan
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
+            ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try

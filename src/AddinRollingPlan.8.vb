@@ -118,6 +118,7 @@ Partial Public Class AddinRollingPlan
             End If
         Catch objException As Exception
             MsgBox(objException.Message, 48, "Rolling Plan")
+            ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
             ' Forces collection of wrappers left by the failed code so their Excel references are
             ' released.
             GC.Collect()
@@ -139,6 +140,7 @@ Partial Public Class AddinRollingPlan
             End If
         Catch objException As Exception
             MsgBox(objException.Message, 48, "Rolling Plan")
+            ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
