@@ -238,7 +238,7 @@ Partial Public Class AddinRollingPlan
 
             ' Sheet activation, new workbook and workbook open all share the same steps: take the
             ' active sheet, check the licence when the day has changed, then set the buttons.
-            wkshTarget = ExcelApp.ActiveWorkbook.ActiveSheet
+            wkshTarget = TryCast(ExcelApp.ActiveSheet, Excel.Worksheet)
 
             Dim dtExcelEnd As Date = Date.Today
             ' The licence is re-checked only when the date differs from the one stored at
@@ -373,7 +373,7 @@ Partial Public Class AddinRollingPlan
         Try
             Dim wkshTarget As Excel.Worksheet
 
-            wkshTarget = ExcelApp.ActiveWorkbook.ActiveSheet
+            wkshTarget = TryCast(ExcelApp.ActiveSheet, Excel.Worksheet)
 
             Dim dtExcelEnd As Date = Date.Today
             If dtExcelEnd <> dtExcelStart Then
@@ -424,7 +424,7 @@ Partial Public Class AddinRollingPlan
         Try
             Dim wkshTarget As Excel.Worksheet
 
-            wkshTarget = ExcelApp.ActiveWorkbook.ActiveSheet
+            wkshTarget = TryCast(ExcelApp.ActiveSheet, Excel.Worksheet)
 
             Dim dtExcelEnd As Date = Date.Today
             If dtExcelEnd <> dtExcelStart Then

@@ -152,7 +152,7 @@ Partial Public Class AddinRollingPlan
 
     Private Sub adxExcelEvents_WindowActivate(sender As Object, hostObj As Object, window As Object) Handles adxExcelEvents.WindowActivate
         Try
-            Dim aSheet As Excel.Worksheet = ExcelApp.ActiveWorkbook.ActiveSheet
+            Dim aSheet As Excel.Worksheet = TryCast(ExcelApp.ActiveSheet, Excel.Worksheet)
             Dim tdNow As Date = Date.Today()
             ' On the same day as dtExcelStart, the buttons are enabled without a license check.
             If tdNow <> dtExcelStart Then
@@ -181,7 +181,7 @@ Partial Public Class AddinRollingPlan
 
     Private Sub adxExcelEvents_WorkbookActivate(sender As Object, hostObj As Object) Handles adxExcelEvents.WorkbookActivate
         Try
-            Dim aSheet As Excel.Worksheet = ExcelApp.ActiveWorkbook.ActiveSheet
+            Dim aSheet As Excel.Worksheet = TryCast(ExcelApp.ActiveSheet, Excel.Worksheet)
             Dim tdNow As Date = Date.Today()
             If tdNow <> dtExcelStart Then
                 Dim intLicensekey As Integer = RibbonLicenseManager("", 1)
