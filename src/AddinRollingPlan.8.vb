@@ -340,6 +340,7 @@ Partial Public Class AddinRollingPlan
                     If .ShowDialog() = Windows.Forms.DialogResult.OK Then
 
                     End If
+                    .Dispose()
 
                 End With
             End If
@@ -402,6 +403,7 @@ Partial Public Class AddinRollingPlan
                     If .ShowDialog() = Windows.Forms.DialogResult.OK Then
 
                     End If
+                    .Dispose()
 
                 End With
             End If

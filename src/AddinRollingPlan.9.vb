@@ -95,6 +95,7 @@ Partial Public Class AddinRollingPlan
                     If .ShowDialog() = DialogResult.OK Then
 
                     End If
+                    .Dispose()
 
                 End With
 
@@ -321,6 +322,7 @@ Partial Public Class AddinRollingPlan
                     If .ShowDialog() = DialogResult.OK Then
 
                     End If
+                    .Dispose()
                 End With
 
                 UserFormBuildRollingPlan = Nothing
