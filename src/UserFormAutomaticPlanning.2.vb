@@ -141,7 +141,7 @@ Partial Public Class UserFormAutomaticPlanning
                             ' The pivot is discarded, and only the array is kept.
                             _Worksheet.Cells.Delete()
                             If Not arrPivotSkusAndLines Is Nothing Then
-                                maxIndxPivotSkusAndLines = 1 : maxCol = UBound(arrPivotSkusAndLines, 2)
+                                maxIndxPivotSkusAndLines = UBound(arrPivotSkusAndLines, 1) : maxCol = UBound(arrPivotSkusAndLines, 2)
                                 ' Row 1 of the array is the header. The scan relies on the
                                 ' descending sort, so every row after the first one under 2 is
                                 ' also under 2.

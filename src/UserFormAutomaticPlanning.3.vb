@@ -310,7 +310,7 @@ Partial Public Class UserFormAutomaticPlanning
                                         ' With globalConstraint off, or a limit that is not
                                         ' positive, totHR1 stays 0 and the check below always
                                         ' passes.
-                                        If globalConstraint = 1 AndAlso IsNumeric(arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1) > 0) AndAlso
+                                        If globalConstraint = 1 AndAlso IsNumeric(arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1)) AndAlso
                                             arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1) > 0 Then
                                             totHR1 = totHR - arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1)
                                         End If
@@ -654,9 +654,8 @@ Partial Public Class UserFormAutomaticPlanning
                                     ' GET TOTAL PRODUCTION TIME
                                     totProdTime = TotalParamClosingStock(ampIndex, countKey_Key)
 
-                                    ' When the limit cell is not numeric or not positive, neither
-                                    ' exit flag is set and the k loop repeats until
-                                    ' ITERATION_LIMIT.
+                                    ' When the limit cell is not numeric or not positive, the
+                                    ' column has no limit and is final.
                                     If IsNumeric(arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1)) Then
                                         If arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1) > 0 Then
                                             ' Positive means total production time exceeds the
@@ -849,7 +848,11 @@ Partial Public Class UserFormAutomaticPlanning
 
                                             End If ' max cell time less than minimum change precision
 
+                                        Else
+                                            checkExitLoop = True
                                         End If
+                                    Else
+                                        checkExitLoop = True
                                     End If
 
                                 Else

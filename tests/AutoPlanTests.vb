@@ -99,6 +99,38 @@ Public Class AutoPlanTests
         End Using
     End Sub
 
+    ' Every SKU made on both work centres (rows 6-7 WC1, 9-10 WC2): each SKU's requirement is planned once over its lines.
+    <Fact>
+    Public Sub SkusMadeOnTwoWorkCentresArePlannedOnceOverTheirLines()
+        Using s As New Session()
+            s.BehindLicence()
+            Dim plan As Worksheet = BuildExamplePlan(s, workCentersAndSkus:={{"WC1", 1001, "Widget A", 100, 0.8, 1, 50}, {"WC1", 1002, "Widget B", 50, 1, 1, 20},
+                                                                             {"WC2", 1001, "Widget A", 200, 0.9, 1, 100}, {"WC2", 1002, "Widget B", 50, 1, 1, 20}})
+            s.Answering("OK").Filling(Options()).Press("AdxRibbonButtonAutoPlan")
+            Assert.Equal({50.0, 90, 100, 70}, Planned(plan, 6).Zip(Planned(plan, 9), Function(a, b) a + b))
+            Assert.Equal({30.0, 40, 40, 40}, Planned(plan, 7).Zip(Planned(plan, 10), Function(a, b) a + b))
+        End Using
+    End Sub
+
+    ' Top Line with no usable limit for 2025-M02 (text in I3, or no Basic.ParamConstraints value): that bucket is planned as without it.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub TopLineLeavesABucketWithoutANumericLimitAsPlanned(textLimit As Boolean)
+        Using s As New Session()
+            s.BehindLicence()
+            Dim plan As Worksheet = BuildExamplePlan(s)
+            If textLimit Then plan.Cells(3, 9) = "none" Else s.Sheet("Basic.ParamConstraints").Cells(4, 2) = Nothing
+            s.Activate("Main.RollingPlan")
+            Dim before As Integer = s.Messages.Count
+            s.Answering("OK").Filling(Options("CheckBoxGlobalConstraint", "10")).Press("AdxRibbonButtonAutoPlan")
+            Assert.Equal(1, s.Messages.Count - before)
+            Assert.Equal({50.0, 90, 100, 70}, Planned(plan, 6))
+            Assert.Equal({30.0, 40, 40, 40}, Planned(plan, 7))
+            Assert.Equal({150.0, 150, 150, 150}, Planned(plan, 9))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub NonNumericPrecisionTurnsRedAndKeepsTheDialogOpen()
         Using s As New Session()

@@ -21,10 +21,11 @@ Public Module Example
 
     ''' <summary>The example's file and master data (work-centre time WC1 1.5, or as given, and WC2 1.0 a month, demand,
     ''' stock constraints as Calculate Stocks fills them, open stocks, params and their limits), then the plan grid
-    ''' built from the ribbon: Month / 2025 / 1 / 4 buckets. Returns Main.RollingPlan, left active.</summary>
-    Public Function BuildExamplePlan(s As Session, Optional wc1Capacity As Double = 1.5) As Worksheet
+    ''' built from the ribbon: Month / 2025 / 1 / 4 buckets; other Basic.WorkCentersAndSkus rows if given.
+    ''' Returns Main.RollingPlan, left active.</summary>
+    Public Function BuildExamplePlan(s As Session, Optional wc1Capacity As Double = 1.5, Optional workCentersAndSkus As Object(,) = Nothing) As Worksheet
         BuildFile(s)
-        TypeWorkCentersAndSkus(s)
+        If workCentersAndSkus Is Nothing Then TypeWorkCentersAndSkus(s) Else TypeRows(s.Sheet("Basic.WorkCentersAndSkus"), 3, workCentersAndSkus)
         TypeDemand(s)
         Dim months As String() = {"2025-M01", "2025-M02", "2025-M03", "2025-M04"}
         For m As Integer = 0 To 3
