@@ -318,7 +318,7 @@ Partial Public Class UserFormAutomaticPlanning
 
                                         '' STOPS CALCULATION ON GLOBAL CAPACITY CONSTRAINT WITH ROLL UP TIME < 0.09 as insert precision
 
-                                        If totHR1 <= dblGlobConstrPrecision Then  ' if planned qty per bucket time is less than capacity constraint param col
+                                        If totHR1 <= GlobalConstrPrec Then  ' if planned qty per bucket time is less than capacity constraint param col
 
                                             If noStockOuts <> 1 Then ' plan steps with >0 only if a no-stockout reference is invalid
 

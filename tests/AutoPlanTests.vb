@@ -155,6 +155,25 @@ Public Class AutoPlanTests
         End Using
     End Sub
 
+    ' A Top Line precision rejected (-1) and then unticked: the capacity constraint still cuts WC1 back.
+    <Fact>
+    Public Sub TopLinePrecisionRejectedThenUntickedLeavesCapacityPlanning()
+        Using s As New Session()
+            s.BehindLicence()
+            Dim plan As Worksheet = BuildExamplePlan(s, wc1Capacity:=1.0)
+            s.Answering("OK").Filling(Sub(dialog)
+                                          Dim topLine As CheckBox = Session.Find(Of CheckBox)(dialog, "CheckBoxGlobalConstraint")
+                                          topLine.CheckState = CheckState.Checked
+                                          Session.Find(Of TextBox)(dialog, "TextBoxGlobalConstraintPrecision").Text = "-1"
+                                          Session.Find(Of Button)(dialog, "OK_Button").PerformClick()
+                                          topLine.CheckState = CheckState.Unchecked
+                                          Options("CheckBoxCapacityConstraint", "0.05")(dialog)
+                                      End Sub).Press("AdxRibbonButtonAutoPlan")
+            Assert.Equal(41.0, CDbl(Value(plan, 6, 6)))
+            Assert.Equal(24.0, CDbl(Value(plan, 7, 6)))
+        End Using
+    End Sub
+
     Private Shared Function Closing(ws As Worksheet, row As Integer) As Double()
         Return {7, 9, 11, 13}.Select(Function(c) Math.Round(CDbl(Value(ws, row, c)), 6)).ToArray()
     End Function
