@@ -140,8 +140,10 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 If Not xlSARange Is Nothing Then
                                                                     ' B3 and C3 hold the last row and last column of the
                                                                     ' block read below; C3 is the number of filled cells
-                                                                    ' in row 5.
-                                                                    xlSURange.Formula = "=COUNTA(A:A)+2"
+                                                                    ' in row 5. B3 counts the pivot rows from row 6 in
+                                                                    ' column B, where the inner field shows on every row
+                                                                    ' (column A shows an item only on its first row).
+                                                                    xlSURange.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5"
                                                                     xlSARange.Formula = "=COUNTA(5:5)"
                                                                     xlSURange.Calculate()
                                                                     xlSARange.Calculate()
@@ -166,8 +168,11 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                                 xlWorksheet.Cells(cntOfCal, 1) = arrBuckets(cntBucket)
 
-                                                                                ' A blank item cell is written as a marker carrying
-                                                                                ' the target row, e.g. "---Err-7" for row 7.
+                                                                                ' A blank item cell is a later row of the item above,
+                                                                                ' so it takes that item. The marker carrying the
+                                                                                ' target row, e.g. "---Err-7" for row 7, is then not
+                                                                                ' reached.
+                                                                                If IsNothing(arrBallance(cntSubCal, 1)) Then arrBallance(cntSubCal, 1) = arrBallance(cntSubCal - 1, 1)
                                                                                 If Not IsNothing(arrBallance(cntSubCal, 1)) Then
                                                                                     xlWorksheet.Cells(cntOfCal, measColumn + 1) = arrBallance(cntSubCal, 1)
                                                                                 Else

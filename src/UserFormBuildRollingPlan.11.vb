@@ -212,13 +212,16 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                                                                     rFormulaCol = .Range(.Cells(3, 3), .Cells(3, 3))
                                                                                                                     If Not rFormulaCol Is Nothing Then
-                                                                                                                        rFormulaRow.Formula = "=COUNTA(A:A)+2"
+                                                                                                                        ' Column B shows the second row field on every pivot row
+                                                                                                                        ' (column A an item only on its first row), so its count
+                                                                                                                        ' from row 6 plus 5 is the last row.
+                                                                                                                        rFormulaRow.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5"
                                                                                                                         rFormulaCol.Formula = "=COUNTA(5:5)"
                                                                                                                         rFormulaRow.Calculate()
                                                                                                                         rFormulaCol.Calculate()
                                                                                                                         ' Column 1 holds the item and column 2 holds the
-                                                                                                                        ' second row field, with bounds taken from the same
-                                                                                                                        ' B3/C3 formulas as before.
+                                                                                                                        ' second row field, with bounds taken from the B3/C3
+                                                                                                                        ' formulas.
                                                                                                                         arrStockItems = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).Value(Excel.XlRangeValueDataType.xlRangeValueDefault)
                                                                                                                         If Not arrStockItems Is Nothing Then
                                                                                                                             If arrStockItems.GetUpperBound(0) > 0 Then
@@ -235,14 +238,17 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                                     ' Starts one past the lower bound so the pivot's
                                                                                                                                     ' header row at row 5 is not treated as an item.
                                                                                                                                     For c2 = arrStockItems.GetLowerBound(0) + 1 To arrStockItems.GetUpperBound(0)
+                                                                                                                                        ' A blank item cell is a later row of the item above, so it
+                                                                                                                                        ' takes that item.
+                                                                                                                                        If IsNothing(arrStockItems(c2, 1)) Then arrStockItems(c2, 1) = arrStockItems(c2 - 1, 1)
                                                                                                                                         If IsInConstraints(arrBuckets(cnt), arrStockItems(c2, 1), arrItems) = False Then
                                                                                                                                             wsStockDS.Cells(vCountRow1, 1) = arrBuckets(cnt)
                                                                                                                                             If Not IsNothing(arrStockItems(c2, 1)) Then
                                                                                                                                                 wsStockDS.Cells(vCountRow1, 2) = arrStockItems(c2, 1)
                                                                                                                                             Else
-                                                                                                                                                ' A blank item cell is written as a marker that
-                                                                                                                                                ' includes its target row, so the row can be found
-                                                                                                                                                ' on the sheet.
+                                                                                                                                                ' Not reached now that a blank takes the item above:
+                                                                                                                                                ' a marker that includes its target row, so the row
+                                                                                                                                                ' can be found on the sheet.
                                                                                                                                                 wsStockDS.Cells(vCountRow1, 2) = "---Err-" & vCountRow1
                                                                                                                                             End If
                                                                                                                                             ' The third column takes the stock pivot's second

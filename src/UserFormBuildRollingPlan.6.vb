@@ -320,12 +320,13 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                     If Not rngDemand_lastCol Is Nothing Then
 
-                                                                        ' B3 and C3 lie outside column A and row 5, so
+                                                                        ' B3 and C3 lie outside the cells they count, so
                                                                         ' neither formula counts its own cell. The last row
-                                                                        ' to read is the non-blank count of column A plus 2,
-                                                                        ' and the column count is the non-blank count of row
-                                                                        ' 5.
-                                                                        rngDemand_lastRow.Formula = "=COUNTA(A:A)+2"
+                                                                        ' to read is the non-blank count of column B from row
+                                                                        ' 6 plus 5 (column B shows the order on every pivot
+                                                                        ' row, column A a region only on its first row), and
+                                                                        ' the column count is the non-blank count of row 5.
+                                                                        rngDemand_lastRow.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5"
                                                                         rngDemand_lastCol.Formula = "=COUNTA(5:5)"
 
                                                                         rngDemand_lastRow.Calculate()
@@ -354,11 +355,15 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                                         wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne) = arrBuckets(j)
 
+                                                                                        ' A blank region cell is a later row of the region
+                                                                                        ' above, so it takes that region.
+                                                                                        If IsNothing(arrNewDemandData(i, constr_Start_Col_index_minusOne)) Then arrNewDemandData(i, constr_Start_Col_index_minusOne) = arrNewDemandData(i - 1, constr_Start_Col_index_minusOne)
                                                                                         If Not IsNothing(arrNewDemandData(i, constr_Start_Col_index_minusOne)) Then
                                                                                             wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne + 1) = arrNewDemandData(i, constr_Start_Col_index_minusOne)
                                                                                         Else
-                                                                                            ' An empty first pivot column gets a marker carrying
-                                                                                            ' the supply row number, e.g. ---Err-7 on row 7.
+                                                                                            ' Not reached now that a blank takes the region above:
+                                                                                            ' a marker carrying the supply row number, e.g.
+                                                                                            ' ---Err-7 on row 7.
                                                                                             wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne + 1) = "---Err-" & CStr(newDemand_qty_col)
                                                                                         End If
 

@@ -235,7 +235,10 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                 If Not rngOper23 Is Nothing Then
                                                                                                                     rngMilestones3 = .Range(.Cells(3, 3), .Cells(3, 3))
                                                                                                                     If Not rngMilestones3 Is Nothing Then
-                                                                                                                        rngOper23.Formula = "=COUNTA(A:A)+2"
+                                                                                                                        ' Column B shows the inner field on every pivot row
+                                                                                                                        ' (column A an operation only on its first row), so
+                                                                                                                        ' its count from row 6 plus 5 is the last row.
+                                                                                                                        rngOper23.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5"
                                                                                                                         rngMilestones3.Formula = "=COUNTA(5:5)"
                                                                                                                         rngOper23.Calculate()
                                                                                                                         rngMilestones3.Calculate()
@@ -258,6 +261,9 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                                 ' The loop starts one past the lower bound so the
                                                                                                                                 ' pivot's header row is skipped.
                                                                                                                                 For idx2 = arrMatrix.GetLowerBound(0) + 1 To arrMatrix.GetUpperBound(0)
+                                                                                                                                    ' A blank operation cell is a later row of the
+                                                                                                                                    ' operation above, so it takes that operation.
+                                                                                                                                    If IsNothing(arrMatrix(idx2, 1)) Then arrMatrix(idx2, 1) = arrMatrix(idx2 - 1, 1)
                                                                                                                                     ' A row is added only where IsInConstraints returns
                                                                                                                                     ' False for this bucket, this operation and the
                                                                                                                                     ' demand matrix. So every bucket is paired with
@@ -267,9 +273,9 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                                         If Not IsNothing(arrMatrix(idx2, 1)) Then
                                                                                                                                             wksh.Cells(row3, 2) = arrMatrix(idx2, 1)
                                                                                                                                         Else
-                                                                                                                                            ' A blank operation cell still gets a row. The
-                                                                                                                                            ' placeholder carries its target row number so it
-                                                                                                                                            ' can be found on the sheet.
+                                                                                                                                            ' Not reached now that a blank takes the operation
+                                                                                                                                            ' above: a placeholder carrying its target row
+                                                                                                                                            ' number so it can be found on the sheet.
                                                                                                                                             wksh.Cells(row3, 2) = "---Err-" & row3
                                                                                                                                         End If
 

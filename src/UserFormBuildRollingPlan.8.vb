@@ -112,7 +112,10 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 Dim rngTempBuckets As Excel.Range = wsStock.Range(wsStock.Cells(3, 3), wsStock.Cells(3, 3))
                                                                 If rngTempBuckets IsNot Nothing Then
                                                                     ''rangetemp from pvttable!!!!!!!!!-------------------------------------------------------------
-                                                                    rngTemp.Formula = "=COUNTA(A:A)+2"
+                                                                    ' Column B shows the bucket field on every pivot row (column A
+                                                                    ' a name only on its first row), so its count from row 6 plus 5
+                                                                    ' is the last row.
+                                                                    rngTemp.Formula = "=COUNTA(B6:B" & wsStock.Rows.Count & ")+5"
                                                                     rngTempBuckets.Formula = "=COUNTA(5:5)"
                                                                     rngTemp.Calculate()
                                                                     rngTempBuckets.Calculate()
@@ -134,9 +137,10 @@ Partial Public Class UserFormBuildRollingPlan
                                                                         For i = LBound(arrBuckets, 1) To UBound(arrBuckets, 1)
                                                                             For u = arrObjects.GetLowerBound(0) + 1 To arrObjects.GetUpperBound(0)
                                                                                 ws.Cells(j, 1) = arrBuckets(i)
-                                                                                ' An empty cell is marked with its plan row number,
-                                                                                ' e.g. "---Err-7", so it can be found in the plan
-                                                                                ' sheet.
+                                                                                ' An empty cell is a later row of the name above, so it takes
+                                                                                ' that name. The marker with its plan row number, e.g.
+                                                                                ' "---Err-7", is then not reached.
+                                                                                If IsNothing(arrObjects(u, 1)) Then arrObjects(u, 1) = arrObjects(u - 1, 1)
                                                                                 If Not IsNothing(arrObjects(u, 1)) Then
                                                                                     ws.Cells(j, 2) = arrObjects(u, 1)
                                                                                 Else

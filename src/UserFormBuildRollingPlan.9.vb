@@ -217,10 +217,11 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                 If rngAgingReportCount_pv Is Nothing = False Then
                                                                                                                     rngAgingReportKeys_pv = .Range(.Cells(3, 3), .Cells(3, 3))
                                                                                                                     If rngAgingReportKeys_pv Is Nothing = False Then
-                                                                                                                        ' Same counts as for arrMonth: with column A filled
-                                                                                                                        ' from row 4 to row L, the last row read is L-1, so
-                                                                                                                        ' the bottom row of column A is left out.
-                                                                                                                        rngAgingReportCount_pv.Formula = "=COUNTA(A:A)+2" 'rows
+                                                                                                                        ' Column B shows the inner field on every pivot row
+                                                                                                                        ' (column A a key only on its first row), so its
+                                                                                                                        ' count from row 6 plus 5 is the last row read and
+                                                                                                                        ' the grand-total row is left out.
+                                                                                                                        rngAgingReportCount_pv.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5" 'rows
                                                                                                                         rngAgingReportKeys_pv.Formula = "=COUNTA(5:5)"  'columns
                                                                                                                         rngAgingReportCount_pv.Calculate()
                                                                                                                         rngAgingReportKeys_pv.Calculate()
@@ -243,14 +244,17 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                                     ' at lower bound + 1 skips sheet row 5, the pivot's
                                                                                                                                     ' header row.
                                                                                                                                     For j = arrRecrods.GetLowerBound(0) + 1 To arrRecrods.GetUpperBound(0)
+                                                                                                                                        ' A blank key cell is a later row of the key above,
+                                                                                                                                        ' so it takes that key.
+                                                                                                                                        If IsNothing(arrRecrods(j, 1)) Then arrRecrods(j, 1) = arrRecrods(j - 1, 1)
                                                                                                                                         ' Each bucket gets one row for every record it does
                                                                                                                                         ' not cover. Output is grouped by bucket and can
                                                                                                                                         ' reach buckets times records rows.
                                                                                                                                         If IsInConstraints(arrBuckets(i), arrRecrods(j, 1), arrMonth) = False Then
                                                                                                                                             xlWorksheet.Cells(startPostion, 1) = arrBuckets(i)
-                                                                                                                                            ' A blank label cell reads back as Nothing. The row
-                                                                                                                                            ' is still written, with a marker holding its own
-                                                                                                                                            ' row number in place of the key, e.g. "---Err-15".
+                                                                                                                                            ' A blank key was taken from the row above, so the
+                                                                                                                                            ' marker holding the row number in place of the key,
+                                                                                                                                            ' e.g. "---Err-15", is not reached.
                                                                                                                                             If Not IsNothing(arrRecrods(j, 1)) Then
                                                                                                                                                 xlWorksheet.Cells(startPostion, 2) = arrRecrods(j, 1)
                                                                                                                                             Else

@@ -29,4 +29,23 @@ Public Class AddRecordsTests
         End Using
     End Sub
 
+    ' The reference sheet gets the SKU 1001 a second time, on WC2 with another description: pairs already there
+    ' (2025-M01) are found by their SKU ID, and the new bucket gets every pair with its SKU ID.
+    <Theory>
+    <InlineData("Basic.Demand", "0.5")>
+    <InlineData("Basic.OpenStocks", Nothing)>
+    <InlineData("Basic.Param", Nothing)>
+    Public Sub AnSkuWithTwoDescriptionsIsFoundByItsIdAndAddedWithItForEachPair(sheet As String, defaultValue As String)
+        Using s As Session = DataTemplateTests.Built(sheet, "1", defaultValue)
+            TypeRows(s.Sheet("Basic.WorkCentersAndSkus"), 6, {{"WC2", 1001, "Widget A on WC2", 100, 1, 1, 50}})
+            Dim ws As Worksheet = s.Sheet(sheet)
+            s.Filling(Buckets(3, "2025", "1", "2", defaultValue)).Press("AdxRibbonButtonAddConstr")
+            Assert.Equal(New Object() {"2025-M02", 1001.0, "Widget A"}, RowValues(ws, 6, 3))
+            Assert.Equal(New Object() {"2025-M02", 1001.0, "Widget A on WC2"}, RowValues(ws, 7, 3))
+            Assert.Equal(New Object() {"2025-M02", 1002.0, "Widget B"}, RowValues(ws, 8, 3))
+            Assert.Equal(New Object() {"2025-M02", 1003.0, "Widget C"}, RowValues(ws, 9, 3))
+            Assert.Null(Value(ws, 10, 1))
+        End Using
+    End Sub
+
 End Class

@@ -40,6 +40,28 @@ Public Class DataTemplateTests
         End Using
     End Sub
 
+    ' One SKU on two work centres, typed with another description there: the pivot shows the SKU ID only on its
+    ' first row, and every SKU/description pair still gets its row with its SKU ID.
+    <Theory>
+    <InlineData("Basic.Demand", "0.5")>
+    <InlineData("Basic.OpenStocks", Nothing)>
+    <InlineData("Basic.Param", Nothing)>
+    Public Sub AnSkuWithTwoDescriptionsGetsARowPerPairAndTheLaterSkusAreKept(sheet As String, defaultValue As String)
+        Using s As Session = New Session().BehindLicence()
+            BuildFile(s)
+            TypeWorkCentersAndSkus(s)
+            TypeRows(s.Sheet("Basic.WorkCentersAndSkus"), 6, {{"WC2", 1001, "Widget A on WC2", 100, 1, 1, 50}})
+            s.Activate(sheet)
+            s.Answering("OK").Filling(Buckets(3, "2025", "1", "1", defaultValue)).Press("AdxRibbonButtonBuildConstrTemplate")
+            Dim ws As Worksheet = s.Sheet(sheet)
+            Assert.Equal(New Object() {"2025-M01", 1001.0, "Widget A"}, RowValues(ws, 3, 3))
+            Assert.Equal(New Object() {"2025-M01", 1001.0, "Widget A on WC2"}, RowValues(ws, 4, 3))
+            Assert.Equal(New Object() {"2025-M01", 1002.0, "Widget B"}, RowValues(ws, 5, 3))
+            Assert.Equal(New Object() {"2025-M01", 1003.0, "Widget C"}, RowValues(ws, 6, 3))
+            Assert.Null(Value(ws, 7, 1))
+        End Using
+    End Sub
+
     ''' <summary>The example file with its master data, then Build Template (OK) on the sheet with monthly buckets from 2025-M01.</summary>
     Friend Shared Function Built(sheet As String, count As String, defaultValue As String) As Session
         Dim s As Session = New Session().BehindLicence()
