@@ -70,11 +70,12 @@ Partial Public Class UserFormBuildRollingPlan
 
                         countWeek = Weekday(DateSerial(iniYear, 1, 1), 1)
 
-                        ' Weekday with 1 counts Sunday as 1, so day 3 minus that weekday always
-                        ' lands on a Monday. DateSerial rolls day numbers below 1 back into
-                        ' December: if 1 January is a Saturday (7), week 1 starts at day -4, which
-                        ' is 27 December of the year before.
-                        stdate = DateSerial(iniYear, 1, ((((iniVar - 1) * 7) + 2) - Weekday(DateSerial(iniYear, 1, 1), 1) + 1))
+                        ' Weekday with 2 counts Monday as 1, so day 5 minus the weekday of 4 January
+                        ' is the Monday of the week holding 4 January, which is week 1 (the first
+                        ' week with at least four days in the new year). DateSerial rolls day
+                        ' numbers below 1 back into December: if 4 January is a Sunday (7), week 1
+                        ' starts at day -2, which is 29 December of the year before.
+                        stdate = DateSerial(iniYear, 1, ((((iniVar - 1) * 7) + 5) - Weekday(DateSerial(iniYear, 1, 4), 2)))
 
 
                         firstFlagM = True
@@ -87,12 +88,14 @@ Partial Public Class UserFormBuildRollingPlan
                                 curWeekPos = DatePart("ww", stdate, vbMonday, vbFirstFourDays)
                                 ' A week reported as 53 is relabelled with the week number and
                                 ' year of the next 1 January, unless that 1 January is also in
-                                ' week 53.
+                                ' week 53, which keeps the week's own year.
                                 If curWeekPos = 53 Then
                                     nxtWeekPos = DatePart("ww", DateSerial(Year(stdate) + 1, 1, 1), vbMonday, vbFirstFourDays)
                                     If nxtWeekPos < curWeekPos Then
                                         curWeekPos = nxtWeekPos
                                         yearSelected = Year(DateSerial(Year(stdate) + 1, 1, 1))
+                                    Else
+                                        yearSelected = Year(stdate)
                                     End If
                                 Else
                                     yearSelected = Year(stdate)
@@ -118,6 +121,8 @@ Partial Public Class UserFormBuildRollingPlan
                                     If nxtWeekPos < curWeekPos Then
                                         curWeekPos = nxtWeekPos
                                         yearSelected = Year(DateSerial(Year(stdate) + 1, 1, 1))
+                                    Else
+                                        yearSelected = Year(stdate)
                                     End If
                                 Else
                                     yearSelected = Year(stdate)

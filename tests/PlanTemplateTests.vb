@@ -47,4 +47,19 @@ Public Class PlanTemplateTests
         End Using
     End Sub
 
+    ' Weekly buckets, weeks as the dialog's own week function counts them (Monday first, first four-day week).
+    <Theory>
+    <InlineData("2027", "1", "2027-W01", "2027-W02")>  ' 1 January 2027 is a Friday: week 1 begins on Monday 4 January
+    <InlineData("2026", "53", "2026-W53", "2027-W01")> ' 2026 has 53 weeks, and 1 January 2027 still lies in its week 53
+    Public Sub WeeklyBucketsAreLabelledWithTheirYearAndWeek(year As String, week As String, first As String, second As String)
+        Using s As New Session()
+            s.BehindLicence()
+            BuildFile(s)
+            TypeWorkCentersAndSkus(s)
+            s.Answering("OK").Filling(Buckets(4, year, week, "2")).Press("AdxRibbonButtonBuildRolPlanTemp")
+            Dim ws As Worksheet = s.Sheet("Main.RollingPlan")
+            Assert.Equal({first, second}, {Value(ws, 2, 6), Value(ws, 2, 8)})
+        End Using
+    End Sub
+
 End Class
