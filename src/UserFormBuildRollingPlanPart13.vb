@@ -12,6 +12,7 @@ Partial Public Class UserFormBuildRollingPlan
     ''' in row 2. Two capacity columns per bucket follow after those.
     ''' </summary>
     Public Sub BuildRollingPlanMain(ByVal BucketType As String, ByRef arrBuckets As Object)
+        Dim objRefsheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
 
         Try
 
@@ -76,7 +77,6 @@ Partial Public Class UserFormBuildRollingPlan
                                 ' The bucket type goes into C3.
                                 objRollingPlansheet.Cells(FirstRow - 2, fcol - 1).value = BucketType
 
-                                Dim objRefsheet As Microsoft.Office.Interop.Excel.Worksheet
                                 objRefsheet = objApplication.ActiveWorkbook.Worksheets(_ref_Worksheet_Name)
 
                                 If objRefsheet IsNot Nothing Then
@@ -277,7 +277,7 @@ Partial Public Class UserFormBuildRollingPlan
 
                                             If arrCurrentSKUsCurrentRows IsNot Nothing Then
                                                 Dim currentSKUsLines As Long
-                                                Dim indexArray As Long = 1
+                                                Dim indexArray As Long = UBound(arrCurrentSKUsCurrentRows, 1)
                                                 Dim lrow As Long = UBound(arrCurrentSKUsCurrentRows, 2)
                                                 ' The last column of the sorted block holds the
                                                 ' pivot's grand total per column B value. Since
@@ -876,6 +876,7 @@ Partial Public Class UserFormBuildRollingPlan
                                     ' sheet while code can still write to it.
                                     objRefsheet.Protect("SHEET_PASSWORD_PLACEHOLDER", UserInterfaceOnly:=True, AllowFormattingCells:=True, AllowFormattingColumns:=True, AllowFormattingRows:=False, AllowInsertingColumns:=False, AllowInsertingRows:=False, AllowInsertingHyperlinks:=False, AllowDeletingColumns:=False, AllowDeletingRows:=True, AllowSorting:=True, AllowFiltering:=True, AllowUsingPivotTables:=False)
                                     ReleaseComObject(objRefsheet)
+                                    objRefsheet = Nothing
                                 End If
 
                                 ' Calculation is still manual here, so the plan is calculated once
@@ -917,6 +918,9 @@ Partial Public Class UserFormBuildRollingPlan
             End If
 
         Catch ex As Exception
+            ' A step that fails after the reference sheet was unprotected leaves it protected again,
+            ' as the build does when it ends.
+            If objRefsheet IsNot Nothing Then objRefsheet.Protect("SHEET_PASSWORD_PLACEHOLDER", UserInterfaceOnly:=True, AllowFormattingCells:=True, AllowFormattingColumns:=True, AllowFormattingRows:=False, AllowInsertingColumns:=False, AllowInsertingRows:=False, AllowInsertingHyperlinks:=False, AllowDeletingColumns:=False, AllowDeletingRows:=True, AllowSorting:=True, AllowFiltering:=True, AllowUsingPivotTables:=False)
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Build Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()

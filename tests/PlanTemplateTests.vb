@@ -62,4 +62,23 @@ Public Class PlanTemplateTests
         End Using
     End Sub
 
+    ' A work centre typed as a number next to one typed as text stops the build with a message; the reference
+    ' sheet, unprotected for the build, is protected again.
+    <Fact>
+    Public Sub AFailedBuildLeavesTheReferenceSheetProtected()
+        Using s As New Session()
+            s.BehindLicence()
+            BuildFile(s)
+            TypeRows(s.Sheet("Basic.WorkCentersAndSkus"), 3, {{100, 1001, "Widget A", 100, 0.8, 1, 50}, {"WC2", 1003, "Widget C", 200, 0.9, 1, 100}})
+            Dim shown As Integer = s.Messages.Count
+            s.Answering("OK").Filling(Buckets(3, "2025", "1", "4")).Press("AdxRibbonButtonBuildRolPlanTemp")
+            Assert.Contains(s.Messages.Skip(shown), Function(m) m.Contains("WC2"))
+            Dim saved As String = IO.Path.Combine(IO.Path.GetTempPath(), "failedbuild.xlsx")
+            s.App.ActiveWorkbook.SaveAs(saved)
+            Using book As New ClosedXML.Excel.XLWorkbook(saved)
+                Assert.True(book.Worksheet("Basic.WorkCentersAndSkus").IsProtected)
+            End Using
+        End Using
+    End Sub
+
 End Class
