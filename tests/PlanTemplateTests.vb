@@ -47,4 +47,38 @@ Public Class PlanTemplateTests
         End Using
     End Sub
 
+    ' Weekly buckets, weeks as the dialog's own week function counts them (Monday first, first four-day week).
+    <Theory>
+    <InlineData("2027", "1", "2027-W01", "2027-W02")>  ' 1 January 2027 is a Friday: week 1 begins on Monday 4 January
+    <InlineData("2026", "53", "2026-W53", "2027-W01")> ' 2026 has 53 weeks, and 1 January 2027 still lies in its week 53
+    Public Sub WeeklyBucketsAreLabelledWithTheirYearAndWeek(year As String, week As String, first As String, second As String)
+        Using s As New Session()
+            s.BehindLicence()
+            BuildFile(s)
+            TypeWorkCentersAndSkus(s)
+            s.Answering("OK").Filling(Buckets(4, year, week, "2")).Press("AdxRibbonButtonBuildRolPlanTemp")
+            Dim ws As Worksheet = s.Sheet("Main.RollingPlan")
+            Assert.Equal({first, second}, {Value(ws, 2, 6), Value(ws, 2, 8)})
+        End Using
+    End Sub
+
+    ' A work centre typed as a number next to one typed as text stops the build with a message; the reference
+    ' sheet, unprotected for the build, is protected again.
+    <Fact>
+    Public Sub AFailedBuildLeavesTheReferenceSheetProtected()
+        Using s As New Session()
+            s.BehindLicence()
+            BuildFile(s)
+            TypeRows(s.Sheet("Basic.WorkCentersAndSkus"), 3, {{100, 1001, "Widget A", 100, 0.8, 1, 50}, {"WC2", 1003, "Widget C", 200, 0.9, 1, 100}})
+            Dim shown As Integer = s.Messages.Count
+            s.Answering("OK").Filling(Buckets(3, "2025", "1", "4")).Press("AdxRibbonButtonBuildRolPlanTemp")
+            Assert.Contains(s.Messages.Skip(shown), Function(m) m.Contains("WC2"))
+            Dim saved As String = IO.Path.Combine(IO.Path.GetTempPath(), "failedbuild.xlsx")
+            s.App.ActiveWorkbook.SaveAs(saved)
+            Using book As New ClosedXML.Excel.XLWorkbook(saved)
+                Assert.True(book.Worksheet("Basic.WorkCentersAndSkus").IsProtected)
+            End Using
+        End Using
+    End Sub
+
 End Class
