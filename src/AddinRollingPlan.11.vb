@@ -232,7 +232,7 @@ Partial Public Class AddinRollingPlan
                                             parseNumba = CLng(arrRollingPlan(Row, 2))
                                             strCell = parseNumba.ToString()
                                         Else
-                                            strCell = arrRollingPlan(Row, 2).ToString
+                                            strCell = CStr(arrRollingPlan(Row, 2))
                                         End If
                                         If strCell = arrDictionary(14, 1) Then
                                             If bWCInit = True Then

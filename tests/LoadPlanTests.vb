@@ -29,6 +29,17 @@ Public Class LoadPlanTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LoadsWithANoteTypedInColumnBBelowThePlan()
+        Using s As New Session()
+            s.BehindLicence()
+            Dim ws As Worksheet = SavedExamplePlan(s)
+            ws.Cells(13, 2) = "checked"
+            s.Answering("OK").Filling(Choose({}, {})).Press("AdxRibbonButtonLoadPlan")
+            Assert.Equal({50.0, 150.0, 90.0}, {Planned(ws, 6, 6), Planned(ws, 9, 6), Planned(ws, 6, 8)})
+        End Using
+    End Sub
+
     ' The example plan with quantities, saved, then its planned cells emptied by hand.
     Private Shared Function SavedExamplePlan(s As Session) As Worksheet
         Dim ws As Worksheet = BuildExamplePlan(s)
