@@ -212,14 +212,13 @@ Partial Public Class AddinRollingPlan
                                                             End With
 
 
-                                                            ' Same layout as the first pass but summing RowNum,
-                                                            ' so each rngpt4 cell holds the source row index
-                                                            ' behind the same rngpt3 cell. That index points at
-                                                            ' the right row only when a single source row feeds
-                                                            ' the cell.
+                                                            ' Same layout as the first pass but with the largest
+                                                            ' RowNum, so each rngpt4 cell holds a source row index
+                                                            ' behind the same rngpt3 cell (the last one when several
+                                                            ' source rows feed the cell).
                                                             With pTable1.PivotFields(vRngval4)
                                                                 .Orientation = XlPivotFieldOrientation.xlDataField
-                                                                .Function = XlConsolidationFunction.xlSum
+                                                                .Function = XlConsolidationFunction.xlMax
                                                             End With
 
                                                             pT3select1.Formula = "=COUNTA(A:A)+2"

@@ -34,4 +34,18 @@ Public Class CalcStocksTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TwoRecordsOfOneSkuAndBucketLeaveTheOtherRowsAlone()
+        Using s As New Session()
+            s.BehindLicence()
+            BuildFile(s)
+            Dim ws As Worksheet = s.Activate("Basic.Demand")
+            TypeRows(ws, 3, {{"2025-M01", 1001, "Widget A", 80, 0.5, 1}, {"2025-M01", 1001, "Widget A", 20, 0.5, 2}, {"2025-M02", 1001, "Widget A", 90, 0.5, 7}})
+            s.Press("AdxRibbonButtonCalcStocks")
+            Assert.Contains("Stock Constraints calculation done!", s.Messages)
+            Assert.Equal(45.0, Value(ws, 4, 6))
+            Assert.Equal(7.0, Value(ws, 5, 6))
+        End Using
+    End Sub
+
 End Class

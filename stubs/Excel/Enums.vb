@@ -15,6 +15,7 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
     Public Enum XlConsolidationFunction
         xlCount = -4112
+        xlMax = -4136
         xlSum = -4157
     End Enum
     Public Enum XlDeleteShiftDirection

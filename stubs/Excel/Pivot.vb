@@ -385,7 +385,7 @@ Namespace Microsoft.Office.Interop.Excel
                                                                              Next
                                                                              Return t.Result(fn)
                                                                          End Function
-            Dim caption As String = If(fn = XlConsolidationFunction.xlSum, "Sum of ", "Count of ") & data.Name
+            Dim caption As String = If(fn = XlConsolidationFunction.xlSum, "Sum of ", If(fn = XlConsolidationFunction.xlMax, "Max of ", "Count of ")) & data.Name
 
             If r = 0 Then
                 put(r0, c0, caption)
@@ -515,8 +515,8 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
             Set(value As XlConsolidationFunction)
                 If Not IsData Then Throw PivotSupport.ExcelError("Unable to set the Function property of the PivotField class")
-                If value <> XlConsolidationFunction.xlCount AndAlso value <> XlConsolidationFunction.xlSum Then
-                    Throw New NotSupportedException("The pivot-table stand-in computes Count and Sum only.")
+                If value <> XlConsolidationFunction.xlCount AndAlso value <> XlConsolidationFunction.xlSum AndAlso value <> XlConsolidationFunction.xlMax Then
+                    Throw New NotSupportedException("The pivot-table stand-in computes Count, Sum and Max only.")
                 End If
                 DataFunction = value
                 Table.Refresh()
@@ -592,16 +592,18 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
     End Class
 
-    ''' <summary>Count (non-empty values) and Sum (numbers) of the records falling in one cell of the output.</summary>
+    ''' <summary>Count (non-empty values), Sum and Max (numbers) of the records falling in one cell of the output.</summary>
     Friend Class PivotAccumulator
         Private _count As Integer
         Private _sum As Double
+        Private _max As Double?
 
         Friend Sub Add(v As Object)
             If v Is Nothing Then Return
             _count += 1
             If TypeOf v Is Double Then
                 _sum += CDbl(v)
+                _max = Math.Max(If(_max, CDbl(v)), CDbl(v))
             ElseIf TypeOf v Is Date Then
                 _sum += CDate(v).ToOADate()
             End If
@@ -610,12 +612,14 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub Merge(o As PivotAccumulator)
             _count += o._count
             _sum += o._sum
+            If o._max.HasValue Then _max = Math.Max(If(_max, o._max.Value), o._max.Value)
         End Sub
 
         ''' <summary>Nothing (an empty cell) when no record with a value falls here.</summary>
         Friend Function Result(fn As XlConsolidationFunction) As Object
             If _count = 0 Then Return Nothing
             If fn = XlConsolidationFunction.xlCount Then Return CDbl(_count)
+            If fn = XlConsolidationFunction.xlMax Then Return If(_max, 0.0)
             Return _sum
         End Function
     End Class
