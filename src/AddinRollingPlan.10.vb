@@ -62,9 +62,9 @@ Partial Public Class AddinRollingPlan
         Dim l3y2 As Integer
 
 
-        Try
+        Dim ws1 As Object
 
-            Dim ws1 As Object
+        Try
 
             ws1 = ExcelApp.ActiveWorkbook.Worksheets.Item(arrWorksheetNames(4)) 'Sheets('Supply & Demand')
 
@@ -490,6 +490,10 @@ Partial Public Class AddinRollingPlan
         Catch excError As Exception
             ' Any error, including an unknown sheet name, ends here with its message shown.
             MsgBox(excError.Message, vbExclamation + vbOKOnly, "Calculate Stock Constraints")
+            ' Puts back the helper column, the helper sheet and the protection as the success path does.
+            If Not rngAux Is Nothing Then rngAux.EntireColumn(rngAux.Columns.Count).Clear() : rngAux.EntireColumn(rngAux.Columns.Count).hidden = False
+            If Not wrkTarget Is Nothing Then wrkTarget.Cells.Clear()
+            If Not ws1 Is Nothing Then ws1.Protect("SHEET-PROTECTION-PASSWORD", , , , True, True, True, False, False, False, False, True, True, True, True, True)
             GC.Collect()
             GC.WaitForPendingFinalizers()
             Exit Sub

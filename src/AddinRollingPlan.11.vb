@@ -29,9 +29,8 @@ Partial Public Class AddinRollingPlan
         'Loop through array
         DmndAddress = 0
 
-        ' Arrays whose first upper bound is 1 or less are not searched, so a single-row array
-        ' always gives 0.
-        If UBound(arrDmnd, 1) > 1 Then
+        ' Arrays whose first upper bound is below 1 are not searched.
+        If UBound(arrDmnd, 1) >= 1 Then
             For i As Integer = LBound(arrDmnd, 1) To UBound(arrDmnd, 1)
                 ' If either ID is Nothing, no row can match and the result stays 0.
                 If Not skuID Is Nothing And Not BucketID Is Nothing Then
@@ -170,6 +169,7 @@ Partial Public Class AddinRollingPlan
                                 ' Reads from A2, so array row r is sheet row r + 1. With NumRows =
                                 ' 50 and NumCols = 20, the block read is A2:U52.
                                 arrRollingPlan = .Range(.Cells(2, 1), .Cells(CLng(.Cells(1, 1).Value + 2), CLng(.Cells(1, 3).Value + 1))).Value
+                                ReleaseComObject(xlSourcing)
 
                                 If Not arrRollingPlan Is Nothing Then
 
@@ -262,6 +262,7 @@ Partial Public Class AddinRollingPlan
 
 
                             Else
+                                ReleaseComObject(xlSourcing)
                                 Return False
                             End If
 
@@ -269,6 +270,7 @@ Partial Public Class AddinRollingPlan
                     End If
 
                     ' This is reached when A1 or C1 did not hold a number.
+                    ReleaseComObject(xlSourcing)
                     Return False
 
                 End With
