@@ -62,9 +62,9 @@ Partial Public Class AddinRollingPlan
         Dim l3y2 As Integer
 
 
-        Try
+        Dim ws1 As Object
 
-            Dim ws1 As Object
+        Try
 
             ws1 = ExcelApp.ActiveWorkbook.Worksheets.Item(arrWorksheetNames(4)) 'Sheets('Supply & Demand')
 
@@ -212,14 +212,13 @@ Partial Public Class AddinRollingPlan
                                                             End With
 
 
-                                                            ' Same layout as the first pass but summing RowNum,
-                                                            ' so each rngpt4 cell holds the source row index
-                                                            ' behind the same rngpt3 cell. That index points at
-                                                            ' the right row only when a single source row feeds
-                                                            ' the cell.
+                                                            ' Same layout as the first pass but with the largest
+                                                            ' RowNum, so each rngpt4 cell holds a source row index
+                                                            ' behind the same rngpt3 cell (the last one when several
+                                                            ' source rows feed the cell).
                                                             With pTable1.PivotFields(vRngval4)
                                                                 .Orientation = XlPivotFieldOrientation.xlDataField
-                                                                .Function = XlConsolidationFunction.xlSum
+                                                                .Function = XlConsolidationFunction.xlMax
                                                             End With
 
                                                             pT3select1.Formula = "=COUNTA(A:A)+2"
@@ -491,6 +490,10 @@ Partial Public Class AddinRollingPlan
         Catch excError As Exception
             ' Any error, including an unknown sheet name, ends here with its message shown.
             MsgBox(excError.Message, vbExclamation + vbOKOnly, "Calculate Stock Constraints")
+            ' Puts back the helper column, the helper sheet and the protection as the success path does.
+            If Not rngAux Is Nothing Then rngAux.EntireColumn(rngAux.Columns.Count).Clear() : rngAux.EntireColumn(rngAux.Columns.Count).hidden = False
+            If Not wrkTarget Is Nothing Then wrkTarget.Cells.Clear()
+            If Not ws1 Is Nothing Then ws1.Protect("SHEET-PROTECTION-PASSWORD", , , , True, True, True, False, False, False, False, True, True, True, True, True)
             GC.Collect()
             GC.WaitForPendingFinalizers()
             Exit Sub
