@@ -7,15 +7,7 @@ Imports Microsoft.Office.Interop.Excel
 Partial Public Class AddinRollingPlan
     Inherits ADXAddinModule
 
-#Region "Declarations"
-    'EXCLUDE
-    '/EXCLUDE
-
-#End Region
-
 #Region "Build Rolling Plan File Methods"
-    'EXCLUDE
-    'OK!
     Private Sub BuildRollingPlanWkshHeaders(ByVal rwRangeIni As Integer, ByVal rwRangeFin As Integer, ByVal clRange As Integer, ByVal wkshTo As Excel.Worksheet, ByVal wkshFrom As Excel.Worksheet)
         Try
             'Declarations
@@ -146,7 +138,6 @@ Partial Public Class AddinRollingPlan
         End Try
     End Sub
 
-    'OK!
     Private Sub BuildButtonEnableMatrix()
         Try
             Dim i As Integer

@@ -8,10 +8,6 @@ Imports System.Windows.Forms
 Partial Public Class AddinRollingPlan
     Inherits AddinExpress.MSO.ADXAddinModule
 
-#Region " Ribbon and Toolbar button properties "
-
-#End Region
-
 #Region "AddinExpress Ribbon Control Events"
 
     Private Sub AdxRibbonButtonClearConstr_OnClick(ByVal sender As Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As Boolean) Handles AdxRibbonButtonClearConstr.OnClick

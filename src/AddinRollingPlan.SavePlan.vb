@@ -7,7 +7,7 @@ Imports Excel = Microsoft.Office.Interop.Excel
 Partial Public Class AddinRollingPlan
    Inherits AddinExpress.MSO.ADXAddinModule
 
-#Region "clsPlanSetup events"
+#Region "Save Plan"
 
    Private Sub AdxRibbonButtonSavePlan_OnClick(ByVal sender As System.Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As System.Boolean) Handles AdxRibbonButtonSavePlan.OnClick
       Try
