@@ -109,11 +109,11 @@ Partial Public Class AddinRollingPlan
                     End If
 
                 Else
-                    MsgBox("There are missing worksheets in the Rolling Plan File. Please, rebuild!", 48, "Build Rolling Plan")
+                    MsgBox("There are missing worksheets in the Rolling Plan File. Please, rebuild!", MsgBoxStyle.Exclamation, "Build Rolling Plan")
                 End If
             End If
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
             ' Forces collection of wrappers left by the failed code so their Excel references are
             ' released.
@@ -131,11 +131,11 @@ Partial Public Class AddinRollingPlan
                     CalcDemandStockConstraints()
                     ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
                 Else
-                    MsgBox("There are missing worksheets in the Rolling Plan File. Please, rebuild!", 48, "Build Rolling Plan")
+                    MsgBox("There are missing worksheets in the Rolling Plan File. Please, rebuild!", MsgBoxStyle.Exclamation, "Build Rolling Plan")
                 End If
             End If
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
             GC.Collect()
             GC.WaitForPendingFinalizers()
@@ -169,7 +169,7 @@ Partial Public Class AddinRollingPlan
             End If
 
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -196,7 +196,7 @@ Partial Public Class AddinRollingPlan
             End If
 
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -268,7 +268,7 @@ Partial Public Class AddinRollingPlan
                 End With
             End If
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -341,7 +341,7 @@ Partial Public Class AddinRollingPlan
                 End With
             End If
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -404,7 +404,7 @@ Partial Public Class AddinRollingPlan
                 End With
             End If
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
