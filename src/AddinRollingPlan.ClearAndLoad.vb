@@ -156,14 +156,14 @@ Partial Public Class AddinRollingPlan
                 ' Only keys 1 and 2 enable the buttons. Any other result leaves them unchanged.
                 If intLicensekey > 0 AndAlso intLicensekey < 3 Then
                     If Not aSheet Is Nothing Then
-                        EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
+                        EnableActiveWorksheetButtons(aSheet)
                         ReleaseComObject(aSheet)
                     End If
                     Exit Sub
                 End If
             Else
                 If Not aSheet Is Nothing Then
-                    EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
+                    EnableActiveWorksheetButtons(aSheet)
                     ReleaseComObject(aSheet)
                 End If
             End If
@@ -183,14 +183,14 @@ Partial Public Class AddinRollingPlan
                 Dim intLicensekey As Integer = RibbonLicenseManager("", 1)
                 If intLicensekey > 0 AndAlso intLicensekey < 3 Then
                     If Not aSheet Is Nothing Then
-                        EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
+                        EnableActiveWorksheetButtons(aSheet)
                         ReleaseComObject(aSheet)
                     End If
                     Exit Sub
                 End If
             Else
                 If Not aSheet Is Nothing Then
-                    EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
+                    EnableActiveWorksheetButtons(aSheet)
                     ReleaseComObject(aSheet)
                 End If
             End If

@@ -364,7 +364,7 @@ Partial Public Class AddinRollingPlan
 
                                                                                 If Not IsNothing(rngpt4(row1, arrSelect3(arrxSelect3))) Then
                                                                                     If IsNumeric(rngpt4(row1, arrSelect3(arrxSelect3))) Then
-                                                                                        co1 = CType(CType(rngpt4(row1, arrSelect3(arrxSelect3)), Long), Long)
+                                                                                        co1 = CType(rngpt4(row1, arrSelect3(arrxSelect3)), Long)
                                                                                     Else
                                                                                         ' Nothing assigned to a Long gives 0, so blank or
                                                                                         ' text cells fail the co1 > 0 test and leave the row
