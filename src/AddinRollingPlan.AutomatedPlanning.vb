@@ -23,22 +23,14 @@ Partial Public Class AddinRollingPlan
 
                 Dim UserFormAutomaticPlanning As UserFormAutomaticPlanning = New UserFormAutomaticPlanning
 
-                Dim strlb As Integer
-                Dim strub As Integer
-
-                strlb = LBound(plnCols)
-                strub = UBound(plnCols)
-
                 With UserFormAutomaticPlanning
-                    For i = strlb To strub
+                    For i = LBound(plnCols) To UBound(plnCols)
                         ' rowHeaders is read as (row, column) with 1-based indices. The bucket
                         ' labels come from row 1 of each planning column.
                         .ListBoxTimeBuckets.Items.Add(rowHeaders.GetValue(1, plnCols(i)))
                     Next
 
-                    strlb = LBound(WC)
-                    strub = UBound(WC)
-                    For i = strlb To strub
+                    For i = LBound(WC) To UBound(WC)
                         ' Work center labels come from column 1 of each work center row.
                         .ListBoxWorkCenters.Items.Add(rowHeaders.GetValue(WC(i), 1))
                     Next
@@ -122,10 +114,6 @@ Partial Public Class AddinRollingPlan
         Dim plnCols() As Long = Nothing
         Dim WC() As Long = Nothing
         Dim ReqTimes() As Long = Nothing
-        Dim Values() As Long = Nothing
-        Dim times() As Long = Nothing
-        Dim mockPlanningIndexes() As Long = Nothing
-        Dim actualPlanningIndexes() As Long = Nothing
 
         Dim startRowOfFromColumnLimit As Integer
         Dim firstTimeIdColIndex As Integer

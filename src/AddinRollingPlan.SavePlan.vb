@@ -32,7 +32,6 @@ Partial Public Class AddinRollingPlan
             Dim strRollingPlanType As String = ""
 
             Dim datasheet_activeRow As Integer = 5
-            Dim mappingsheet_activeRow As Integer = 4
 
             Dim wsRollingPlan As Object = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(1))
             If Not wsRollingPlan Is Nothing Then

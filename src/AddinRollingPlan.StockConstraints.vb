@@ -58,8 +58,6 @@ Partial Public Class AddinRollingPlan
         Dim intX As Integer
         Dim intY As Integer
         Dim l1 As Long
-        Dim l3y1 As Integer
-        Dim l3y2 As Integer
 
 
         Dim ws1 As Object
@@ -306,9 +304,6 @@ Partial Public Class AddinRollingPlan
                                                                         boolSelect1 = True
 
                                                                         ReDim arrSelect3(0)
-
-                                                                        l3y1 = rngpt4.GetLowerBound(1)
-                                                                        l3y2 = rngpt4.GetUpperBound(1)
 
                                                                         For intX = rngpt4.GetLowerBound(1) + 1 To rngpt4.GetUpperBound(1) - 1 'like between word
 
