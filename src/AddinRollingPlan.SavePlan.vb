@@ -18,37 +18,37 @@ Partial Public Class AddinRollingPlan
          If CheckRollingPlanFileStructure(ExcelApp.ActiveWorkbook) Then
             ExcelApp.Calculation = Excel.XlCalculation.xlCalculationManual
 
-            Dim arrSBU As Object(,) = Nothing
-            Dim arrPL As Object = Nothing
+            Dim arrRollingPlan As Object(,) = Nothing
+            Dim arrDictionary As Object = Nothing
 
-            Dim arrLOB() As Long = Nothing
-            Dim arrPlanRangesBegin() As Long = Nothing
-            Dim arrPlanRangesEnd() As Long = Nothing
+            Dim arrWorkCenters() As Long = Nothing
+            Dim arrPlannedCols() As Long = Nothing
+            Dim arrReqTimes() As Long = Nothing
 
-            Dim lngLastKnownWeek As Long
-            Dim lngLastKnownYear As Long
+            Dim lngNumCols As Long
+            Dim lngNumRows As Long
 
             Dim strRollingPlanName As String = ""
             Dim strRollingPlanType As String = ""
 
             Dim datasheet_activeRow As Integer = 5
 
-            Dim wsRollingPlan As Object = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(1))
-            If Not wsRollingPlan Is Nothing Then
-               Dim wsDefinedNames As Object = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(0))
-               If Not wsDefinedNames Is Nothing Then
-                  wsDefinedNames.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl")
+            Dim wsPlans As Object = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(1))
+            If Not wsPlans Is Nothing Then
+               Dim wsRollingPlan As Object = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(0))
+               If Not wsRollingPlan Is Nothing Then
+                  wsRollingPlan.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl")
 
-                  strRollingPlanName = wsDefinedNames.cells(4, 3).Value
-                  strRollingPlanType = wsDefinedNames.cells(3, 3).Value
+                  strRollingPlanName = wsRollingPlan.cells(4, 3).Value
+                  strRollingPlanType = wsRollingPlan.cells(3, 3).Value
 
                   ' The fifth argument, UserInterfaceOnly, keeps the sheet locked for users while
                   ' the add-in can still change it.
-                  wsDefinedNames.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl", , , , True, False, True, True, False, False, False, False, False, False, True, False)
-                  ReleaseComObject(wsDefinedNames)
+                  wsRollingPlan.Protect("plann!ngT0olsPr0tect!onR0ll!ngPl@nTmpl", , , , True, False, True, True, False, False, False, False, False, False, True, False)
+                  ReleaseComObject(wsRollingPlan)
                End If
 
-               With wsRollingPlan
+               With wsPlans
 
                   .Unprotect("plann!ngT0olsPr0tect!onPl@ns")
 
@@ -82,7 +82,7 @@ Partial Public Class AddinRollingPlan
                                  .Range(.Cells(1, 1), .Cells(1, 1)).Calculate()
                                  lngNextID = .Cells(1, 1).Value
 
-                                 If GetRollingPlan(arrSBU, arrPL, arrLOB, arrPlanRangesBegin, arrPlanRangesEnd, lngLastKnownYear, lngLastKnownWeek) Then
+                                 If GetRollingPlan(arrRollingPlan, arrDictionary, arrWorkCenters, arrPlannedCols, arrReqTimes, lngNumRows, lngNumCols) Then
                                     ' An empty plan type writes nothing and shows no message.
                                     If strRollingPlanType <> "" Then
 
@@ -90,24 +90,24 @@ Partial Public Class AddinRollingPlan
 
                                        Dim i As Integer, j As Integer
 
-                                       ' Each plan range writes one row per business-unit row from
-                                       ' row 5 up. For example, 3 ranges and rows 5 to 14 give 30
+                                       ' Each planned column writes one row per plan row from row 5
+                                       ' up. For example, 3 planned columns and rows 5 to 14 give 30
                                        ' new rows.
-                                       For i = LBound(arrPlanRangesBegin) To UBound(arrPlanRangesBegin)
-                                          For j = datasheet_activeRow To UBound(arrSBU)
+                                       For i = LBound(arrPlannedCols) To UBound(arrPlannedCols)
+                                          For j = datasheet_activeRow To UBound(arrRollingPlan)
                                              .Cells(lngID, 1) = strRollingPlanName
                                              .Cells(lngID, 2) = strRollingPlanType
-                                             ' Row 1 of the range's begin column supplies the plan
-                                             ' line label.
-                                             .Cells(lngID, 3) = arrSBU(1, arrPlanRangesBegin(i))
-                                             .Cells(lngID, 4) = arrSBU(j, 1)
-                                             .Cells(lngID, 5) = arrSBU(j, 2)
-                                             .Cells(lngID, 6) = arrSBU(j, 3)
-                                             .Cells(lngID, 7) = arrSBU(j, arrPlanRangesBegin(i))
-                                             .Cells(lngID, 8) = arrSBU(j, arrPlanRangesEnd(i))
-                                             ' The column right after the range end is stored as
-                                             ' the ninth field.
-                                             .Cells(lngID, 9) = arrSBU(j, arrPlanRangesEnd(i) + 1)
+                                             ' Row 1 of the planned column supplies the time bucket
+                                             ' label.
+                                             .Cells(lngID, 3) = arrRollingPlan(1, arrPlannedCols(i))
+                                             .Cells(lngID, 4) = arrRollingPlan(j, 1)
+                                             .Cells(lngID, 5) = arrRollingPlan(j, 2)
+                                             .Cells(lngID, 6) = arrRollingPlan(j, 3)
+                                             .Cells(lngID, 7) = arrRollingPlan(j, arrPlannedCols(i))
+                                             .Cells(lngID, 8) = arrRollingPlan(j, arrReqTimes(i))
+                                             ' The column right after the required-time column is
+                                             ' stored as the ninth field.
+                                             .Cells(lngID, 9) = arrRollingPlan(j, arrReqTimes(i) + 1)
                                              lngID = lngID + 1
                                           Next
                                        Next
@@ -138,7 +138,7 @@ Partial Public Class AddinRollingPlan
                   .Protect("plann!ngT0olsPr0tect!onPl@ns", , , , True, True, True, False, False, False, False, False, True, True, True, False)
                End With
 
-               ReleaseComObject(wsRollingPlan)
+               ReleaseComObject(wsPlans)
             End If
 
             ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
