@@ -228,16 +228,16 @@ Partial Public Class AddinRollingPlan
                     Else
                         Dim res
 
-                        Dim intRowStart As Integer = 1
-                        ' Despite its name, intRowStart is used as the column of the helper cell
+                        Dim intHelperCol As Integer = 1
+                        ' intHelperCol is the column of the helper cell
                         ' in row 1. The Parameters constraints sheet counts column A, so the
                         ' formula is placed in B1 instead of A1, where it would count itself.
                         If wksh.Name = arrWorksheetNames(7) Then
-                            intRowStart = 2
+                            intHelperCol = 2
                         End If
 
                         ' Calculate number of rows containing data in wksh
-                        Dim rngData As Excel.Range = .Range(.Cells(1, intRowStart), .Cells(1, intRowStart))
+                        Dim rngData As Excel.Range = .Range(.Cells(1, intHelperCol), .Cells(1, intHelperCol))
                         If Not rngData Is Nothing Then
                             With rngData
                                 ' Calculate number of rows
