@@ -278,16 +278,16 @@ Partial Public Class AddinRollingPlan
     Public Sub ClearRollingPlan()
         Try
             Dim rngRollingPlan(,) As Object = Nothing
-            Dim RP_constr(,) As Object = Nothing
+            Dim arrDictionary(,) As Object = Nothing
             Dim arrCols() As Long = Nothing
-            Dim arrRows() As Long = Nothing
-            Dim idxCols() As Long = Nothing
+            Dim arrReqTimes() As Long = Nothing
+            Dim arrWorkCenters() As Long = Nothing
             Dim RollingPlan_Rows As Long
             Dim RollingPlan_Cols As Long
             Dim intRow As Integer
             Dim intCol As Integer
             ' The form is shown only when GetRollingPlan returns True.
-            If GetRollingPlan(rngRollingPlan, RP_constr, idxCols, arrCols, arrRows, RollingPlan_Rows, RollingPlan_Cols) = True Then
+            If GetRollingPlan(rngRollingPlan, arrDictionary, arrWorkCenters, arrCols, arrReqTimes, RollingPlan_Rows, RollingPlan_Cols) = True Then
                 Dim userFormClearPlan As New UserFormClearPlan()
                 With userFormClearPlan
 
@@ -298,9 +298,9 @@ Partial Public Class AddinRollingPlan
                         .ListBoxTimeBuckets.Items.Add(rngRollingPlan(1, arrCols(intCol)))
                     Next
                     ' Populate the Work Centers to be displayed in the listbox
-                    For intRow = LBound(idxCols) To UBound(idxCols)
-                        ' Column 1 holds the work center names. idxCols supplies row indices here.
-                        .ListBoxWorkCenters.Items.Add(rngRollingPlan(idxCols(intRow), 1))
+                    For intRow = LBound(arrWorkCenters) To UBound(arrWorkCenters)
+                        ' Column 1 holds the work center names at the rows in arrWorkCenters.
+                        .ListBoxWorkCenters.Items.Add(rngRollingPlan(arrWorkCenters(intRow), 1))
                     Next
                     ' Create form usersheet
                     .Tag = 0
@@ -319,7 +319,7 @@ Partial Public Class AddinRollingPlan
                     .ParamConstraints_Worksheet_Name = arrWorksheetNames(7)
 
                     .plnCols = arrCols
-                    .WC = idxCols
+                    .WC = arrWorkCenters
                     ' Example: 40 plan rows and 12 plan columns give 42 and 13.
                     .RollingPlan_NumRows = RollingPlan_Rows + 2
                     .RollingPlan_NumCols = RollingPlan_Cols + 1
@@ -327,9 +327,9 @@ Partial Public Class AddinRollingPlan
                     ' which were assigned above. The collection frees the plan arrays before the
                     ' modal dialog opens.
                     rngRollingPlan = Nothing
-                    RP_constr = Nothing
+                    arrDictionary = Nothing
                     arrCols = Nothing
-                    idxCols = Nothing
+                    arrWorkCenters = Nothing
                     GC.Collect()
                     GC.WaitForPendingFinalizers()
 
@@ -350,15 +350,15 @@ Partial Public Class AddinRollingPlan
     Public Sub LoadRollingPlan()
         Try
             Dim rngRollingPlan(,) As Object = Nothing
-            Dim RP_constr(,) As Object = Nothing
+            Dim arrDictionary(,) As Object = Nothing
             Dim arrCols() As Long = Nothing
-            Dim arrRows() As Long = Nothing
-            Dim idxCols() As Long = Nothing
+            Dim arrReqTimes() As Long = Nothing
+            Dim arrWorkCenters() As Long = Nothing
             Dim RollingPlan_Rows As Long
             Dim RollingPlan_Cols As Long
             Dim intRow As Integer
             Dim intCol As Integer
-            If GetRollingPlan(rngRollingPlan, RP_constr, idxCols, arrCols, arrRows, RollingPlan_Rows, RollingPlan_Cols) = True Then
+            If GetRollingPlan(rngRollingPlan, arrDictionary, arrWorkCenters, arrCols, arrReqTimes, RollingPlan_Rows, RollingPlan_Cols) = True Then
                 Dim userFormClearPlan As New UserFormClearPlan()
                 With userFormClearPlan
 
@@ -367,8 +367,8 @@ Partial Public Class AddinRollingPlan
                         .ListBoxTimeBuckets.Items.Add(rngRollingPlan(1, arrCols(intCol)))
                     Next
                     ' Populate the Work Centers to be displayed in the listbox
-                    For intRow = LBound(idxCols) To UBound(idxCols)
-                        .ListBoxWorkCenters.Items.Add(rngRollingPlan(idxCols(intRow), 1))
+                    For intRow = LBound(arrWorkCenters) To UBound(arrWorkCenters)
+                        .ListBoxWorkCenters.Items.Add(rngRollingPlan(arrWorkCenters(intRow), 1))
                     Next
                     ' Create form usersheet
                     .Tag = 1
@@ -386,13 +386,13 @@ Partial Public Class AddinRollingPlan
                     .Param_Worksheet_Name = arrWorksheetNames(6)
                     .ParamConstraints_Worksheet_Name = arrWorksheetNames(7)
                     .plnCols = arrCols
-                    .WC = idxCols
+                    .WC = arrWorkCenters
                     .RollingPlan_NumRows = RollingPlan_Rows + 2
                     .RollingPlan_NumCols = RollingPlan_Cols + 1
                     rngRollingPlan = Nothing
-                    RP_constr = Nothing
+                    arrDictionary = Nothing
                     arrCols = Nothing
-                    idxCols = Nothing
+                    arrWorkCenters = Nothing
                     GC.Collect()
                     GC.WaitForPendingFinalizers()
 
