@@ -10,29 +10,29 @@ Partial Public Class AddinRollingPlan
 
 #Region "Methods"
     Public Sub AutomatedPlanning()
-        Dim rowHeaders(,) As Object = Nothing
-        Dim colHeaders(,) As Object = Nothing
+        Dim arrRollingPlan(,) As Object = Nothing
+        Dim arrDictionary(,) As Object = Nothing
         Dim plnCols() As Long = Nothing
         Dim WC() As Long = Nothing
         Dim ReqTimes() As Long = Nothing
-        Dim ReqNumPeriods As Long
-        Dim NumPeriods As Long
+        Dim NumRows As Long
+        Dim NumCols As Long
 
         Try
-            If GetRollingPlan(rowHeaders, colHeaders, WC, plnCols, ReqTimes, ReqNumPeriods, NumPeriods) Then
+            If GetRollingPlan(arrRollingPlan, arrDictionary, WC, plnCols, ReqTimes, NumRows, NumCols) Then
 
                 Dim UserFormAutomaticPlanning As UserFormAutomaticPlanning = New UserFormAutomaticPlanning
 
                 With UserFormAutomaticPlanning
                     For i = LBound(plnCols) To UBound(plnCols)
-                        ' rowHeaders is read as (row, column) with 1-based indices. The bucket
+                        ' arrRollingPlan is read as (row, column) with 1-based indices. The bucket
                         ' labels come from row 1 of each planning column.
-                        .ListBoxTimeBuckets.Items.Add(rowHeaders.GetValue(1, plnCols(i)))
+                        .ListBoxTimeBuckets.Items.Add(arrRollingPlan.GetValue(1, plnCols(i)))
                     Next
 
                     For i = LBound(WC) To UBound(WC)
                         ' Work center labels come from column 1 of each work center row.
-                        .ListBoxWorkCenters.Items.Add(rowHeaders.GetValue(WC(i), 1))
+                        .ListBoxWorkCenters.Items.Add(arrRollingPlan.GetValue(WC(i), 1))
                     Next
 
                     ' SELECT FIRST TAB
@@ -54,8 +54,8 @@ Partial Public Class AddinRollingPlan
                     .plnCols = plnCols
                     .WC = WC
                     .ReqTimes = ReqTimes
-                    .RollingPlan_NumRows = ReqNumPeriods + 2
-                    .RollingPlan_NumCols = NumPeriods + 1
+                    .RollingPlan_NumRows = NumRows + 2
+                    .RollingPlan_NumCols = NumCols + 1
 
                     .CheckBoxCapacityConstraint.Checked = False
                     .CheckBoxGlobalConstraint.Checked = False
@@ -74,8 +74,8 @@ Partial Public Class AddinRollingPlan
 
                     ' plnCols and WC were assigned to the form above, so the form still holds
                     ' these arrays after the locals are cleared.
-                    rowHeaders = Nothing
-                    colHeaders = Nothing
+                    arrRollingPlan = Nothing
+                    arrDictionary = Nothing
                     plnCols = Nothing
                     WC = Nothing
 
@@ -107,10 +107,10 @@ Partial Public Class AddinRollingPlan
     ''' block, rows 1–5 and columns 1–3, is locked except for cell (4, 3).
     ''' </summary>
     Private Sub LockRollingPlan(ByRef wrkshRollingPlan As Excel.Worksheet)
-        Dim ReqNumPeriods As Long
-        Dim NumPeriods As Long
-        Dim rowHeaders(,) As Object = Nothing
-        Dim colHeaders(,) As Object = Nothing
+        Dim NumRows As Long
+        Dim NumCols As Long
+        Dim arrRollingPlan(,) As Object = Nothing
+        Dim arrDictionary(,) As Object = Nothing
         Dim plnCols() As Long = Nothing
         Dim WC() As Long = Nothing
         Dim ReqTimes() As Long = Nothing
@@ -125,13 +125,13 @@ Partial Public Class AddinRollingPlan
             startRowOfFromColumnLimit = 5
             firstTimeIdColIndex = 4
 
-            If GetRollingPlan(rowHeaders, colHeaders, WC, plnCols, ReqTimes, ReqNumPeriods, NumPeriods) Then
+            If GetRollingPlan(arrRollingPlan, arrDictionary, WC, plnCols, ReqTimes, NumRows, NumCols) Then
 
                 If Not wrkshRollingPlan Is Nothing Then
                     With wrkshRollingPlan
-                        ' The AutoFilter covers row 5, columns 1 to NumPeriods, and sets no
+                        ' The AutoFilter covers row 5, columns 1 to NumCols, and sets no
                         ' criteria on field 1.
-                        .Range(.Cells(startRowOfFromColumnLimit, 1), .Cells(startRowOfFromColumnLimit, NumPeriods)).AutoFilter(Field:=1, _
+                        .Range(.Cells(startRowOfFromColumnLimit, 1), .Cells(startRowOfFromColumnLimit, NumCols)).AutoFilter(Field:=1, _
                                                                        Criteria1:=System.Reflection.Missing.Value, _
                                                                        Operator:=Excel.XlAutoFilterOperator.xlAnd, _
                                                                        Criteria2:=System.Reflection.Missing.Value, _
