@@ -200,10 +200,10 @@ Partial Public Class AddinRollingPlan
     End Function
 
     ''' <summary>
-    ''' tg picks the target worksheet, cp becomes the dialog caption, and dv controls the default
-    ''' value field. Tags 0 and 5 to 8 hide that field whatever dv is.
+    ''' formTag picks the target worksheet, caption becomes the dialog caption, and showDefaultValue
+    ''' shows the default value field. Tags 0 and 5 to 8 hide that field whatever showDefaultValue is.
     ''' </summary>
-    Public Sub BuildConstraints(tg As Integer, cp As String, dv As Boolean)
+    Public Sub BuildConstraints(formTag As Integer, caption As String, showDefaultValue As Boolean)
         Try
 
             Dim UserFormBuildRollingPlan As UserFormBuildRollingPlan = New UserFormBuildRollingPlan
@@ -229,8 +229,8 @@ Partial Public Class AddinRollingPlan
                     .LabelDefaultValue.Visible = False
                     .TextBoxDefaultValue.Visible = False
 
-                    .Tag = tg
-                    If dv = True Then
+                    .Tag = formTag
+                    If showDefaultValue = True Then
                         .LabelDefaultValue.Visible = True
                         .TextBoxDefaultValue.Visible = True
                     Else
@@ -238,7 +238,7 @@ Partial Public Class AddinRollingPlan
                         .TextBoxDefaultValue.Visible = False
                     End If
 
-                    .Text = cp
+                    .Text = caption
                     .ref_Worksheet_Name = arrWorksheetNames(2)
                     .Worksheet_Worksheet_Name = arrWorksheetNames(8)
                     .Dictionary_Worksheet_Name = arrWorksheetNames(9)
