@@ -454,7 +454,7 @@ Partial Public Class AddinRollingPlan
                 Exit Sub
             End If
 
-            Dim selWshs As Object
+            Dim objWindow As Object
             Dim wkb As Excel.Workbook
             Dim wksh As Excel.Worksheet = Nothing
             Dim wkshDict As Excel.Worksheet = Nothing
@@ -462,8 +462,8 @@ Partial Public Class AddinRollingPlan
 
             ' ActiveWindow serves as the check that a workbook is open; it is Nothing when no
             ' window exists.
-            selWshs = ExcelApp.ActiveWindow
-            If Not selWshs Is Nothing Then
+            objWindow = ExcelApp.ActiveWindow
+            If Not objWindow Is Nothing Then
                 ' Manual calculation keeps Excel from recalculating after every sheet and cell written
                 ' during the build.
                 ExcelApp.Calculation = XlCalculation.xlCalculationManual
@@ -507,7 +507,7 @@ Partial Public Class AddinRollingPlan
                         ReleaseComObject(wkb)
                     End If
                     'release all resources
-                    ReleaseComObject(selWshs)
+                    ReleaseComObject(objWindow)
                 End If
                 ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
             Else
