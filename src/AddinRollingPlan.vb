@@ -54,7 +54,7 @@ Partial Public Class AddinRollingPlan
     Private arrColorRangesColors(11) As Color
     Private arrButtonEnableMatrix(9, 9) As Boolean
     Private strCombo(5) As String
-    Private blnRibonVisible As Boolean
+    Private blnRibbonVisible As Boolean
     Private dtExcelStart As Date
 
 #End Region
