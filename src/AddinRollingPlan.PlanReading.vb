@@ -96,7 +96,7 @@ Partial Public Class AddinRollingPlan
 
         Dim Row As Integer
         Dim strCell As String
-        Dim parseNumba As Long
+        Dim lngCell As Long
         Dim intHeaderStartRow As Integer = 5
         Dim intHeaderRow As Integer = 4
 
@@ -135,13 +135,13 @@ Partial Public Class AddinRollingPlan
             End If
 
 
-            'get sourcing data
-            Dim xlSourcing = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(0))
+            'get rolling plan data
+            Dim xlRollingPlan = ExcelApp.ActiveWorkbook.Worksheets(arrWorksheetNames(0))
 
-            If Not xlSourcing Is Nothing Then
+            If Not xlRollingPlan Is Nothing Then
 
 
-                With xlSourcing
+                With xlRollingPlan
 
                     If .FilterMode = True Then
 
@@ -169,7 +169,7 @@ Partial Public Class AddinRollingPlan
                                 ' Reads from A2, so array row r is sheet row r + 1. With NumRows =
                                 ' 50 and NumCols = 20, the block read is A2:U52.
                                 arrRollingPlan = .Range(.Cells(2, 1), .Cells(CLng(.Cells(1, 1).Value + 2), CLng(.Cells(1, 3).Value + 1))).Value
-                                ReleaseComObject(xlSourcing)
+                                ReleaseComObject(xlRollingPlan)
 
                                 If Not arrRollingPlan Is Nothing Then
 
@@ -229,8 +229,8 @@ Partial Public Class AddinRollingPlan
                                         ' Numeric codes are normalised with CLng so they compare
                                         ' equal to the dictionary text.
                                         If IsNumeric(arrRollingPlan(Row, 2)) Then
-                                            parseNumba = CLng(arrRollingPlan(Row, 2))
-                                            strCell = parseNumba.ToString()
+                                            lngCell = CLng(arrRollingPlan(Row, 2))
+                                            strCell = lngCell.ToString()
                                         Else
                                             strCell = CStr(arrRollingPlan(Row, 2))
                                         End If
@@ -262,7 +262,7 @@ Partial Public Class AddinRollingPlan
 
 
                             Else
-                                ReleaseComObject(xlSourcing)
+                                ReleaseComObject(xlRollingPlan)
                                 Return False
                             End If
 
@@ -270,7 +270,7 @@ Partial Public Class AddinRollingPlan
                     End If
 
                     ' This is reached when A1 or C1 did not hold a number.
-                    ReleaseComObject(xlSourcing)
+                    ReleaseComObject(xlRollingPlan)
                     Return False
 
                 End With
