@@ -29,10 +29,10 @@ Partial Public Class AddinRollingPlan
         Dim pTable1 As PivotTable
         Dim pTselect1 As Excel.Range
 
-        Dim pT3select1 As Excel.Range
-        Dim pT3select2 As Excel.Range
+        Dim rngPivotLastRow As Excel.Range
+        Dim rngPivotLastCol As Excel.Range
 
-        Dim objPT3 As Excel.Range
+        Dim rngRowCount As Excel.Range
 
         Dim vRngval1 As Object
         Dim vRngval2 As Object
@@ -40,16 +40,16 @@ Partial Public Class AddinRollingPlan
         Dim vRngval4 As Object
 
         Dim rngAux As Excel.Range
-        Dim rngxAux As Long
-        Dim rngxkAux As Integer
+        Dim lngRow As Long
+        Dim intSheetRow As Integer
 
         Dim rng(,) As Object
         Dim rngpt3(,) As Object
         Dim rngpt4(,) As Object
 
         Dim strCriteria() As String = {"-", "H", "Q", "M", "W", "."}
-        Dim intCol1pt3 As Integer = 3
-        Dim intCol2pt3 As Integer = 1
+        Dim intFirstRow As Integer = 3
+        Dim intFirstCol As Integer = 1
 
         Dim arrSelect3() As Integer
         Dim boolSelect1 As Boolean
@@ -57,19 +57,19 @@ Partial Public Class AddinRollingPlan
 
         Dim intX As Integer
         Dim intY As Integer
-        Dim l1 As Long
+        Dim lngLastRow As Long
 
 
-        Dim ws1 As Object
+        Dim wsDemand As Object
 
         Try
 
-            ws1 = ExcelApp.ActiveWorkbook.Worksheets.Item(arrWorksheetNames(4)) 'Sheets('Supply & Demand')
+            wsDemand = ExcelApp.ActiveWorkbook.Worksheets.Item(arrWorksheetNames(4)) 'Sheets('Supply & Demand')
 
-            If ws1 IsNot Nothing Then
+            If wsDemand IsNot Nothing Then
 
 
-                With ws1
+                With wsDemand
 
                     .Unprotect("SHEET-PROTECTION-PASSWORD")
 
@@ -79,26 +79,26 @@ Partial Public Class AddinRollingPlan
                         .ShowAllData()
                     End If
 
-                    objPT3 = ws1.Range(ws1.Cells(1, 1), ws1.Cells(1, 1))
+                    rngRowCount = wsDemand.Range(wsDemand.Cells(1, 1), wsDemand.Cells(1, 1))
 
-                    If Not objPT3 Is Nothing Then
+                    If Not rngRowCount Is Nothing Then
 
                         ' Overwrites A1 with a row count. With B1 empty, a header in B2 and ten
-                        ' filled rows below it, COUNTA gives 11 and l1 becomes 12, the last data
+                        ' filled rows below it, COUNTA gives 11 and lngLastRow becomes 12, the last data
                         ' row.
-                        objPT3.Formula = "=COUNTA(B:B)+1"
+                        rngRowCount.Formula = "=COUNTA(B:B)+1"
 
-                        l1 = objPT3.Cells(1, 1).value
+                        lngLastRow = rngRowCount.Cells(1, 1).value
 
                         ' More than 2 means at least one data row under the header in row 2.
-                        If IsNumeric(l1) AndAlso l1 > 2 Then
+                        If IsNumeric(lngLastRow) AndAlso lngLastRow > 2 Then
 
                             ' rng is 1-based: rng(r, c) holds sheet row r + 2, column c.
-                            rng = ws1.Range(ws1.Cells(intCol1pt3, intCol2pt3), ws1.Cells(l1, intCol2pt3 + 6)).Value
+                            rng = wsDemand.Range(wsDemand.Cells(intFirstRow, intFirstCol), wsDemand.Cells(lngLastRow, intFirstCol + 6)).Value
 
                             If Not rng Is Nothing Then
 
-                                rngAux = ws1.Range(ws1.Cells(2, 1), ws1.Cells(l1, intCol2pt3 + 6))
+                                rngAux = wsDemand.Range(wsDemand.Cells(2, 1), wsDemand.Cells(lngLastRow, intFirstCol + 6))
 
                                 ' Column G holds the temporary RowNum values and stays hidden
                                 ' while it does.
@@ -109,10 +109,10 @@ Partial Public Class AddinRollingPlan
                                     .Cells(1, 7) = "RowNum"
 
                                     ' Numbers each data row from 1 so that RowNum equals the row's
-                                    ' first index in rng. Sheet row 3 gets 1, and with l1 = 12
+                                    ' first index in rng. Sheet row 3 gets 1, and with lngLastRow = 12
                                     ' sheet row 12 gets 10, matching rng's ten rows.
-                                    For rngxAux = 2 To l1 - 1 'exclude col names
-                                        .Cells(rngxAux, 7) = rngxAux - 1
+                                    For lngRow = 2 To lngLastRow - 1 'exclude col names
+                                        .Cells(lngRow, 7) = lngRow - 1
                                     Next
 
                                 End With
@@ -120,7 +120,7 @@ Partial Public Class AddinRollingPlan
                                 If Not rngAux Is Nothing Then
 
                                     ' The pivot cache reads its source through this workbook name,
-                                    ' which covers header row 2 through row l1.
+                                    ' which covers header row 2 through row lngLastRow.
                                     rngAux.Name = "rngChache1"
                                     pTcache1 = ExcelApp.ActiveWorkbook.PivotCaches().Add(SourceType:=XlPivotTableSourceType.xlDatabase, SourceData:="rngChache1")
 
@@ -172,23 +172,23 @@ Partial Public Class AddinRollingPlan
                                                     End With
 
 
-                                                    pT3select1 = wrkTarget.Range(wrkTarget.Cells(3, 2), wrkTarget.Cells(3, 2))
+                                                    rngPivotLastRow = wrkTarget.Range(wrkTarget.Cells(3, 2), wrkTarget.Cells(3, 2))
 
-                                                    If Not pT3select1 Is Nothing Then
+                                                    If Not rngPivotLastRow Is Nothing Then
 
-                                                        pT3select2 = wrkTarget.Range(wrkTarget.Cells(3, 3), wrkTarget.Cells(3, 3))
+                                                        rngPivotLastCol = wrkTarget.Range(wrkTarget.Cells(3, 3), wrkTarget.Cells(3, 3))
 
-                                                        If Not pT3select2 Is Nothing Then
+                                                        If Not rngPivotLastCol Is Nothing Then
 
 
                                                             ' B3 gives the last row and C3 the last column of
                                                             ' the block read from A5. Calculate keeps both
                                                             ' current even when workbook calculation is manual.
-                                                            pT3select1.Formula = "=COUNTA(A:A)+2"
-                                                            pT3select2.Formula = "=COUNTA(5:5)"
+                                                            rngPivotLastRow.Formula = "=COUNTA(A:A)+2"
+                                                            rngPivotLastCol.Formula = "=COUNTA(5:5)"
 
-                                                            pT3select1.Calculate()
-                                                            pT3select2.Calculate()
+                                                            rngPivotLastRow.Calculate()
+                                                            rngPivotLastCol.Calculate()
 
                                                             rngpt3 = wrkTarget.Range(wrkTarget.Cells(5, 1), wrkTarget.Cells(wrkTarget.Cells(3, 2).value, wrkTarget.Cells(3, 3).value)).Value(XlRangeValueDataType.xlRangeValueDefault)
 
@@ -219,11 +219,11 @@ Partial Public Class AddinRollingPlan
                                                                 .Function = XlConsolidationFunction.xlMax
                                                             End With
 
-                                                            pT3select1.Formula = "=COUNTA(A:A)+2"
-                                                            pT3select2.Formula = "=COUNTA(5:5)"
+                                                            rngPivotLastRow.Formula = "=COUNTA(A:A)+2"
+                                                            rngPivotLastCol.Formula = "=COUNTA(5:5)"
 
-                                                            pT3select1.Calculate()
-                                                            pT3select2.Calculate()
+                                                            rngPivotLastRow.Calculate()
+                                                            rngPivotLastCol.Calculate()
 
                                                             rngpt4 = wrkTarget.Range(wrkTarget.Cells(5, 1), wrkTarget.Cells(wrkTarget.Cells(3, 2).value, wrkTarget.Cells(3, 3).value)).Value(XlRangeValueDataType.xlRangeValueDefault)
 
@@ -346,7 +346,7 @@ Partial Public Class AddinRollingPlan
                                                                     ' matched the criterion.
                                                                     If arrSelect3(0) > 0 Then
 
-                                                                        Dim co1 As Long
+                                                                        Dim lngSourceRow As Long
 
 
                                                                         For row1 As Integer = rngpt4.GetLowerBound(0) + 1 To rngpt4.GetUpperBound(0)
@@ -359,33 +359,33 @@ Partial Public Class AddinRollingPlan
 
                                                                                 If Not IsNothing(rngpt4(row1, arrSelect3(arrxSelect3))) Then
                                                                                     If IsNumeric(rngpt4(row1, arrSelect3(arrxSelect3))) Then
-                                                                                        co1 = CType(rngpt4(row1, arrSelect3(arrxSelect3)), Long)
+                                                                                        lngSourceRow = CType(rngpt4(row1, arrSelect3(arrxSelect3)), Long)
                                                                                     Else
                                                                                         ' Nothing assigned to a Long gives 0, so blank or
-                                                                                        ' text cells fail the co1 > 0 test and leave the row
+                                                                                        ' text cells fail the lngSourceRow > 0 test and leave the row
                                                                                         ' unchanged.
-                                                                                        co1 = Nothing
+                                                                                        lngSourceRow = Nothing
                                                                                     End If
                                                                                 Else
-                                                                                    co1 = Nothing
+                                                                                    lngSourceRow = Nothing
                                                                                 End If
 
 
-                                                                                If co1 > 0 Then
+                                                                                If lngSourceRow > 0 Then
 
-                                                                                    If (Not IsNothing(rngpt3(row1, arrSelect3(arrxSelect3 + 1))) AndAlso Not IsNothing(rng(co1, 5))) Then
+                                                                                    If (Not IsNothing(rngpt3(row1, arrSelect3(arrxSelect3 + 1))) AndAlso Not IsNothing(rng(lngSourceRow, 5))) Then
 
-                                                                                        If (IsNumeric(rngpt3(row1, arrSelect3(arrxSelect3 + 1))) AndAlso IsNumeric(rng(co1, 5))) Then
+                                                                                        If (IsNumeric(rngpt3(row1, arrSelect3(arrxSelect3 + 1))) AndAlso IsNumeric(rng(lngSourceRow, 5))) Then
                                                                                             ' Column 5 is read as the unit value. The product
                                                                                             ' goes into column 6, which is written back to sheet
                                                                                             ' column F.
-                                                                                            rng(co1, 6) = rngpt3(row1, arrSelect3(arrxSelect3 + 1)) * rng(co1, 5)
+                                                                                            rng(lngSourceRow, 6) = rngpt3(row1, arrSelect3(arrxSelect3 + 1)) * rng(lngSourceRow, 5)
                                                                                         Else
-                                                                                            rng(co1, 6) = 0
+                                                                                            rng(lngSourceRow, 6) = 0
                                                                                         End If
 
                                                                                     Else
-                                                                                        rng(co1, 6) = 0
+                                                                                        rng(lngSourceRow, 6) = 0
                                                                                     End If
 
                                                                                 End If
@@ -402,25 +402,25 @@ Partial Public Class AddinRollingPlan
 
                                                             ' Writing starts at sheet row 3, the row that rng
                                                             ' index 1 came from.
-                                                            rngxkAux = intCol1pt3
+                                                            intSheetRow = intFirstRow
 
                                                             ' Cells are written one at a time; any value that is
                                                             ' empty or not numeric becomes 0.
-                                                            For rngkAux1 As Integer = LBound(rng) To UBound(rng)
+                                                            For i As Integer = LBound(rng) To UBound(rng)
 
-                                                                If Not IsNothing(rng(rngkAux1, 6)) Then
+                                                                If Not IsNothing(rng(i, 6)) Then
 
-                                                                    If IsNumeric(rng(rngkAux1, 6)) Then
-                                                                        ws1.Cells(rngxkAux, 6) = rng(rngkAux1, 6)
+                                                                    If IsNumeric(rng(i, 6)) Then
+                                                                        wsDemand.Cells(intSheetRow, 6) = rng(i, 6)
                                                                     Else
-                                                                        ws1.Cells(rngxkAux, 6) = 0
+                                                                        wsDemand.Cells(intSheetRow, 6) = 0
                                                                     End If
 
                                                                 Else
-                                                                    ws1.Cells(rngxkAux, 6) = 0
+                                                                    wsDemand.Cells(intSheetRow, 6) = 0
                                                                 End If
 
-                                                                rngxkAux = rngxkAux + 1
+                                                                intSheetRow = intSheetRow + 1
 
                                                             Next
 
@@ -432,9 +432,9 @@ Partial Public Class AddinRollingPlan
 
                                                             ' References are released innermost first, each only
                                                             ' on the path where it was obtained.
-                                                            ReleaseComObject(pT3select2)
+                                                            ReleaseComObject(rngPivotLastCol)
                                                         End If
-                                                        ReleaseComObject(pT3select1)
+                                                        ReleaseComObject(rngPivotLastRow)
                                                     End If
                                                     ReleaseComObject(pTable1)
                                                 End If
@@ -448,7 +448,7 @@ Partial Public Class AddinRollingPlan
                                 End If
                             End If
                         End If
-                        ReleaseComObject(objPT3)
+                        ReleaseComObject(rngRowCount)
                     End If
 
                     ' Runs whether or not a calculation took place: everything is unlocked except
@@ -469,7 +469,7 @@ Partial Public Class AddinRollingPlan
 
                 End With
 
-                ReleaseComObject(ws1)
+                ReleaseComObject(wsDemand)
 
             End If
 
@@ -488,7 +488,7 @@ Partial Public Class AddinRollingPlan
             ' Puts back the helper column, the helper sheet and the protection as the success path does.
             If Not rngAux Is Nothing Then rngAux.EntireColumn(rngAux.Columns.Count).Clear() : rngAux.EntireColumn(rngAux.Columns.Count).hidden = False
             If Not wrkTarget Is Nothing Then wrkTarget.Cells.Clear()
-            If Not ws1 Is Nothing Then ws1.Protect("SHEET-PROTECTION-PASSWORD", , , , True, True, True, False, False, False, False, True, True, True, True, True)
+            If Not wsDemand Is Nothing Then wsDemand.Protect("SHEET-PROTECTION-PASSWORD", , , , True, True, True, False, False, False, False, True, True, True, True, True)
             GC.Collect()
             GC.WaitForPendingFinalizers()
             Exit Sub
