@@ -115,14 +115,14 @@ Partial Public Class AddinRollingPlan
         Dim WC() As Long = Nothing
         Dim ReqTimes() As Long = Nothing
 
-        Dim startRowOfFromColumnLimit As Integer
+        Dim headerRow As Integer
         Dim firstTimeIdColIndex As Integer
         Dim lineCheck As Boolean
         Dim i As Integer
         Dim j As Integer
 
         Try
-            startRowOfFromColumnLimit = 5
+            headerRow = 5
             firstTimeIdColIndex = 4
 
             If GetRollingPlan(arrRollingPlan, arrDictionary, WC, plnCols, ReqTimes, NumRows, NumCols) Then
@@ -131,7 +131,7 @@ Partial Public Class AddinRollingPlan
                     With wrkshRollingPlan
                         ' The AutoFilter covers row 5, columns 1 to NumCols, and sets no
                         ' criteria on field 1.
-                        .Range(.Cells(startRowOfFromColumnLimit, 1), .Cells(startRowOfFromColumnLimit, NumCols)).AutoFilter(Field:=1, _
+                        .Range(.Cells(headerRow, 1), .Cells(headerRow, NumCols)).AutoFilter(Field:=1, _
                                                                        Criteria1:=System.Reflection.Missing.Value, _
                                                                        Operator:=Excel.XlAutoFilterOperator.xlAnd, _
                                                                        Criteria2:=System.Reflection.Missing.Value, _
@@ -151,7 +151,7 @@ Partial Public Class AddinRollingPlan
                                 If lineCheck Then
                                     ' The first work center block starts just below the filter row
                                     ' (row 6) rather than after a previous work center row.
-                                    .Range(.Cells(startRowOfFromColumnLimit + 1, plnCols(i)), .Cells(WC(j), plnCols(i))).Locked = False
+                                    .Range(.Cells(headerRow + 1, plnCols(i)), .Cells(WC(j), plnCols(i))).Locked = False
                                     lineCheck = False
                                 Else
                                     ' After the first block, each range starts two rows below the
@@ -162,7 +162,7 @@ Partial Public Class AddinRollingPlan
                                 End If
                             Next
                         Next
-                        .Range(.Cells(1, 1), .Cells(startRowOfFromColumnLimit, firstTimeIdColIndex - 1)).Locked = True
+                        .Range(.Cells(1, 1), .Cells(headerRow, firstTimeIdColIndex - 1)).Locked = True
                         ' The row and column both come from firstTimeIdColIndex, which gives cell
                         ' (4, 3) as the only unlocked header cell.
                         .Cells(firstTimeIdColIndex, firstTimeIdColIndex - 1).Locked = False
@@ -170,11 +170,11 @@ Partial Public Class AddinRollingPlan
                     End With
                 End If
             Else
-                ' startRowOfFromColumnLimit and firstTimeIdColIndex are set before the If, so this
+                ' headerRow and firstTimeIdColIndex are set before the If, so this
                 ' branch locks the same header block even when no rolling plan is found.
                 If Not wrkshRollingPlan Is Nothing Then
                     With wrkshRollingPlan
-                        .Range(.Cells(1, 1), .Cells(startRowOfFromColumnLimit, firstTimeIdColIndex - 1)).Locked = True
+                        .Range(.Cells(1, 1), .Cells(headerRow, firstTimeIdColIndex - 1)).Locked = True
                         .Cells(firstTimeIdColIndex, firstTimeIdColIndex - 1).Locked = False
                     End With
                 End If
