@@ -23,9 +23,8 @@ Partial Public Class AddinRollingPlan
                         Dim wksh As Excel.Worksheet = ExcelApp.ActiveSheet
                         If Not wksh Is Nothing Then
                             With wksh
-                                Dim strWkShName As String = wksh.Name
                                 ' A sheet whose name matches no case is left untouched.
-                                Select Case strWkShName
+                                Select Case wksh.Name
                                     Case arrWorksheetNames(2) ' Work Centers Sheet
                                         wksh.Unprotect("<WORK_CENTERS_SHEET_PASSWORD>")
                                         ClearConstraints(wksh, 1, 7, "B", False)
