@@ -529,7 +529,7 @@ Partial Public Class AddinRollingPlan
     ''' Sets a continuous line on every border of the range, inner lines included. A Nothing range
     ''' is left alone.
     ''' </summary>
-    Private Sub RangeFBC(ByVal rng As Excel.Range)
+    Private Sub SetContinuousBorders(ByVal rng As Excel.Range)
 
         If Not rng Is Nothing Then
 
