@@ -34,10 +34,10 @@ Partial Public Class AddinRollingPlan
 
         Dim rngRowCount As Excel.Range
 
-        Dim vRngval1 As Object
-        Dim vRngval2 As Object
-        Dim vRngval3 As Object
-        Dim vRngval4 As Object
+        Dim vColField As Object
+        Dim vRowField As Object
+        Dim vQtyField As Object
+        Dim vRowNumField As Object
 
         Dim rngAux As Excel.Range
         Dim lngRow As Long
@@ -148,25 +148,25 @@ Partial Public Class AddinRollingPlan
                                                     ' Field names come from the header row: column A is
                                                     ' the column field, B the row field, D the summed
                                                     ' quantity and G the RowNum helper.
-                                                    vRngval1 = rngAux.Cells(1, 1).value
-                                                    vRngval2 = rngAux.Cells(1, 2).Value
-                                                    vRngval3 = rngAux.Cells(1, 4).value
-                                                    vRngval4 = rngAux.Cells(1, 7).value
+                                                    vColField = rngAux.Cells(1, 1).value
+                                                    vRowField = rngAux.Cells(1, 2).Value
+                                                    vQtyField = rngAux.Cells(1, 4).value
+                                                    vRowNumField = rngAux.Cells(1, 7).value
 
                                                     pTable1.EnableFieldList = False
 
-                                                    With pTable1.PivotFields(vRngval2)
+                                                    With pTable1.PivotFields(vRowField)
                                                         .Orientation = XlPivotFieldOrientation.xlRowField
                                                         .Position = 1
                                                     End With
 
-                                                    With pTable1.PivotFields(vRngval1)
+                                                    With pTable1.PivotFields(vColField)
                                                         .Orientation = XlPivotFieldOrientation.xlColumnField
                                                         .Position = 1
                                                     End With
 
 
-                                                    With pTable1.PivotFields(vRngval3)
+                                                    With pTable1.PivotFields(vQtyField)
                                                         .Orientation = XlPivotFieldOrientation.xlDataField
                                                         .Function = XlConsolidationFunction.xlSum
                                                     End With
@@ -199,12 +199,12 @@ Partial Public Class AddinRollingPlan
 
                                                             pTable1.EnableFieldList = False
 
-                                                            With pTable1.PivotFields(vRngval2)
+                                                            With pTable1.PivotFields(vRowField)
                                                                 .Orientation = XlPivotFieldOrientation.xlRowField
                                                                 .Position = 1
                                                             End With
 
-                                                            With pTable1.PivotFields(vRngval1)
+                                                            With pTable1.PivotFields(vColField)
                                                                 .Orientation = XlPivotFieldOrientation.xlColumnField
                                                                 .Position = 1
                                                             End With
@@ -214,7 +214,7 @@ Partial Public Class AddinRollingPlan
                                                             ' RowNum, so each rngpt4 cell holds a source row index
                                                             ' behind the same rngpt3 cell (the last one when several
                                                             ' source rows feed the cell).
-                                                            With pTable1.PivotFields(vRngval4)
+                                                            With pTable1.PivotFields(vRowNumField)
                                                                 .Orientation = XlPivotFieldOrientation.xlDataField
                                                                 .Function = XlConsolidationFunction.xlMax
                                                             End With
