@@ -10,37 +10,29 @@ Partial Public Class AddinRollingPlan
 
 #Region "Methods"
     Public Sub AutomatedPlanning()
-        Dim rowHeaders(,) As Object = Nothing
-        Dim colHeaders(,) As Object = Nothing
+        Dim arrRollingPlan(,) As Object = Nothing
+        Dim arrDictionary(,) As Object = Nothing
         Dim plnCols() As Long = Nothing
         Dim WC() As Long = Nothing
         Dim ReqTimes() As Long = Nothing
-        Dim ReqNumPeriods As Long
-        Dim NumPeriods As Long
+        Dim NumRows As Long
+        Dim NumCols As Long
 
         Try
-            If GetRollingPlan(rowHeaders, colHeaders, WC, plnCols, ReqTimes, ReqNumPeriods, NumPeriods) Then
+            If GetRollingPlan(arrRollingPlan, arrDictionary, WC, plnCols, ReqTimes, NumRows, NumCols) Then
 
                 Dim UserFormAutomaticPlanning As UserFormAutomaticPlanning = New UserFormAutomaticPlanning
 
-                Dim strlb As Integer
-                Dim strub As Integer
-
-                strlb = LBound(plnCols)
-                strub = UBound(plnCols)
-
                 With UserFormAutomaticPlanning
-                    For i = strlb To strub
-                        ' rowHeaders is read as (row, column) with 1-based indices. The bucket
+                    For i = LBound(plnCols) To UBound(plnCols)
+                        ' arrRollingPlan is read as (row, column) with 1-based indices. The bucket
                         ' labels come from row 1 of each planning column.
-                        .ListBoxTimeBuckets.Items.Add(rowHeaders.GetValue(1, plnCols(i)))
+                        .ListBoxTimeBuckets.Items.Add(arrRollingPlan.GetValue(1, plnCols(i)))
                     Next
 
-                    strlb = LBound(WC)
-                    strub = UBound(WC)
-                    For i = strlb To strub
+                    For i = LBound(WC) To UBound(WC)
                         ' Work center labels come from column 1 of each work center row.
-                        .ListBoxWorkCenters.Items.Add(rowHeaders.GetValue(WC(i), 1))
+                        .ListBoxWorkCenters.Items.Add(arrRollingPlan.GetValue(WC(i), 1))
                     Next
 
                     ' SELECT FIRST TAB
@@ -62,8 +54,8 @@ Partial Public Class AddinRollingPlan
                     .plnCols = plnCols
                     .WC = WC
                     .ReqTimes = ReqTimes
-                    .RollingPlan_NumRows = ReqNumPeriods + 2
-                    .RollingPlan_NumCols = NumPeriods + 1
+                    .RollingPlan_NumRows = NumRows + 2
+                    .RollingPlan_NumCols = NumCols + 1
 
                     .CheckBoxCapacityConstraint.Checked = False
                     .CheckBoxGlobalConstraint.Checked = False
@@ -82,8 +74,8 @@ Partial Public Class AddinRollingPlan
 
                     ' plnCols and WC were assigned to the form above, so the form still holds
                     ' these arrays after the locals are cleared.
-                    rowHeaders = Nothing
-                    colHeaders = Nothing
+                    arrRollingPlan = Nothing
+                    arrDictionary = Nothing
                     plnCols = Nothing
                     WC = Nothing
 
@@ -115,35 +107,31 @@ Partial Public Class AddinRollingPlan
     ''' block, rows 1–5 and columns 1–3, is locked except for cell (4, 3).
     ''' </summary>
     Private Sub LockRollingPlan(ByRef wrkshRollingPlan As Excel.Worksheet)
-        Dim ReqNumPeriods As Long
-        Dim NumPeriods As Long
-        Dim rowHeaders(,) As Object = Nothing
-        Dim colHeaders(,) As Object = Nothing
+        Dim NumRows As Long
+        Dim NumCols As Long
+        Dim arrRollingPlan(,) As Object = Nothing
+        Dim arrDictionary(,) As Object = Nothing
         Dim plnCols() As Long = Nothing
         Dim WC() As Long = Nothing
         Dim ReqTimes() As Long = Nothing
-        Dim Values() As Long = Nothing
-        Dim times() As Long = Nothing
-        Dim mockPlanningIndexes() As Long = Nothing
-        Dim actualPlanningIndexes() As Long = Nothing
 
-        Dim startRowOfFromColumnLimit As Integer
+        Dim headerRow As Integer
         Dim firstTimeIdColIndex As Integer
         Dim lineCheck As Boolean
         Dim i As Integer
         Dim j As Integer
 
         Try
-            startRowOfFromColumnLimit = 5
+            headerRow = 5
             firstTimeIdColIndex = 4
 
-            If GetRollingPlan(rowHeaders, colHeaders, WC, plnCols, ReqTimes, ReqNumPeriods, NumPeriods) Then
+            If GetRollingPlan(arrRollingPlan, arrDictionary, WC, plnCols, ReqTimes, NumRows, NumCols) Then
 
                 If Not wrkshRollingPlan Is Nothing Then
                     With wrkshRollingPlan
-                        ' The AutoFilter covers row 5, columns 1 to NumPeriods, and sets no
+                        ' The AutoFilter covers row 5, columns 1 to NumCols, and sets no
                         ' criteria on field 1.
-                        .Range(.Cells(startRowOfFromColumnLimit, 1), .Cells(startRowOfFromColumnLimit, NumPeriods)).AutoFilter(Field:=1, _
+                        .Range(.Cells(headerRow, 1), .Cells(headerRow, NumCols)).AutoFilter(Field:=1, _
                                                                        Criteria1:=System.Reflection.Missing.Value, _
                                                                        Operator:=Excel.XlAutoFilterOperator.xlAnd, _
                                                                        Criteria2:=System.Reflection.Missing.Value, _
@@ -163,7 +151,7 @@ Partial Public Class AddinRollingPlan
                                 If lineCheck Then
                                     ' The first work center block starts just below the filter row
                                     ' (row 6) rather than after a previous work center row.
-                                    .Range(.Cells(startRowOfFromColumnLimit + 1, plnCols(i)), .Cells(WC(j), plnCols(i))).Locked = False
+                                    .Range(.Cells(headerRow + 1, plnCols(i)), .Cells(WC(j), plnCols(i))).Locked = False
                                     lineCheck = False
                                 Else
                                     ' After the first block, each range starts two rows below the
@@ -174,7 +162,7 @@ Partial Public Class AddinRollingPlan
                                 End If
                             Next
                         Next
-                        .Range(.Cells(1, 1), .Cells(startRowOfFromColumnLimit, firstTimeIdColIndex - 1)).Locked = True
+                        .Range(.Cells(1, 1), .Cells(headerRow, firstTimeIdColIndex - 1)).Locked = True
                         ' The row and column both come from firstTimeIdColIndex, which gives cell
                         ' (4, 3) as the only unlocked header cell.
                         .Cells(firstTimeIdColIndex, firstTimeIdColIndex - 1).Locked = False
@@ -182,11 +170,11 @@ Partial Public Class AddinRollingPlan
                     End With
                 End If
             Else
-                ' startRowOfFromColumnLimit and firstTimeIdColIndex are set before the If, so this
+                ' headerRow and firstTimeIdColIndex are set before the If, so this
                 ' branch locks the same header block even when no rolling plan is found.
                 If Not wrkshRollingPlan Is Nothing Then
                     With wrkshRollingPlan
-                        .Range(.Cells(1, 1), .Cells(startRowOfFromColumnLimit, firstTimeIdColIndex - 1)).Locked = True
+                        .Range(.Cells(1, 1), .Cells(headerRow, firstTimeIdColIndex - 1)).Locked = True
                         .Cells(firstTimeIdColIndex, firstTimeIdColIndex - 1).Locked = False
                     End With
                 End If
@@ -212,10 +200,10 @@ Partial Public Class AddinRollingPlan
     End Function
 
     ''' <summary>
-    ''' tg picks the target worksheet, cp becomes the dialog caption, and dv controls the default
-    ''' value field. Tags 0 and 5 to 8 hide that field whatever dv is.
+    ''' formTag picks the target worksheet, caption becomes the dialog caption, and showDefaultValue
+    ''' shows the default value field. Tags 0 and 5 to 8 hide that field whatever showDefaultValue is.
     ''' </summary>
-    Public Sub BuildConstraints(tg As Integer, cp As String, dv As Boolean)
+    Public Sub BuildConstraints(formTag As Integer, caption As String, showDefaultValue As Boolean)
         Try
 
             Dim UserFormBuildRollingPlan As UserFormBuildRollingPlan = New UserFormBuildRollingPlan
@@ -241,8 +229,8 @@ Partial Public Class AddinRollingPlan
                     .LabelDefaultValue.Visible = False
                     .TextBoxDefaultValue.Visible = False
 
-                    .Tag = tg
-                    If dv = True Then
+                    .Tag = formTag
+                    If showDefaultValue = True Then
                         .LabelDefaultValue.Visible = True
                         .TextBoxDefaultValue.Visible = True
                     Else
@@ -250,7 +238,7 @@ Partial Public Class AddinRollingPlan
                         .TextBoxDefaultValue.Visible = False
                     End If
 
-                    .Text = cp
+                    .Text = caption
                     .ref_Worksheet_Name = arrWorksheetNames(2)
                     .Worksheet_Worksheet_Name = arrWorksheetNames(8)
                     .Dictionary_Worksheet_Name = arrWorksheetNames(9)

@@ -7,15 +7,7 @@ Imports Microsoft.Office.Interop.Excel
 Partial Public Class AddinRollingPlan
     Inherits ADXAddinModule
 
-#Region "Declarations"
-    'EXCLUDE
-    '/EXCLUDE
-
-#End Region
-
 #Region "Build Rolling Plan File Methods"
-    'EXCLUDE
-    'OK!
     Private Sub BuildRollingPlanWkshHeaders(ByVal rwRangeIni As Integer, ByVal rwRangeFin As Integer, ByVal clRange As Integer, ByVal wkshTo As Excel.Worksheet, ByVal wkshFrom As Excel.Worksheet)
         Try
             'Declarations
@@ -146,7 +138,6 @@ Partial Public Class AddinRollingPlan
         End Try
     End Sub
 
-    'OK!
     Private Sub BuildButtonEnableMatrix()
         Try
             Dim i As Integer
@@ -463,7 +454,7 @@ Partial Public Class AddinRollingPlan
                 Exit Sub
             End If
 
-            Dim selWshs As Object
+            Dim objWindow As Object
             Dim wkb As Excel.Workbook
             Dim wksh As Excel.Worksheet = Nothing
             Dim wkshDict As Excel.Worksheet = Nothing
@@ -471,8 +462,8 @@ Partial Public Class AddinRollingPlan
 
             ' ActiveWindow serves as the check that a workbook is open; it is Nothing when no
             ' window exists.
-            selWshs = ExcelApp.ActiveWindow
-            If Not selWshs Is Nothing Then
+            objWindow = ExcelApp.ActiveWindow
+            If Not objWindow Is Nothing Then
                 ' Manual calculation keeps Excel from recalculating after every sheet and cell written
                 ' during the build.
                 ExcelApp.Calculation = XlCalculation.xlCalculationManual
@@ -516,7 +507,7 @@ Partial Public Class AddinRollingPlan
                         ReleaseComObject(wkb)
                     End If
                     'release all resources
-                    ReleaseComObject(selWshs)
+                    ReleaseComObject(objWindow)
                 End If
                 ExcelApp.Calculation = XlCalculation.xlCalculationAutomatic
             Else

@@ -8,10 +8,6 @@ Imports System.Windows.Forms
 Partial Public Class AddinRollingPlan
     Inherits AddinExpress.MSO.ADXAddinModule
 
-#Region " Ribbon and Toolbar button properties "
-
-#End Region
-
 #Region "AddinExpress Ribbon Control Events"
 
     Private Sub AdxRibbonButtonClearConstr_OnClick(ByVal sender As Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As Boolean) Handles AdxRibbonButtonClearConstr.OnClick
@@ -27,9 +23,8 @@ Partial Public Class AddinRollingPlan
                         Dim wksh As Excel.Worksheet = ExcelApp.ActiveSheet
                         If Not wksh Is Nothing Then
                             With wksh
-                                Dim strWkShName As String = wksh.Name
                                 ' A sheet whose name matches no case is left untouched.
-                                Select Case strWkShName
+                                Select Case wksh.Name
                                     Case arrWorksheetNames(2) ' Work Centers Sheet
                                         wksh.Unprotect("<WORK_CENTERS_SHEET_PASSWORD>")
                                         ClearConstraints(wksh, 1, 7, "B", False)
@@ -113,11 +108,11 @@ Partial Public Class AddinRollingPlan
                     End If
 
                 Else
-                    MsgBox("There are missing worksheets in the Rolling Plan File. Please, rebuild!", 48, "Build Rolling Plan")
+                    MsgBox("There are missing worksheets in the Rolling Plan File. Please, rebuild!", MsgBoxStyle.Exclamation, "Build Rolling Plan")
                 End If
             End If
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
             ' Forces collection of wrappers left by the failed code so their Excel references are
             ' released.
@@ -135,11 +130,11 @@ Partial Public Class AddinRollingPlan
                     CalcDemandStockConstraints()
                     ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
                 Else
-                    MsgBox("There are missing worksheets in the Rolling Plan File. Please, rebuild!", 48, "Build Rolling Plan")
+                    MsgBox("There are missing worksheets in the Rolling Plan File. Please, rebuild!", MsgBoxStyle.Exclamation, "Build Rolling Plan")
                 End If
             End If
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             ExcelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
             GC.Collect()
             GC.WaitForPendingFinalizers()
@@ -160,20 +155,20 @@ Partial Public Class AddinRollingPlan
                 ' Only keys 1 and 2 enable the buttons. Any other result leaves them unchanged.
                 If intLicensekey > 0 AndAlso intLicensekey < 3 Then
                     If Not aSheet Is Nothing Then
-                        EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
+                        EnableActiveWorksheetButtons(aSheet)
                         ReleaseComObject(aSheet)
                     End If
                     Exit Sub
                 End If
             Else
                 If Not aSheet Is Nothing Then
-                    EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
+                    EnableActiveWorksheetButtons(aSheet)
                     ReleaseComObject(aSheet)
                 End If
             End If
 
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -187,20 +182,20 @@ Partial Public Class AddinRollingPlan
                 Dim intLicensekey As Integer = RibbonLicenseManager("", 1)
                 If intLicensekey > 0 AndAlso intLicensekey < 3 Then
                     If Not aSheet Is Nothing Then
-                        EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
+                        EnableActiveWorksheetButtons(aSheet)
                         ReleaseComObject(aSheet)
                     End If
                     Exit Sub
                 End If
             Else
                 If Not aSheet Is Nothing Then
-                    EnableActiveWorksheetButtons(CType(aSheet, Excel.Worksheet))
+                    EnableActiveWorksheetButtons(aSheet)
                     ReleaseComObject(aSheet)
                 End If
             End If
 
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -232,16 +227,16 @@ Partial Public Class AddinRollingPlan
                     Else
                         Dim res
 
-                        Dim intRowStart As Integer = 1
-                        ' Despite its name, intRowStart is used as the column of the helper cell
+                        Dim intHelperCol As Integer = 1
+                        ' intHelperCol is the column of the helper cell
                         ' in row 1. The Parameters constraints sheet counts column A, so the
                         ' formula is placed in B1 instead of A1, where it would count itself.
                         If wksh.Name = arrWorksheetNames(7) Then
-                            intRowStart = 2
+                            intHelperCol = 2
                         End If
 
                         ' Calculate number of rows containing data in wksh
-                        Dim rngData As Excel.Range = .Range(.Cells(1, intRowStart), .Cells(1, intRowStart))
+                        Dim rngData As Excel.Range = .Range(.Cells(1, intHelperCol), .Cells(1, intHelperCol))
                         If Not rngData Is Nothing Then
                             With rngData
                                 ' Calculate number of rows
@@ -272,7 +267,7 @@ Partial Public Class AddinRollingPlan
                 End With
             End If
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -282,16 +277,16 @@ Partial Public Class AddinRollingPlan
     Public Sub ClearRollingPlan()
         Try
             Dim rngRollingPlan(,) As Object = Nothing
-            Dim RP_constr(,) As Object = Nothing
+            Dim arrDictionary(,) As Object = Nothing
             Dim arrCols() As Long = Nothing
-            Dim arrRows() As Long = Nothing
-            Dim idxCols() As Long = Nothing
+            Dim arrReqTimes() As Long = Nothing
+            Dim arrWorkCenters() As Long = Nothing
             Dim RollingPlan_Rows As Long
             Dim RollingPlan_Cols As Long
             Dim intRow As Integer
             Dim intCol As Integer
             ' The form is shown only when GetRollingPlan returns True.
-            If GetRollingPlan(rngRollingPlan, RP_constr, idxCols, arrCols, arrRows, RollingPlan_Rows, RollingPlan_Cols) = True Then
+            If GetRollingPlan(rngRollingPlan, arrDictionary, arrWorkCenters, arrCols, arrReqTimes, RollingPlan_Rows, RollingPlan_Cols) = True Then
                 Dim userFormClearPlan As New UserFormClearPlan()
                 With userFormClearPlan
 
@@ -302,9 +297,9 @@ Partial Public Class AddinRollingPlan
                         .ListBoxTimeBuckets.Items.Add(rngRollingPlan(1, arrCols(intCol)))
                     Next
                     ' Populate the Work Centers to be displayed in the listbox
-                    For intRow = LBound(idxCols) To UBound(idxCols)
-                        ' Column 1 holds the work center names. idxCols supplies row indices here.
-                        .ListBoxWorkCenters.Items.Add(rngRollingPlan(idxCols(intRow), 1))
+                    For intRow = LBound(arrWorkCenters) To UBound(arrWorkCenters)
+                        ' Column 1 holds the work center names at the rows in arrWorkCenters.
+                        .ListBoxWorkCenters.Items.Add(rngRollingPlan(arrWorkCenters(intRow), 1))
                     Next
                     ' Create form usersheet
                     .Tag = 0
@@ -323,7 +318,7 @@ Partial Public Class AddinRollingPlan
                     .ParamConstraints_Worksheet_Name = arrWorksheetNames(7)
 
                     .plnCols = arrCols
-                    .WC = idxCols
+                    .WC = arrWorkCenters
                     ' Example: 40 plan rows and 12 plan columns give 42 and 13.
                     .RollingPlan_NumRows = RollingPlan_Rows + 2
                     .RollingPlan_NumCols = RollingPlan_Cols + 1
@@ -331,9 +326,9 @@ Partial Public Class AddinRollingPlan
                     ' which were assigned above. The collection frees the plan arrays before the
                     ' modal dialog opens.
                     rngRollingPlan = Nothing
-                    RP_constr = Nothing
+                    arrDictionary = Nothing
                     arrCols = Nothing
-                    idxCols = Nothing
+                    arrWorkCenters = Nothing
                     GC.Collect()
                     GC.WaitForPendingFinalizers()
 
@@ -345,7 +340,7 @@ Partial Public Class AddinRollingPlan
                 End With
             End If
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
@@ -354,15 +349,15 @@ Partial Public Class AddinRollingPlan
     Public Sub LoadRollingPlan()
         Try
             Dim rngRollingPlan(,) As Object = Nothing
-            Dim RP_constr(,) As Object = Nothing
+            Dim arrDictionary(,) As Object = Nothing
             Dim arrCols() As Long = Nothing
-            Dim arrRows() As Long = Nothing
-            Dim idxCols() As Long = Nothing
+            Dim arrReqTimes() As Long = Nothing
+            Dim arrWorkCenters() As Long = Nothing
             Dim RollingPlan_Rows As Long
             Dim RollingPlan_Cols As Long
             Dim intRow As Integer
             Dim intCol As Integer
-            If GetRollingPlan(rngRollingPlan, RP_constr, idxCols, arrCols, arrRows, RollingPlan_Rows, RollingPlan_Cols) = True Then
+            If GetRollingPlan(rngRollingPlan, arrDictionary, arrWorkCenters, arrCols, arrReqTimes, RollingPlan_Rows, RollingPlan_Cols) = True Then
                 Dim userFormClearPlan As New UserFormClearPlan()
                 With userFormClearPlan
 
@@ -371,8 +366,8 @@ Partial Public Class AddinRollingPlan
                         .ListBoxTimeBuckets.Items.Add(rngRollingPlan(1, arrCols(intCol)))
                     Next
                     ' Populate the Work Centers to be displayed in the listbox
-                    For intRow = LBound(idxCols) To UBound(idxCols)
-                        .ListBoxWorkCenters.Items.Add(rngRollingPlan(idxCols(intRow), 1))
+                    For intRow = LBound(arrWorkCenters) To UBound(arrWorkCenters)
+                        .ListBoxWorkCenters.Items.Add(rngRollingPlan(arrWorkCenters(intRow), 1))
                     Next
                     ' Create form usersheet
                     .Tag = 1
@@ -390,13 +385,13 @@ Partial Public Class AddinRollingPlan
                     .Param_Worksheet_Name = arrWorksheetNames(6)
                     .ParamConstraints_Worksheet_Name = arrWorksheetNames(7)
                     .plnCols = arrCols
-                    .WC = idxCols
+                    .WC = arrWorkCenters
                     .RollingPlan_NumRows = RollingPlan_Rows + 2
                     .RollingPlan_NumCols = RollingPlan_Cols + 1
                     rngRollingPlan = Nothing
-                    RP_constr = Nothing
+                    arrDictionary = Nothing
                     arrCols = Nothing
-                    idxCols = Nothing
+                    arrWorkCenters = Nothing
                     GC.Collect()
                     GC.WaitForPendingFinalizers()
 
@@ -408,7 +403,7 @@ Partial Public Class AddinRollingPlan
                 End With
             End If
         Catch objException As Exception
-            MsgBox(objException.Message, 48, "Rolling Plan")
+            MsgBox(objException.Message, MsgBoxStyle.Exclamation, "Rolling Plan")
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try
