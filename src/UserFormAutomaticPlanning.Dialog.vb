@@ -305,10 +305,10 @@ Partial Public Class UserFormAutomaticPlanning
 
     Private Sub ToggleButtonSelectAll_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToggleButtonSelectAll.Click
         Try
-            ' SelectAll reads the tag before chageButtonState flips it. A tag of 0 selects
+            ' SelectAll reads the tag before changeButtonState flips it. A tag of 0 selects
             ' everything, then the button changes to "Unselect All" with tag 1.
             SelectAll(sender.tag, Me.ListBoxWorkCenters)
-            chageButtonState(sender)
+            changeButtonState(sender)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "Automated Planning")
             System.GC.Collect()
@@ -320,7 +320,7 @@ Partial Public Class UserFormAutomaticPlanning
     Private Sub ToggleButtonSelectAllBuckets_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToggleButtonSelectAllBuckets.Click
         Try
             SelectAll(sender.tag, Me.ListBoxTimeBuckets)
-            chageButtonState(sender)
+            changeButtonState(sender)
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "Automated Planning")
@@ -350,7 +350,7 @@ Partial Public Class UserFormAutomaticPlanning
             Me.Close()
         End Try
     End Sub
-    Private Sub chageButtonState(ByRef btn As Button)
+    Private Sub changeButtonState(ByRef btn As Button)
         Try
             ' Tag is an Object compared with 0 and 1. Any other tag value leaves both the tag and
             ' the text unchanged.

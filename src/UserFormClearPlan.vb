@@ -216,13 +216,13 @@ Public Class UserFormClearPlan
     End Sub
 
     ''' <summary>
-    ''' Tag 0 selects every work center and any other value clears them; chageButtonState then flips
+    ''' Tag 0 selects every work center and any other value clears them; changeButtonState then flips
     ''' the tag and label for the next click.
     ''' </summary>
     Private Sub ToggleButtonSelectAll_Click(sender As Object, e As EventArgs) Handles ToggleButtonSelectAll.Click
         Try
             SelectAll(sender.tag, ListBoxWorkCenters)
-            chageButtonState(sender)
+            changeButtonState(sender)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Clear Rolling Plan")
             System.GC.Collect()
@@ -234,7 +234,7 @@ Public Class UserFormClearPlan
     Private Sub ToggleButtonSelectAllBuckets_Click(sender As Object, e As EventArgs) Handles ToggleButtonSelectAllBuckets.Click
         Try
             SelectAll(sender.tag, ListBoxTimeBuckets)
-            chageButtonState(sender)
+            changeButtonState(sender)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Clear Rolling Plan")
             System.GC.Collect()
@@ -266,7 +266,7 @@ Public Class UserFormClearPlan
     ''' Flips Tag between 0 and 1 and relabels the button for the next action. A Tag holding
     ''' anything else is left alone.
     ''' </summary>
-    Private Sub chageButtonState(ByRef btn As Button)
+    Private Sub changeButtonState(ByRef btn As Button)
         Try
             With btn
                 Select Case .Tag
