@@ -11,22 +11,20 @@ Partial Public Class UserFormAutomaticPlanning
         ' inventory, keeps their values in arrRollingPlan1, clears them and protects the sheet
         ' again.
         Try
-            Dim tempStr As String, tempStr1 As String
-            Dim tempStr2 As String
-            Dim tempStr3 As String
-            Dim tempStr4 As String
-            Dim tempStr7 As String
+            Dim rateFormula As String, minLotFormula As String
+            Dim indexFormula As String
+            Dim paramFormula As String
+            Dim efficiencyFormula As String
+            Dim seedFormula As String
 
             Dim excelApp As Excel.Application
             Dim objWorkSheet As Object
-            Dim efFormulas(,) As Object
-            Dim areValues As Boolean
-            Dim areColumns As Boolean
-            Dim isCopyRange As Boolean
-            Dim blankLine As Boolean
+            Dim planValues(,) As Object
+            Dim isFirstWorkCenter As Boolean
+            Dim isFirstBucket As Boolean
+            Dim isFirstBlock As Boolean
 
-            Dim r, atr As Long
-            Dim lastIndx As Long
+            Dim boundarySlot As Long
             Dim rrp As Long
 
             Dim topPadding As Integer = 5
@@ -74,26 +72,24 @@ Partial Public Class UserFormAutomaticPlanning
                     If _numRows > 0 AndAlso _numCols > 0 Then
 
                         ' Range.Value returns a 1-based array that starts at sheet row 2.
-                        ' efFormulas(i, j) is therefore sheet row i+1, column j, and efFormulas(1,
+                        ' planValues(i, j) is therefore sheet row i+1, column j, and planValues(1,
                         ' j) is the time bucket header row.
-                        efFormulas = .Range(.Cells(2, 1), .Cells(_numRows, _numCols)).Value
+                        planValues = .Range(.Cells(2, 1), .Cells(_numRows, _numCols)).Value
 
-                        If efFormulas IsNot Nothing Then
+                        If planValues IsNot Nothing Then
 
                             'Select listbox selected picklist items 
                             ReDim Preserve arrCapacityRowsIndx(0)
                             ' When nothing matches, ReDim Preserve to (0) keeps whatever element 0
                             ' held from an earlier run.
-                            areValues = True
-                            isCopyRange = True
-                            r = LBound(_arrWorkCenters)
+                            isFirstWorkCenter = True
                             For rr As Integer = LBound(_arrWorkCenters) To UBound(_arrWorkCenters)
                                 ' Matching uses object equality, so a list item must have the same
                                 ' type and value as the cell in column A.
-                                If ListBoxWorkCenters.SelectedItems.Contains(efFormulas(_arrWorkCenters(rr), 1)) Then
-                                    If areValues Then
+                                If ListBoxWorkCenters.SelectedItems.Contains(planValues(_arrWorkCenters(rr), 1)) Then
+                                    If isFirstWorkCenter Then
                                         arrCapacityRowsIndx(0) = rr
-                                        areValues = False
+                                        isFirstWorkCenter = False
                                     Else
                                         ReDim Preserve arrCapacityRowsIndx(UBound(arrCapacityRowsIndx) + 1)
                                         arrCapacityRowsIndx(UBound(arrCapacityRowsIndx)) = rr
@@ -111,9 +107,8 @@ Partial Public Class UserFormAutomaticPlanning
                             ' {1, 3, 2}, so the blocks are rows 12..20 and 22..30.
                             ReDim Preserve arrCapacityRows(0)
                             ReDim Preserve arrCapacityRowsSE(0)
-                            blankLine = True
-                            lastIndx = UBound(arrCapacityRowsIndx)
-                            For rrp = LBound(arrCapacityRowsIndx) To lastIndx
+                            isFirstBlock = True
+                            For rrp = LBound(arrCapacityRowsIndx) To UBound(arrCapacityRowsIndx)
                                 ' Only position 0 can come first in ascending order, so this
                                 ' branch only ever fills slot 0. Its block starts at the padding
                                 ' row, so with topPadding 5 and a first work centre on row 10 it
@@ -125,33 +120,33 @@ Partial Public Class UserFormAutomaticPlanning
                                     arrCapacityRows(UBound(arrCapacityRows)) = _arrWorkCenters(arrCapacityRowsIndx(rrp))
                                     ReDim Preserve arrCapacityRowsSE(UBound(arrCapacityRowsSE) + 1)
                                     arrCapacityRowsSE(UBound(arrCapacityRowsSE)) = 2
-                                    blankLine = False
+                                    isFirstBlock = False
                                 Else
-                                    If blankLine Then
+                                    If isFirstBlock Then
                                         arrCapacityRows(0) = _arrWorkCenters(arrCapacityRowsIndx(rrp) - 1)
                                         arrCapacityRowsSE(0) = 1
                                         ReDim Preserve arrCapacityRows(UBound(arrCapacityRows) + 1)
                                         arrCapacityRows(UBound(arrCapacityRows)) = _arrWorkCenters(arrCapacityRowsIndx(rrp))
                                         ReDim Preserve arrCapacityRowsSE(UBound(arrCapacityRowsSE) + 1)
                                         arrCapacityRowsSE(UBound(arrCapacityRowsSE)) = 2
-                                        blankLine = False
+                                        isFirstBlock = False
                                     Else
                                         ' A non-negative result is taken as the slot of a boundary
                                         ' that is already stored. Adjacent selected work centres
                                         ' then share that boundary, and it is marked 3 instead of
                                         ' being added twice.
-                                        atr = IsInVarArr1(arrCapacityRows, _arrWorkCenters(arrCapacityRowsIndx(rrp) - 1))
-                                        If atr >= 0 Then
-                                            arrCapacityRowsSE(atr) = 3
+                                        boundarySlot = IsInVarArr1(arrCapacityRows, _arrWorkCenters(arrCapacityRowsIndx(rrp) - 1))
+                                        If boundarySlot >= 0 Then
+                                            arrCapacityRowsSE(boundarySlot) = 3
                                         Else
                                             ReDim Preserve arrCapacityRows(UBound(arrCapacityRows) + 1)
                                             arrCapacityRows(UBound(arrCapacityRows)) = _arrWorkCenters(arrCapacityRowsIndx(rrp) - 1)
                                             ReDim Preserve arrCapacityRowsSE(UBound(arrCapacityRowsSE) + 1)
                                             arrCapacityRowsSE(UBound(arrCapacityRowsSE)) = 1
                                         End If
-                                        atr = IsInVarArr1(arrCapacityRows, _arrWorkCenters(arrCapacityRowsIndx(rrp)))
-                                        If atr >= 0 Then
-                                            arrCapacityRowsSE(atr) = 3
+                                        boundarySlot = IsInVarArr1(arrCapacityRows, _arrWorkCenters(arrCapacityRowsIndx(rrp)))
+                                        If boundarySlot >= 0 Then
+                                            arrCapacityRowsSE(boundarySlot) = 3
                                         Else
                                             ReDim Preserve arrCapacityRows(UBound(arrCapacityRows) + 1)
                                             arrCapacityRows(UBound(arrCapacityRows)) = _arrWorkCenters(arrCapacityRowsIndx(rrp))
@@ -164,15 +159,15 @@ Partial Public Class UserFormAutomaticPlanning
 
                             Next rrp
 
-                            areColumns = True
+                            isFirstBucket = True
                             ReDim Preserve arrPlannedCols1(0)
                             For rrm As Integer = LBound(_arrPlannedCols) To UBound(_arrPlannedCols)
                                 ' Time buckets are matched against the header values in sheet row
                                 ' 2.
-                                If ListBoxTimeBuckets.SelectedItems.Contains(efFormulas(1, _arrPlannedCols(rrm))) Then
-                                    If areColumns Then
+                                If ListBoxTimeBuckets.SelectedItems.Contains(planValues(1, _arrPlannedCols(rrm))) Then
+                                    If isFirstBucket Then
                                         arrPlannedCols1(0) = rrm
-                                        areColumns = False
+                                        isFirstBucket = False
                                     Else
                                         ReDim Preserve arrPlannedCols1(UBound(arrPlannedCols1) + 1)
                                         arrPlannedCols1(UBound(arrPlannedCols1)) = rrm
@@ -181,17 +176,17 @@ Partial Public Class UserFormAutomaticPlanning
                                 End If
                             Next rrm
 
-                            tempStr7 = "0"
+                            seedFormula = "0"
 
                             'write formulas with first formula
                             If arrCapacityRows(LBound(arrCapacityRows)) = topPadding Then
                                 .Range(.Cells((arrCapacityRows(0) + 1), _arrPlannedCols(arrPlannedCols1(0))), _
-                                        .Cells((arrCapacityRows(0) + 1), _arrPlannedCols(arrPlannedCols1(0)))).Formula = tempStr7
+                                        .Cells((arrCapacityRows(0) + 1), _arrPlannedCols(arrPlannedCols1(0)))).Formula = seedFormula
                                 .Range(.Cells((arrCapacityRows(0) + 1), _arrPlannedCols(arrPlannedCols1(0))), _
                                         .Cells((arrCapacityRows(0) + 1), _arrPlannedCols(arrPlannedCols1(0)))).copy()
                             Else
                                 .Range(.Cells((arrCapacityRows(0) + 2), _arrPlannedCols(arrPlannedCols1(0))), _
-                                              .Cells((arrCapacityRows(0) + 2), _arrPlannedCols(arrPlannedCols1(0)))).Formula = tempStr7
+                                              .Cells((arrCapacityRows(0) + 2), _arrPlannedCols(arrPlannedCols1(0)))).Formula = seedFormula
                                 .Range(.Cells((arrCapacityRows(0) + 2), _arrPlannedCols(arrPlannedCols1(0))), _
                                               .Cells((arrCapacityRows(0) + 2), _arrPlannedCols(arrPlannedCols1(0)))).copy()
                             End If
@@ -220,7 +215,7 @@ Partial Public Class UserFormAutomaticPlanning
 
                             If UBound(arrPlannedCols1) > 0 Then
                                 'write formulas
-                                blankLine = True
+                                isFirstBlock = True
                                 ' This pass only runs when at least two time buckets are selected.
                                 ' arrPlannedCols1 holds positions in _arrPlannedCols, not column
                                 ' numbers.
@@ -299,7 +294,7 @@ Partial Public Class UserFormAutomaticPlanning
                         End If
 
                         'then free too the mem used
-                        efFormulas = Nothing
+                        planValues = Nothing
                         System.GC.Collect()
                         System.GC.WaitForPendingFinalizers()
 
@@ -309,46 +304,46 @@ Partial Public Class UserFormAutomaticPlanning
                     .Range(.Cells(topPadding + 1, _numCols + 1), .Cells(_numRows, _numCols + 5)).EntireColumn.Hidden = True
 
                     'put formulas for Inventory per kg with Density in the 4th column after Packs columns
-                    tempStr = "=SUMIFS(" & _ref_Worksheet_Name & "!$D:$D" & _
+                    rateFormula = "=SUMIFS(" & _ref_Worksheet_Name & "!$D:$D" & _
                                  LD & _ref_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & _
                                  "!$A" & topPadding + 1 & LD & _ref_Worksheet_Name & "!$B:$B" & _
                                  LD & _Worksheet_Name & "!$B" & topPadding + 1 & ")"
 
 
-                    tempStr4 = "=SUMIFS(" & _ref_Worksheet_Name & "!$E:$E" & _
+                    efficiencyFormula = "=SUMIFS(" & _ref_Worksheet_Name & "!$E:$E" & _
                                    LD & _ref_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & _
                                    "!$A" & topPadding + 1 & LD & _ref_Worksheet_Name & "!$B:$B" & _
                                    LD & _Worksheet_Name & "!$B" & topPadding + 1 & ")"
 
-                    tempStr3 = "=SUMIFS(" & _Param_Worksheet_Name & "!$D:$D" & _
+                    paramFormula = "=SUMIFS(" & _Param_Worksheet_Name & "!$D:$D" & _
                                  LD & _Param_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & _
                                  "!$F$2" & LD & _
                                  _Param_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & _
                                  "!$B" & topPadding + 1 & ")"
 
                     'put formulas for Inventory per litre with Density in the 4th column after Packs columns
-                    tempStr2 = "=SUMIFS(" & _ref_Worksheet_Name & "!$F:$F" & _
+                    indexFormula = "=SUMIFS(" & _ref_Worksheet_Name & "!$F:$F" & _
                                       LD & _ref_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & _
                                       "!$A" & topPadding + 1 & LD & _ref_Worksheet_Name & "!$B:$B" & _
                                       LD & _Worksheet_Name & "!$B" & topPadding + 1 & ")"
 
                     'put formulas for Inventory per MT with Density in the 5th column after Packs columns
-                    tempStr1 = "=SUMIFS(" & _ref_Worksheet_Name & "!$G:$G" & _
+                    minLotFormula = "=SUMIFS(" & _ref_Worksheet_Name & "!$G:$G" & _
                                  LD & _ref_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & _
                                  "!$A" & topPadding + 1 & LD & _ref_Worksheet_Name & "!$B:$B" & _
                                  LD & _Worksheet_Name & "!$B" & topPadding + 1 & ")"
 
                     ' This order fixes the layout read back into arrRollingPlan1: +1 ref D, +2 ref
                     ' E, +3 param D, +4 ref F, +5 ref G.
-                    .Cells(topPadding + 1, _numCols + 1).Formula = tempStr
+                    .Cells(topPadding + 1, _numCols + 1).Formula = rateFormula
 
-                    .Cells(topPadding + 1, _numCols + 2).Formula = tempStr4
+                    .Cells(topPadding + 1, _numCols + 2).Formula = efficiencyFormula
 
-                    .Cells(topPadding + 1, _numCols + 3).Formula = tempStr3
+                    .Cells(topPadding + 1, _numCols + 3).Formula = paramFormula
 
-                    .Cells(topPadding + 1, _numCols + 4).Formula = tempStr2
+                    .Cells(topPadding + 1, _numCols + 4).Formula = indexFormula
 
-                    .Cells(topPadding + 1, _numCols + 5).Formula = tempStr1
+                    .Cells(topPadding + 1, _numCols + 5).Formula = minLotFormula
 
 
                     'paste first formulas
