@@ -129,8 +129,8 @@ Partial Public Class UserFormAutomaticPlanning
         Try
 
             Dim j As Integer
-            Dim i, RowValue As String
-            Dim skuId, cValue As String
+            Dim skuKey, lineKey As String
+            Dim pivotSku, pivotLine As String
             Dim h As Object
             Dim LB_row, LB_col As Integer
 
@@ -139,35 +139,35 @@ Partial Public Class UserFormAutomaticPlanning
                 LB_row = LBound(arr, 1)
                 LB_col = LBound(arr, 2)
                 If IsNumeric(sku_id) Then
-                    i = CLng(sku_id)
+                    skuKey = CLng(sku_id)
                 Else
-                    i = CStr(sku_id)
+                    skuKey = CStr(sku_id)
                 End If
 
                 If IsNumeric(prodLine) Then
-                    RowValue = CLng(prodLine)
+                    lineKey = CLng(prodLine)
                 Else
-                    RowValue = CStr(prodLine)
+                    lineKey = CStr(prodLine)
                 End If
 
                 ' Row LB_col holds the line identifiers that the column loop compares with
                 ' prodLine.
                 For h = LB_row + 1 To maxIndex
                     If IsNumeric(arr(h, LB_row)) Then
-                        skuId = CLng(arr(h, LB_row))
+                        pivotSku = CLng(arr(h, LB_row))
                     Else
-                        skuId = arr(h, LB_row)
+                        pivotSku = arr(h, LB_row)
                     End If
 
-                    If skuId = i Then
+                    If pivotSku = skuKey Then
                         For j = LBound(arr, 2) + 1 To UBound(arr, 2) - 1
                             If IsNumeric(arr(LB_col, j)) Then
-                                cValue = CLng(arr(LB_col, j))
+                                pivotLine = CLng(arr(LB_col, j))
                             Else
-                                cValue = arr(LB_col, j)
+                                pivotLine = arr(LB_col, j)
                             End If
 
-                            If cValue = RowValue Then
+                            If pivotLine = lineKey Then
                                 ' Only a cell that already holds a value is overwritten, and an
                                 ' empty cell stays empty. Either way the search stops at the first
                                 ' matching line column.
