@@ -24,6 +24,9 @@ Partial Public Class UserFormAutomaticPlanning
     Private LD As String
 
     'Automated planning variables
+    ''' <summary>
+    ''' These defaults refill the precision boxes whenever their constraint is unchecked.
+    ''' </summary>
     Private Const defaultCapConstrPrec As Single = 0.05F    'precision of capacity constraints for automated planning (can be modified by user in UserForm)
     Private Const defaultGlobConstrPrec As Single = 10      'precision of global constraints for automated planning (can be modified by user in UserForm)
     Private dblCapConstrPrecision As Single = defaultCapConstrPrec

@@ -1,14 +1,6 @@
 Partial Public Class UserFormAutomaticPlanning
     Inherits System.Windows.Forms.Form
 
-
-    ''' <summary>
-    ''' These defaults refill the precision boxes whenever their constraint is unchecked.
-    ''' </summary>
-
-
-
-
     Public Property OpenStocks_Worksheet_Name() As String
         Get
             Return Me._OpenStocks_Worksheet_Name
