@@ -146,10 +146,10 @@ Partial Public Class UserFormAutomaticPlanning
         Try
 
 
-            Dim IsConstraint1Precision, IsConstraint2Precision As Boolean
+            Dim isCapacityPrecisionValid, isGlobalPrecisionValid As Boolean
             With Me
-                IsConstraint1Precision = False
-                IsConstraint2Precision = False
+                isCapacityPrecisionValid = False
+                isGlobalPrecisionValid = False
 
                 ' A disabled precision box counts as valid without being parsed. Unchecking its
                 ' constraint disables it and restores the default text, so only enabled boxes can
@@ -165,19 +165,19 @@ Partial Public Class UserFormAutomaticPlanning
                         ' IsNumeric and CDbl both parse with the current culture, so "0,05" passes
                         ' where comma is the decimal separator.
                         If dblCapConstrPrecision > 0 Then
-                            IsConstraint1Precision = True
+                            isCapacityPrecisionValid = True
                         Else
                             .TextBoxCapacityConstraintPrecision.BackColor = System.Drawing.Color.Red
-                            IsConstraint1Precision = False
+                            isCapacityPrecisionValid = False
                         End If
 
                     Else
                         .TextBoxCapacityConstraintPrecision.BackColor = System.Drawing.Color.Red
-                        IsConstraint1Precision = False
+                        isCapacityPrecisionValid = False
 
                     End If
                 Else
-                    IsConstraint1Precision = True
+                    isCapacityPrecisionValid = True
                 End If
 
                 If .TextBoxGlobalConstraintPrecision.Enabled Then
@@ -186,25 +186,25 @@ Partial Public Class UserFormAutomaticPlanning
                     If (IsNumeric(.TextBoxGlobalConstraintPrecision.Text)) Then
                         dblGlobConstrPrecision = CDbl(.TextBoxGlobalConstraintPrecision.Text)
                         If dblGlobConstrPrecision > 0 Then
-                            IsConstraint2Precision = True
+                            isGlobalPrecisionValid = True
                         Else
                             .TextBoxGlobalConstraintPrecision.BackColor = System.Drawing.Color.Red
-                            IsConstraint2Precision = False
+                            isGlobalPrecisionValid = False
                         End If
                     Else
                         .TextBoxGlobalConstraintPrecision.BackColor = System.Drawing.Color.Red
-                        IsConstraint2Precision = False
+                        isGlobalPrecisionValid = False
 
                     End If
                 Else
-                    IsConstraint2Precision = True
+                    isGlobalPrecisionValid = True
                 End If
 
 
                 ' Both precision checks must pass before anything else runs. A failing box is
                 ' painted red and the dialog stays open so the user can correct it.
-                If IsConstraint1Precision Then
-                    If IsConstraint2Precision Then
+                If isCapacityPrecisionValid Then
+                    If isGlobalPrecisionValid Then
                         ' An empty selection means every item: SelectAll with 0 selects the whole
                         ' list. The next check can then fail only when a list has no items at all.
                         If .ListBoxWorkCenters.SelectedItems.Count = 0 Then SelectAll(0, .ListBoxWorkCenters)
