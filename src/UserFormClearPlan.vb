@@ -379,10 +379,6 @@ Public Class UserFormClearPlan
                                 ReDim Preserve targetWorkCenters(0)
                                 Dim firstDone As Boolean
                                 firstDone = True
-                                Dim bNotFirstDone As Boolean
-                                bNotFirstDone = True
-                                Dim ln As Long = LBound(_arrWorkCenters)
-                                Dim un As Long
                                 For idx = LBound(_arrWorkCenters) To UBound(_arrWorkCenters)
                                     ' This reads column A of sheet row _arrWorkCenters(idx) + 1.
                                     ' An entry above _numRows - 1 is out of range and throws.
@@ -408,14 +404,13 @@ Public Class UserFormClearPlan
                                 ReDim Preserve arrBucketpositions(0)
 
                                 notFound = True
-                                un = UBound(targetWorkCenters)
 
                                 Dim tempval As Long
 
                                 ' Example: with targets 0 and 1 the rows become [5, W0, W1] with
                                 ' codes [1, 3, 2]. That gives segments 7..W0 and W0+2..W1, and row
                                 ' 6 receives the formula itself.
-                                For curBckpos = LBound(targetWorkCenters) To un
+                                For curBckpos = LBound(targetWorkCenters) To UBound(targetWorkCenters)
                                     'Step 1
                                     If targetWorkCenters(curBckpos) = 0 Then
                                         ' Since targets ascend, index 0 can only be the first
