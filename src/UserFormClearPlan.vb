@@ -324,17 +324,17 @@ Public Class UserFormClearPlan
             Dim idx As Integer
             Dim j As Integer
 
-            Dim curBckpos As Long
+            Dim targetPos As Long
 
             Dim arrWCpositions() As Long
-            Dim arrBucketpositions() As Long
+            Dim arrWCpositionsSE() As Long
             Dim notFound As Boolean
 
             'get the rolling plan vars
             Dim WCrow As Integer = 5
             ' Row 5 is the upper boundary of the first work-center block, whose first data row is
             ' 6.
-            Dim date_row As Integer = 4
+            Dim leftPadding As Integer = 4
 
             Dim data(,) As Object
 
@@ -377,16 +377,16 @@ Public Class UserFormClearPlan
                                 ' in ascending order. If nothing matches, it keeps its single
                                 ' default entry of 0.
                                 ReDim Preserve targetWorkCenters(0)
-                                Dim firstDone As Boolean
-                                firstDone = True
+                                Dim isFirstMatch As Boolean
+                                isFirstMatch = True
                                 For idx = LBound(_arrWorkCenters) To UBound(_arrWorkCenters)
                                     ' This reads column A of sheet row _arrWorkCenters(idx) + 1.
                                     ' An entry above _numRows - 1 is out of range and throws.
                                     If ListBoxWorkCenters.SelectedItems.Contains(data(_arrWorkCenters(idx), 1)) Then
                                         'set target work center position
-                                        If firstDone Then
+                                        If isFirstMatch Then
                                             targetWorkCenters(0) = idx
-                                            firstDone = False
+                                            isFirstMatch = False
                                         Else
                                             ReDim Preserve targetWorkCenters(UBound(targetWorkCenters) + 1)
                                             targetWorkCenters(UBound(targetWorkCenters)) = idx
@@ -394,71 +394,71 @@ Public Class UserFormClearPlan
                                     End If
                                 Next
 
-                                ' arrWCpositions holds boundary rows, and arrBucketpositions holds
+                                ' arrWCpositions holds boundary rows, and arrWCpositionsSE holds
                                 ' a code at the same index. Code 1 starts a segment that runs from
                                 ' two rows below this boundary down to the next entry. Code 2 only
                                 ' ends a segment. Code 3 ends one segment and starts the next.
                                 ' Adjacent selected blocks share a boundary, which is how they
                                 ' merge into one run.
                                 ReDim Preserve arrWCpositions(0)
-                                ReDim Preserve arrBucketpositions(0)
+                                ReDim Preserve arrWCpositionsSE(0)
 
                                 notFound = True
 
-                                Dim tempval As Long
+                                Dim boundarySlot As Long
 
                                 ' Example: with targets 0 and 1 the rows become [5, W0, W1] with
                                 ' codes [1, 3, 2]. That gives segments 7..W0 and W0+2..W1, and row
                                 ' 6 receives the formula itself.
-                                For curBckpos = LBound(targetWorkCenters) To UBound(targetWorkCenters)
+                                For targetPos = LBound(targetWorkCenters) To UBound(targetWorkCenters)
                                     'Step 1
-                                    If targetWorkCenters(curBckpos) = 0 Then
+                                    If targetWorkCenters(targetPos) = 0 Then
                                         ' Since targets ascend, index 0 can only be the first
                                         ' target, so slot 0 is still unused here. The upper
                                         ' boundary of the first block is row 5.
                                         arrWCpositions(0) = WCrow
-                                        arrBucketpositions(0) = 1
+                                        arrWCpositionsSE(0) = 1
                                         ReDim Preserve arrWCpositions(UBound(arrWCpositions) + 1)
-                                        arrWCpositions(UBound(arrWCpositions)) = _arrWorkCenters(targetWorkCenters(curBckpos))
-                                        ReDim Preserve arrBucketpositions(UBound(arrBucketpositions) + 1)
-                                        arrBucketpositions(UBound(arrBucketpositions)) = 2
+                                        arrWCpositions(UBound(arrWCpositions)) = _arrWorkCenters(targetWorkCenters(targetPos))
+                                        ReDim Preserve arrWCpositionsSE(UBound(arrWCpositionsSE) + 1)
+                                        arrWCpositionsSE(UBound(arrWCpositionsSE)) = 2
                                         notFound = False
                                     Else
                                         'Step 1
                                         If notFound Then
                                             ' The first selected block with an index above 0
                                             ' starts below the boundary of the block before it.
-                                            arrWCpositions(0) = _arrWorkCenters(targetWorkCenters(curBckpos) - 1)
-                                            arrBucketpositions(0) = 1
+                                            arrWCpositions(0) = _arrWorkCenters(targetWorkCenters(targetPos) - 1)
+                                            arrWCpositionsSE(0) = 1
                                             ReDim Preserve arrWCpositions(UBound(arrWCpositions) + 1)
-                                            arrWCpositions(UBound(arrWCpositions)) = _arrWorkCenters(targetWorkCenters(curBckpos))
-                                            ReDim Preserve arrBucketpositions(UBound(arrBucketpositions) + 1)
-                                            arrBucketpositions(UBound(arrBucketpositions)) = 2
+                                            arrWCpositions(UBound(arrWCpositions)) = _arrWorkCenters(targetWorkCenters(targetPos))
+                                            ReDim Preserve arrWCpositionsSE(UBound(arrWCpositionsSE) + 1)
+                                            arrWCpositionsSE(UBound(arrWCpositionsSE)) = 2
                                             notFound = False
                                         Else
                                             'Step2 (or combination steps 1 & 2 )
-                                            'current item deletion for targetWorkCenters(curBckpos) - 1
-                                            tempval = IsInVarArr1(arrWCpositions, _arrWorkCenters(targetWorkCenters(curBckpos) - 1))
+                                            'current item deletion for targetWorkCenters(targetPos) - 1
+                                            boundarySlot = IsInVarArr1(arrWCpositions, _arrWorkCenters(targetWorkCenters(targetPos) - 1))
                                             ' If the previous boundary is already recorded, the
                                             ' blocks touch, so that row both closes the earlier
                                             ' segment and opens this one.
-                                            If tempval >= 0 Then
-                                                arrBucketpositions(tempval) = 3
+                                            If boundarySlot >= 0 Then
+                                                arrWCpositionsSE(boundarySlot) = 3
                                             Else
                                                 ReDim Preserve arrWCpositions(UBound(arrWCpositions) + 1)
-                                                arrWCpositions(UBound(arrWCpositions)) = _arrWorkCenters(targetWorkCenters(curBckpos) - 1)
-                                                ReDim Preserve arrBucketpositions(UBound(arrBucketpositions) + 1)
-                                                arrBucketpositions(UBound(arrBucketpositions)) = 1
+                                                arrWCpositions(UBound(arrWCpositions)) = _arrWorkCenters(targetWorkCenters(targetPos) - 1)
+                                                ReDim Preserve arrWCpositionsSE(UBound(arrWCpositionsSE) + 1)
+                                                arrWCpositionsSE(UBound(arrWCpositionsSE)) = 1
                                             End If
-                                            'current item deletion for targetWorkCenters(curBckpos)
-                                            tempval = IsInVarArr1(arrWCpositions, _arrWorkCenters(targetWorkCenters(curBckpos)))
-                                            If tempval >= 0 Then
-                                                arrBucketpositions(tempval) = 3
+                                            'current item deletion for targetWorkCenters(targetPos)
+                                            boundarySlot = IsInVarArr1(arrWCpositions, _arrWorkCenters(targetWorkCenters(targetPos)))
+                                            If boundarySlot >= 0 Then
+                                                arrWCpositionsSE(boundarySlot) = 3
                                             Else
                                                 ReDim Preserve arrWCpositions(UBound(arrWCpositions) + 1)
-                                                arrWCpositions(UBound(arrWCpositions)) = _arrWorkCenters(targetWorkCenters(curBckpos))
-                                                ReDim Preserve arrBucketpositions(UBound(arrBucketpositions) + 1)
-                                                arrBucketpositions(UBound(arrBucketpositions)) = 2
+                                                arrWCpositions(UBound(arrWCpositions)) = _arrWorkCenters(targetWorkCenters(targetPos))
+                                                ReDim Preserve arrWCpositionsSE(UBound(arrWCpositionsSE) + 1)
+                                                arrWCpositionsSE(UBound(arrWCpositionsSE)) = 2
                                             End If
                                         End If
                                     End If
@@ -466,7 +466,7 @@ Public Class UserFormClearPlan
 
                                 'Determine Time Buckets
                                 Dim targetBuckets() As Long
-                                firstDone = True
+                                isFirstMatch = True
                                 ' Same pattern as the work centers: ascending indexes into
                                 ' _arrPlannedCols, with a single 0 if nothing matches.
                                 ReDim Preserve targetBuckets(0)
@@ -474,9 +474,9 @@ Public Class UserFormClearPlan
                                     ' data(1, col) is sheet row 2, the period header that the
                                     ' formula matches through fltdRng.
                                     If ListBoxTimeBuckets.SelectedItems.Contains(data(1, _arrPlannedCols(idx))) Then
-                                        If firstDone Then
+                                        If isFirstMatch Then
                                             targetBuckets(0) = idx
-                                            firstDone = False
+                                            isFirstMatch = False
                                         Else
                                             ReDim Preserve targetBuckets(UBound(targetBuckets) + 1)
                                             targetBuckets(UBound(targetBuckets)) = idx
@@ -487,7 +487,7 @@ Public Class UserFormClearPlan
 
                                 'calculate the array where the summary of the focused calculation will go
 
-                                Dim sumifFilterList As String = ""
+                                Dim sumifsFormula As String = ""
 
                                 Dim fltdRng As String
 
@@ -510,7 +510,7 @@ Public Class UserFormClearPlan
                                         ' $A and $B carry no dollar sign, so each pasted row uses
                                         ' its own. In this case the formula sits in row 6, so it
                                         ' refers to $A6 and $B6.
-                                        sumifFilterList = "=SUMIFS(" & _
+                                        sumifsFormula = "=SUMIFS(" & _
                                             _ref_Worksheet_Name & _
                                             "!$G:$G" & _
                                             LD & _
@@ -547,7 +547,7 @@ Public Class UserFormClearPlan
                                     Else
                                         ' Here the formula goes two rows below the first boundary;
                                         ' for example, boundary 20 gives $A22 and $B22.
-                                        sumifFilterList = "=SUMIFS(" & _
+                                        sumifsFormula = "=SUMIFS(" & _
                                             _ref_Worksheet_Name & _
                                             "!$G:$G" & _
                                             LD & _
@@ -589,10 +589,10 @@ Public Class UserFormClearPlan
                                     ' The top cell of the first segment in the first period gets
                                     ' the formula and is copied. Every paste in the loop below
                                     ' takes it from the clipboard, so nothing may copy in between.
-                                    obj.range(obj.Cells(arrWCpositions(0) + 1, _arrPlannedCols(targetBuckets(0))), obj.Cells(arrWCpositions(0) + 1, _arrPlannedCols(targetBuckets(0)))).Formula = sumifFilterList
+                                    obj.range(obj.Cells(arrWCpositions(0) + 1, _arrPlannedCols(targetBuckets(0))), obj.Cells(arrWCpositions(0) + 1, _arrPlannedCols(targetBuckets(0)))).Formula = sumifsFormula
                                     obj.range(obj.Cells(arrWCpositions(0) + 1, _arrPlannedCols(targetBuckets(0))), obj.Cells(arrWCpositions(0) + 1, _arrPlannedCols(targetBuckets(0)))).copy()
                                 Else
-                                    obj.range(obj.Cells(arrWCpositions(0) + 2, _arrPlannedCols(targetBuckets(0))), obj.Cells(arrWCpositions(0) + 2, _arrPlannedCols(targetBuckets(0)))).Formula = sumifFilterList
+                                    obj.range(obj.Cells(arrWCpositions(0) + 2, _arrPlannedCols(targetBuckets(0))), obj.Cells(arrWCpositions(0) + 2, _arrPlannedCols(targetBuckets(0)))).Formula = sumifsFormula
 
                                     obj.range(obj.Cells(arrWCpositions(0) + 2, _arrPlannedCols(targetBuckets(0))), obj.Cells(arrWCpositions(0) + 2, _arrPlannedCols(targetBuckets(0)))).copy()
                                 End If
@@ -600,7 +600,7 @@ Public Class UserFormClearPlan
                                 ' Only entries coded 1 or 3 start a segment. The loop stops one
                                 ' short of the end because a segment ends at the next entry.
                                 For idx = LBound(arrWCpositions) To UBound(arrWCpositions) - 1
-                                    If arrBucketpositions(idx) = 1 Or arrBucketpositions(idx) = 3 Then
+                                    If arrWCpositionsSE(idx) = 1 Or arrWCpositionsSE(idx) = 3 Then
                                         obj.range(obj.Cells(arrWCpositions(idx) + 2, _arrPlannedCols(targetBuckets(0))), obj.Cells(arrWCpositions(idx + 1), _arrPlannedCols(targetBuckets(0)))).PasteSpecial(Microsoft.Office.Interop.Excel.XlPasteType.xlPasteFormulas, Microsoft.Office.Interop.Excel.XlPasteSpecialOperation.xlPasteSpecialOperationNone, False, False)
                                         obj.range(obj.Cells(arrWCpositions(idx) + 2, _arrPlannedCols(targetBuckets(0))), obj.Cells(arrWCpositions(idx + 1), _arrPlannedCols(targetBuckets(0)))).Calculate()
                                     End If
@@ -613,7 +613,7 @@ Public Class UserFormClearPlan
                                 If UBound(targetBuckets) > 0 Then
                                     notFound = True
                                     For idx = LBound(arrWCpositions) To UBound(arrWCpositions) - 1
-                                        If arrBucketpositions(idx) = 1 Or arrBucketpositions(idx) = 3 Then
+                                        If arrWCpositionsSE(idx) = 1 Or arrWCpositionsSE(idx) = 3 Then
                                             If arrWCpositions(LBound(arrWCpositions)) = WCrow Then
                                                 If arrWCpositions(idx) = WCrow Then
                                                     ' In the row-5 segment the copy starts at row 6 to
@@ -661,7 +661,7 @@ Public Class UserFormClearPlan
                                         'Step 1
                                         notFound = True
                                         For idx = LBound(arrWCpositions) To UBound(arrWCpositions) - 1
-                                            If arrBucketpositions(idx) = 1 Or arrBucketpositions(idx) = 3 Then
+                                            If arrWCpositionsSE(idx) = 1 Or arrWCpositionsSE(idx) = 3 Then
                                                 If arrWCpositions(LBound(arrWCpositions)) = WCrow Then
                                                     If arrWCpositions(idx) = WCrow Then
                                                         obj.range(obj.Cells(arrWCpositions(idx) + 1, _arrPlannedCols(targetBuckets(j))), obj.Cells(arrWCpositions(idx + 1), _arrPlannedCols(targetBuckets(j)))).Copy()
@@ -686,8 +686,8 @@ Public Class UserFormClearPlan
                                 End If
                             End If
                         End If
-                        ' WCrow + 1 and date_row + 2 give row 6, column 6, which is cell F6.
-                        obj.Cells(WCrow + 1, date_row + 2).Select()
+                        ' WCrow + 1 and leftPadding + 2 give row 6, column 6, which is cell F6.
+                        obj.Cells(WCrow + 1, leftPadding + 2).Select()
 
                         obj = Nothing
                         ' Releases the interop reference to the sheet; obj pointed at the same
