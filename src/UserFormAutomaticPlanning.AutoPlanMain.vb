@@ -740,7 +740,7 @@ Partial Public Class UserFormAutomaticPlanning
                                                     ' 10). The loop stops earlier once total production
                                                     ' time is within dblGlobConstrPrecision of the
                                                     ' limit.
-                                                    Do While Not (diffstocksobject <= dblGlobConstrPrecision Or finalCorrection > 10)
+                                                    Do While Not (diffstocksobject <= dblGlobConstrPrecision Or finalCorrection > ITERATION_LIMIT)
                                                         ' CORRECTION CALCULATION
 
                                                         capacityLag = 0
