@@ -43,14 +43,13 @@ Partial Public Class UserFormAutomaticPlanning
 
                 Dim tot_hr As Single
                 Dim totHR1 As Single
-                Dim diffstocksobject As Single
-                Dim tmp_diffStocksObject1 As Single
+                Dim globalExcessTime As Single
+                Dim qtyBeforeCut As Single
                 Dim finalCorrection As Long
 
-                Dim leadingKey As Object
-                Dim tmp_diffstocksobject As Single
+                Dim lotCount As Object
+                Dim groupReqTime As Single
                 Dim diffQty As Object
-                Dim tmp_lead As Object
 
                 ' Planned columns are handled in order because each column's closing stocks
                 ' include the quantities planned in all earlier columns.
@@ -208,8 +207,8 @@ Partial Public Class UserFormAutomaticPlanning
                                                             ' Integer division keeps only whole lots, so the
                                                             ' quantity can end below the shortfall. Example: 250
                                                             ' with lot 100 gives 2 lots, so 200 is planned.
-                                                            leadingKey = arrRollingPlan1(Row_ind, _arrPlannedCols(arrPlannedCols1(j))) \ arrRollingPlan1(Row_ind, _numCols + 5)
-                                                            arrRollingPlan1(Row_ind, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(Row_ind, _numCols + 5) * leadingKey
+                                                            lotCount = arrRollingPlan1(Row_ind, _arrPlannedCols(arrPlannedCols1(j))) \ arrRollingPlan1(Row_ind, _numCols + 5)
+                                                            arrRollingPlan1(Row_ind, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(Row_ind, _numCols + 5) * lotCount
                                                         End If
 
                                                         If rUp = 1 Then
@@ -325,15 +324,15 @@ Partial Public Class UserFormAutomaticPlanning
                                                 If capacityConstraint = 1 Then ' if capacity constraint planning for < 0 stock available branch off
 
                                                     ' VERIFY IF NO QTY NEEDED IN THE ROW -> GO BACK
-                                                    tmp_diffstocksobject = 0
+                                                    groupReqTime = 0
                                                     For rowTime_i = prodRowFrom To prodRowTo
-                                                        tmp_diffstocksobject += arrRollingPlan1(rowTime_i, _arrReqTimes(arrPlannedCols1(j)))
+                                                        groupReqTime += arrRollingPlan1(rowTime_i, _arrReqTimes(arrPlannedCols1(j)))
                                                     Next
 
                                                     ' The group's total required time is written into
                                                     ' the row just after the group. That row's next
                                                     ' column holds the group capacity.
-                                                    arrRollingPlan1(prodRowTo + 1, _arrReqTimes(arrPlannedCols1(j))) = tmp_diffstocksobject
+                                                    arrRollingPlan1(prodRowTo + 1, _arrReqTimes(arrPlannedCols1(j))) = groupReqTime
 
                                                     If arrRollingPlan1(prodRowTo + 1, _arrReqTimes(arrPlannedCols1(j))) > 0 Then
 
@@ -427,8 +426,8 @@ Partial Public Class UserFormAutomaticPlanning
                                                                 If diffQty > 0 Then
                                                                     arrRollingPlan1(rowTime_i, _arrPlannedCols(arrPlannedCols1(j))) += diffQty ' if stockout 
                                                                     If multiplicity = 1 AndAlso IsNumeric(arrRollingPlan1(rowTime_i, _numCols + 5)) AndAlso arrRollingPlan1(rowTime_i, _numCols + 5) > 0 Then
-                                                                        tmp_lead = arrRollingPlan1(rowTime_i, _arrPlannedCols(arrPlannedCols1(j))) \ arrRollingPlan1(rowTime_i, _numCols + 5)
-                                                                        arrRollingPlan1(rowTime_i, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(rowTime_i, _numCols + 5) * tmp_lead
+                                                                        lotCount = arrRollingPlan1(rowTime_i, _arrPlannedCols(arrPlannedCols1(j))) \ arrRollingPlan1(rowTime_i, _numCols + 5)
+                                                                        arrRollingPlan1(rowTime_i, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(rowTime_i, _numCols + 5) * lotCount
                                                                     End If
 
                                                                     If rUp = 1 Then
@@ -444,12 +443,12 @@ Partial Public Class UserFormAutomaticPlanning
                                                     Else
 
                                                         ' VERIFY IF NO QTY NEEDED IN THE ROW -> GO BACK
-                                                        tmp_diffstocksobject = 0
+                                                        groupReqTime = 0
                                                         For rowTime_i = prodRowFrom To prodRowTo
-                                                            tmp_diffstocksobject += arrRollingPlan1(rowTime_i, _arrReqTimes(arrPlannedCols1(j)))
+                                                            groupReqTime += arrRollingPlan1(rowTime_i, _arrReqTimes(arrPlannedCols1(j)))
                                                         Next
 
-                                                        arrRollingPlan1(prodRowTo + 1, _arrReqTimes(arrPlannedCols1(j))) = tmp_diffstocksobject ' FLAG IN THE ROW NONE PLANNED (DATA NOT NEEDED) TOTAL QTY
+                                                        arrRollingPlan1(prodRowTo + 1, _arrReqTimes(arrPlannedCols1(j))) = groupReqTime ' FLAG IN THE ROW NONE PLANNED (DATA NOT NEEDED) TOTAL QTY
 
                                                         ' IF DIFF > 0 -> THEN LOOP FOR EACH ROW IN REQ TIMES I,J TABLE
 
@@ -507,8 +506,8 @@ Partial Public Class UserFormAutomaticPlanning
 
                                                                                     arrRollingPlan1(rowTime_i, _arrPlannedCols(arrPlannedCols1(j))) += arrPlanningSteps(rowTime_i)
                                                                                     If multiplicity = 1 AndAlso IsNumeric(arrRollingPlan1(rowTime_i, _numCols + 5)) AndAlso arrRollingPlan1(rowTime_i, _numCols + 5) > 0 Then
-                                                                                        leadingKey = arrRollingPlan1(rowTime_i, _arrPlannedCols(arrPlannedCols1(j))) \ arrRollingPlan1(rowTime_i, _numCols + 5)
-                                                                                        arrRollingPlan1(rowTime_i, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(rowTime_i, _numCols + 5) * leadingKey
+                                                                                        lotCount = arrRollingPlan1(rowTime_i, _arrPlannedCols(arrPlannedCols1(j))) \ arrRollingPlan1(rowTime_i, _numCols + 5)
+                                                                                        arrRollingPlan1(rowTime_i, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(rowTime_i, _numCols + 5) * lotCount
                                                                                     End If
 
                                                                                     If rUp = 1 Then
@@ -547,8 +546,8 @@ Partial Public Class UserFormAutomaticPlanning
 
                                                                                             arrRollingPlan1(rowtime_i, _arrPlannedCols(arrPlannedCols1(j))) += arrPlanningSteps(rowtime_i)
                                                                                             If multiplicity = 1 AndAlso IsNumeric(arrRollingPlan1(rowtime_i, _numCols + 5)) AndAlso arrRollingPlan1(rowtime_i, _numCols + 5) > 0 Then
-                                                                                                leadingKey = arrRollingPlan1(rowtime_i, _arrPlannedCols(arrPlannedCols1(j))) \ arrRollingPlan1(rowtime_i, _numCols + 5)
-                                                                                                arrRollingPlan1(rowtime_i, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(rowtime_i, _numCols + 5) * leadingKey
+                                                                                                lotCount = arrRollingPlan1(rowtime_i, _arrPlannedCols(arrPlannedCols1(j))) \ arrRollingPlan1(rowtime_i, _numCols + 5)
+                                                                                                arrRollingPlan1(rowtime_i, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(rowtime_i, _numCols + 5) * lotCount
                                                                                             End If
 
                                                                                             If rUp = 1 Then
@@ -660,9 +659,9 @@ Partial Public Class UserFormAutomaticPlanning
                                         If arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1) > 0 Then
                                             ' Positive means total production time exceeds the
                                             ' column's global limit.
-                                            diffstocksobject = totProdTime - arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1)
+                                            globalExcessTime = totProdTime - arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1)
 
-                                            If diffstocksobject > dblGlobConstrPrecision Then
+                                            If globalExcessTime > dblGlobConstrPrecision Then
 
                                                 capacityLag = 0
                                                 workCenterLast = 0
@@ -740,7 +739,7 @@ Partial Public Class UserFormAutomaticPlanning
                                                     ' 10). The loop stops earlier once total production
                                                     ' time is within dblGlobConstrPrecision of the
                                                     ' limit.
-                                                    Do While Not (diffstocksobject <= dblGlobConstrPrecision Or finalCorrection > ITERATION_LIMIT)
+                                                    Do While Not (globalExcessTime <= dblGlobConstrPrecision Or finalCorrection > ITERATION_LIMIT)
                                                         ' CORRECTION CALCULATION
 
                                                         capacityLag = 0
@@ -754,7 +753,7 @@ Partial Public Class UserFormAutomaticPlanning
                                                                 capacityLag = _arrWorkCenters(row_wc - 1) + 1
                                                                 workCenterLast = _arrWorkCenters(row_wc) - 1
                                                             End If
-                                                            tmp_diffStocksObject1 = 0
+                                                            qtyBeforeCut = 0
                                                             For rowCapacity_ind = capacityLag To workCenterLast
                                                                 ' in max hour column and check if closing stock is negative
                                                                 If IsNumeric(arrRollingPlan1(rowCapacity_ind, _numCols + 4)) AndAlso
@@ -764,23 +763,23 @@ Partial Public Class UserFormAutomaticPlanning
                                                                        arrRollingPlan1(rowCapacity_ind, _numCols + 3) > 0 AndAlso
                                                                         IsNumeric(arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j)))) Then
 
-                                                                        If diffstocksobject > 0 Then
+                                                                        If globalExcessTime > 0 Then
 
-                                                                            tmp_diffStocksObject1 = (arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))))
+                                                                            qtyBeforeCut = arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j)))
 
                                                                             ' Each row loses the excess hours times its share,
                                                                             ' divided by its time per unit. Example: 10 excess
                                                                             ' hours, share 0.2, 0.5 per unit gives 10 * 0.2 /
                                                                             ' 0.5 = 4 units, which is 2 hours.
                                                                             arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))) =
-                                                                                tmp_diffStocksObject1 - ((diffstocksobject * arrRollingPlan1(rowCapacity_ind, _numCols + 4)) /
+                                                                                qtyBeforeCut - ((globalExcessTime * arrRollingPlan1(rowCapacity_ind, _numCols + 4)) /
                                                                                         arrRollingPlan1(rowCapacity_ind, _numCols + 3))
 
                                                                         End If
 
                                                                         ' The closing stock drops by exactly the quantity
                                                                         ' just removed, and is then realigned for the key.
-                                                                        arrClosingStocks(rowCapacity_ind) = arrClosingStocks(rowCapacity_ind) - (tmp_diffStocksObject1 - arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))))
+                                                                        arrClosingStocks(rowCapacity_ind) = arrClosingStocks(rowCapacity_ind) - (qtyBeforeCut - arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))))
 
                                                                         ' REALIGN STOCKS BY EPCC GROUP
                                                                         FillAllClosingStocks(arrRollingPlan1(rowCapacity_ind, 2), arrClosingStocks(rowCapacity_ind), maxIndxPivotSkusAndLines, arrPivotSkusAndLines, arrClosingStocks)
@@ -794,7 +793,7 @@ Partial Public Class UserFormAutomaticPlanning
                                                         ' Total time is measured again after each pass so
                                                         ' the loop condition sees the corrected plan.
                                                         totProdTime = TotalParamClosingStock(ampIndex, countKey_Key)
-                                                        diffstocksobject = totProdTime - arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1)
+                                                        globalExcessTime = totProdTime - arrRollingPlan1(ampIndex - 3, _arrPlannedCols(arrPlannedCols1(j)) + 1)
 
                                                         finalCorrection += 1
 
@@ -827,8 +826,8 @@ Partial Public Class UserFormAutomaticPlanning
                                                             ' time correction, so the final total time can again
                                                             ' differ from the limit by up to a lot per row.
                                                             If multiplicity = 1 AndAlso IsNumeric(arrRollingPlan1(rowCapacity_ind, _numCols + 5)) AndAlso arrRollingPlan1(rowCapacity_ind, _numCols + 5) > 0 Then
-                                                                leadingKey = arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))) \ arrRollingPlan1(rowCapacity_ind, _numCols + 5)
-                                                                arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(rowCapacity_ind, _numCols + 5) * leadingKey
+                                                                lotCount = arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))) \ arrRollingPlan1(rowCapacity_ind, _numCols + 5)
+                                                                arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j))) = arrRollingPlan1(rowCapacity_ind, _numCols + 5) * lotCount
                                                             End If
 
                                                             If rUp = 1 Then
