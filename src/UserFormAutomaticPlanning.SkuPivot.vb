@@ -6,7 +6,7 @@ Partial Public Class UserFormAutomaticPlanning
     Private Sub Build_arrPivotSkusandLines()
         Try
             Dim maxCol As Long, maxRow As Long
-            Dim skusCol As String, workCentersCol As String, linesCol As String, ref_Worksheet As Excel.Worksheet, _Worksheet As Excel.Worksheet
+            Dim skusCol As String, workCentersCol As String, linesCol As String, ref_Worksheet As Excel.Worksheet, scratchSheet As Excel.Worksheet
             Dim rngCount As Excel.Range, rngCache As Excel.Range, pvtCache As Excel.PivotCache
             Dim rngTarget As Excel.Range, pvtTable As Excel.PivotTable
             Dim row As Object, col As Object, rngSort As Excel.Range
@@ -20,11 +20,11 @@ Partial Public Class UserFormAutomaticPlanning
                     If ref_Worksheet.FilterMode Then
                         ref_Worksheet.ShowAllData()
                     End If
-                    _Worksheet = app.ActiveWorkbook.Worksheets(_Worksheet_Worksheet_Name)
-                    If _Worksheet IsNot Nothing Then
+                    scratchSheet = app.ActiveWorkbook.Worksheets(_Worksheet_Worksheet_Name)
+                    If scratchSheet IsNot Nothing Then
                         ' Clears the scratch sheet, so the COUNTA formulas there see only the new
                         ' pivot and the table name is free.
-                        _Worksheet.Cells.Delete()
+                        scratchSheet.Cells.Delete()
                         rngCount = ref_Worksheet.Range(ref_Worksheet.Cells(1, 1), ref_Worksheet.Cells(1, 1))
                         If rngCount IsNot Nothing Then
                             With rngCount
@@ -67,7 +67,7 @@ Partial Public Class UserFormAutomaticPlanning
                             ' Field names come from the header row: A is the line and B is the
                             ' SKU.
                             workCentersCol = ref_Worksheet.Cells(2, 3).value : skusCol = ref_Worksheet.Cells(2, 2).value : linesCol = ref_Worksheet.Cells(2, 1).value
-                            _Worksheet.Cells.Delete()
+                            scratchSheet.Cells.Delete()
                             rngCache = ref_Worksheet.Range(ref_Worksheet.Cells(2, 1), ref_Worksheet.Cells(maxRow, 7))
                             If rngCache IsNot Nothing Then
                                 ' The pivot cache takes its source by this name, so the spelling
@@ -75,7 +75,7 @@ Partial Public Class UserFormAutomaticPlanning
                                 rngCache.Name = "rngChache"
                                 pvtCache = app.ActiveWorkbook.PivotCaches.Add(SourceType:=Excel.XlPivotTableSourceType.xlDatabase, SourceData:="rngChache")
                                 If pvtCache IsNot Nothing Then
-                                    rngTarget = _Worksheet.Range(_Worksheet.Cells(4, 1), _Worksheet.Cells(4, 1))
+                                    rngTarget = scratchSheet.Range(scratchSheet.Cells(4, 1), scratchSheet.Cells(4, 1))
                                     If rngTarget IsNot Nothing Then
                                         rngTarget.Name = "TargetRange"
                                         pvtTable = pvtCache.CreatePivotTable(tableDestination:="TargetRange", TableName:="PivotTable3")
@@ -96,7 +96,7 @@ Partial Public Class UserFormAutomaticPlanning
                                                 .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                 .Function = Excel.XlConsolidationFunction.xlCount
                                             End With
-                                            With _Worksheet
+                                            With scratchSheet
                                                 ' Column A holds the caption, the header, one cell
                                                 ' per SKU and the grand-total label. With 3 SKUs,
                                                 ' COUNTA is 6 and row is 8, the last SKU row, so the
@@ -139,7 +139,7 @@ Partial Public Class UserFormAutomaticPlanning
                                 ReleaseComObject(rngCache)
                             End If
                             ' The pivot is discarded, and only the array is kept.
-                            _Worksheet.Cells.Delete()
+                            scratchSheet.Cells.Delete()
                             If Not arrPivotSkusAndLines Is Nothing Then
                                 maxIndxPivotSkusAndLines = UBound(arrPivotSkusAndLines, 1) : maxCol = UBound(arrPivotSkusAndLines, 2)
                                 ' Row 1 of the array is the header. The scan relies on the
@@ -157,7 +157,7 @@ Partial Public Class UserFormAutomaticPlanning
                                 Next
                             End If
                         End If
-                        ReleaseComObject(_Worksheet)
+                        ReleaseComObject(scratchSheet)
                     End If
                     ReleaseComObject(ref_Worksheet)
                 End If
