@@ -22,13 +22,11 @@ Partial Public Class UserFormAutomaticPlanning
                 Dim totHR As Single = 0
                 Dim totProdTime As Single = 0
                 Dim totalPlanningSteps As Single = 0
-                Dim checkPlanned As Boolean = True
                 Dim tmp_paramClosingStock1 As Single
                 Dim checkExitLoop As Boolean
                 Dim checkExitLoop1 As Boolean
-                Dim checkPlannedAll As Boolean
                 Dim checkTotalPlanningSteps As Boolean
-                Dim diffSteps, totPlanningSteps1 As Single
+                Dim totPlanningSteps1 As Single
                 Dim workCenterRoll_Up_Row As Integer
                 Dim workCenterRoll_Up_Row1 As Long
                 Dim capacityCalculationLag As Long
@@ -69,7 +67,6 @@ Partial Public Class UserFormAutomaticPlanning
                         Do
 
                             checkTotalPlanningSteps = False
-                            checkPlannedAll = True
 
                             If j = 0 Then
 
@@ -90,7 +87,6 @@ Partial Public Class UserFormAutomaticPlanning
                                         arrPlanningSteps(Row_ind) = 0
                                     End If
                                 Next
-                                checkPlanned = False
                             ElseIf j > 0 Then   ' for each planned column from 1 to number of planned columns 
 
                                 For Row_ind = ampIndex To UBound(arrRollingPlan1)
@@ -713,7 +709,6 @@ Partial Public Class UserFormAutomaticPlanning
                                                             capacityLag = _arrWorkCenters(row_wc - 1) + 1
                                                             workCenterLast = _arrWorkCenters(row_wc) - 1
                                                         End If
-                                                        diffSteps = 0
                                                         For rowCapacity_ind = capacityLag To workCenterLast
                                                             If IsNumeric(arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j)))) AndAlso
                                                                 IsNumeric(arrClosingStocks(rowCapacity_ind)) AndAlso
@@ -809,7 +804,6 @@ Partial Public Class UserFormAutomaticPlanning
                                                             capacityLag = _arrWorkCenters(row_wc - 1) + 1
                                                             workCenterLast = _arrWorkCenters(row_wc) - 1
                                                         End If
-                                                        diffSteps = 0
                                                         For rowCapacity_ind = capacityLag To workCenterLast
                                                             ' reverse check if planned amount is negative
                                                             If IsNumeric(arrRollingPlan1(rowCapacity_ind, _arrPlannedCols(arrPlannedCols1(j)))) AndAlso
