@@ -117,7 +117,7 @@ Partial Public Class UserFormAutomaticPlanning
                                 ' all its lines for periods up to this one counts toward stock.
                                 If IsMultiLineProd(arrRollingPlan1(rw, 2), maxIndxPivotSkusAndLines, arrPivotSkusAndLines) Then
                                     For colNumb = LBound(arrPlannedCols1) To arrRWIndex
-                                        capReqMax = capReqMax + SumAllProduction(arrRollingPlan1(rw, 2), _arrPlannedCols(CInt(arrPlannedCols1(colNumb))), maxIndxPivotSkusAndLines, arrPivotSkusAndLines, arrRollingPlan1)
+                                        capReqMax = capReqMax + SumAllProduction(arrRollingPlan1(rw, 2), _arrPlannedCols(arrPlannedCols1(colNumb)), maxIndxPivotSkusAndLines, arrPivotSkusAndLines, arrRollingPlan1)
                                     Next
 
                                     arrClosingStocks(rw) = arrRollingPlan1(rw, _arrPlannedCols(arrPlannedCols1(arrRWIndex)) + 1) + capReqMax
