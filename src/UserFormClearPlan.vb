@@ -328,7 +328,7 @@ Public Class UserFormClearPlan
 
             Dim arrWCpositions() As Long
             Dim arrWCpositionsSE() As Long
-            Dim notFound As Boolean
+            Dim isFirstBlock As Boolean
 
             'get the rolling plan vars
             Dim WCrow As Integer = 5
@@ -403,7 +403,7 @@ Public Class UserFormClearPlan
                                 ReDim Preserve arrWCpositions(0)
                                 ReDim Preserve arrWCpositionsSE(0)
 
-                                notFound = True
+                                isFirstBlock = True
 
                                 Dim boundarySlot As Long
 
@@ -422,10 +422,10 @@ Public Class UserFormClearPlan
                                         arrWCpositions(UBound(arrWCpositions)) = _arrWorkCenters(targetWorkCenters(targetPos))
                                         ReDim Preserve arrWCpositionsSE(UBound(arrWCpositionsSE) + 1)
                                         arrWCpositionsSE(UBound(arrWCpositionsSE)) = 2
-                                        notFound = False
+                                        isFirstBlock = False
                                     Else
                                         'Step 1
-                                        If notFound Then
+                                        If isFirstBlock Then
                                             ' The first selected block with an index above 0
                                             ' starts below the boundary of the block before it.
                                             arrWCpositions(0) = _arrWorkCenters(targetWorkCenters(targetPos) - 1)
@@ -434,7 +434,7 @@ Public Class UserFormClearPlan
                                             arrWCpositions(UBound(arrWCpositions)) = _arrWorkCenters(targetWorkCenters(targetPos))
                                             ReDim Preserve arrWCpositionsSE(UBound(arrWCpositionsSE) + 1)
                                             arrWCpositionsSE(UBound(arrWCpositionsSE)) = 2
-                                            notFound = False
+                                            isFirstBlock = False
                                         Else
                                             'Step2 (or combination steps 1 & 2 )
                                             'current item deletion for targetWorkCenters(targetPos) - 1
@@ -611,7 +611,7 @@ Public Class UserFormClearPlan
                                 ' every other period. The relative column in fltdRng points each
                                 ' copy at its own header.
                                 If UBound(targetBuckets) > 0 Then
-                                    notFound = True
+                                    isFirstBlock = True
                                     For idx = LBound(arrWCpositions) To UBound(arrWCpositions) - 1
                                         If arrWCpositionsSE(idx) = 1 Or arrWCpositionsSE(idx) = 3 Then
                                             If arrWCpositions(LBound(arrWCpositions)) = WCrow Then
@@ -659,7 +659,7 @@ Public Class UserFormClearPlan
                                     ' SUMIFS formulas with their results.
                                     For j = LBound(targetBuckets) To UBound(targetBuckets)
                                         'Step 1
-                                        notFound = True
+                                        isFirstBlock = True
                                         For idx = LBound(arrWCpositions) To UBound(arrWCpositions) - 1
                                             If arrWCpositionsSE(idx) = 1 Or arrWCpositionsSE(idx) = 3 Then
                                                 If arrWCpositions(LBound(arrWCpositions)) = WCrow Then
