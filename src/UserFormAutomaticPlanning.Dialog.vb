@@ -1,14 +1,6 @@
 Partial Public Class UserFormAutomaticPlanning
     Inherits System.Windows.Forms.Form
 
-
-    ''' <summary>
-    ''' These defaults refill the precision boxes whenever their constraint is unchecked.
-    ''' </summary>
-
-
-
-
     Public Property OpenStocks_Worksheet_Name() As String
         Get
             Return Me._OpenStocks_Worksheet_Name
@@ -154,10 +146,10 @@ Partial Public Class UserFormAutomaticPlanning
         Try
 
 
-            Dim IsConstraint1Precision, IsConstraint2Precision As Boolean
+            Dim isCapacityPrecisionValid, isGlobalPrecisionValid As Boolean
             With Me
-                IsConstraint1Precision = False
-                IsConstraint2Precision = False
+                isCapacityPrecisionValid = False
+                isGlobalPrecisionValid = False
 
                 ' A disabled precision box counts as valid without being parsed. Unchecking its
                 ' constraint disables it and restores the default text, so only enabled boxes can
@@ -173,19 +165,19 @@ Partial Public Class UserFormAutomaticPlanning
                         ' IsNumeric and CDbl both parse with the current culture, so "0,05" passes
                         ' where comma is the decimal separator.
                         If dblCapConstrPrecision > 0 Then
-                            IsConstraint1Precision = True
+                            isCapacityPrecisionValid = True
                         Else
                             .TextBoxCapacityConstraintPrecision.BackColor = System.Drawing.Color.Red
-                            IsConstraint1Precision = False
+                            isCapacityPrecisionValid = False
                         End If
 
                     Else
                         .TextBoxCapacityConstraintPrecision.BackColor = System.Drawing.Color.Red
-                        IsConstraint1Precision = False
+                        isCapacityPrecisionValid = False
 
                     End If
                 Else
-                    IsConstraint1Precision = True
+                    isCapacityPrecisionValid = True
                 End If
 
                 If .TextBoxGlobalConstraintPrecision.Enabled Then
@@ -194,25 +186,25 @@ Partial Public Class UserFormAutomaticPlanning
                     If (IsNumeric(.TextBoxGlobalConstraintPrecision.Text)) Then
                         dblGlobConstrPrecision = CDbl(.TextBoxGlobalConstraintPrecision.Text)
                         If dblGlobConstrPrecision > 0 Then
-                            IsConstraint2Precision = True
+                            isGlobalPrecisionValid = True
                         Else
                             .TextBoxGlobalConstraintPrecision.BackColor = System.Drawing.Color.Red
-                            IsConstraint2Precision = False
+                            isGlobalPrecisionValid = False
                         End If
                     Else
                         .TextBoxGlobalConstraintPrecision.BackColor = System.Drawing.Color.Red
-                        IsConstraint2Precision = False
+                        isGlobalPrecisionValid = False
 
                     End If
                 Else
-                    IsConstraint2Precision = True
+                    isGlobalPrecisionValid = True
                 End If
 
 
                 ' Both precision checks must pass before anything else runs. A failing box is
                 ' painted red and the dialog stays open so the user can correct it.
-                If IsConstraint1Precision Then
-                    If IsConstraint2Precision Then
+                If isCapacityPrecisionValid Then
+                    If isGlobalPrecisionValid Then
                         ' An empty selection means every item: SelectAll with 0 selects the whole
                         ' list. The next check can then fail only when a list has no items at all.
                         If .ListBoxWorkCenters.SelectedItems.Count = 0 Then SelectAll(0, .ListBoxWorkCenters)
@@ -305,10 +297,10 @@ Partial Public Class UserFormAutomaticPlanning
 
     Private Sub ToggleButtonSelectAll_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToggleButtonSelectAll.Click
         Try
-            ' SelectAll reads the tag before chageButtonState flips it. A tag of 0 selects
+            ' SelectAll reads the tag before changeButtonState flips it. A tag of 0 selects
             ' everything, then the button changes to "Unselect All" with tag 1.
             SelectAll(sender.tag, Me.ListBoxWorkCenters)
-            chageButtonState(sender)
+            changeButtonState(sender)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "Automated Planning")
             System.GC.Collect()
@@ -320,7 +312,7 @@ Partial Public Class UserFormAutomaticPlanning
     Private Sub ToggleButtonSelectAllBuckets_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToggleButtonSelectAllBuckets.Click
         Try
             SelectAll(sender.tag, Me.ListBoxTimeBuckets)
-            chageButtonState(sender)
+            changeButtonState(sender)
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "Automated Planning")
@@ -350,7 +342,7 @@ Partial Public Class UserFormAutomaticPlanning
             Me.Close()
         End Try
     End Sub
-    Private Sub chageButtonState(ByRef btn As Button)
+    Private Sub changeButtonState(ByRef btn As Button)
         Try
             ' Tag is an Object compared with 0 and 1. Any other tag value leaves both the tag and
             ' the text unchanged.
