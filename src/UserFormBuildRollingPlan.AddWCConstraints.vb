@@ -8,7 +8,7 @@ Partial Public Class UserFormBuildRollingPlan
     ''' work centre on the reference sheet that the plan sheet does not already have. Any error
     ''' is shown in a message box and not rethrown.
     ''' </summary>
-    Public Sub AddWCConstriants(ByRef arrBuckets As Object, ByVal constr As Single)
+    Public Sub AddWCConstraints(ByRef arrBuckets As Object, ByVal constr As Single)
         Try
 
             Dim objExcel As Excel.Application = AddinRollingPlan.CurrentInstance.ExcelApp

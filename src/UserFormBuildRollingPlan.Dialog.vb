@@ -379,7 +379,7 @@ Partial Public Class UserFormBuildRollingPlan
                             Case 2
                                 BuildDemand(time_period, TextBoxDefaultValue.Text)
                             Case 3
-                                AddWCConstriants(time_period, TextBoxDefaultValue.Text)
+                                AddWCConstraints(time_period, TextBoxDefaultValue.Text)
                             Case 4
                                 Add2Demand(time_period, TextBoxDefaultValue.Text)
                             Case 5
