@@ -6,7 +6,7 @@ Partial Public Class UserFormBuildRollingPlan
     ''' <summary>
     ''' Builds two pivot tables on the scratch sheet. The first comes from the main sheet (columns A
     ''' to C) and is read into arrMonth. The second comes from the reference sheet (columns A to G)
-    ''' and is read into arrRecrods. Then, for each bucket and each record that IsInConstraints
+    ''' and is read into arrRecords. Then, for each bucket and each record that IsInConstraints
     ''' reports as not covered, it appends a row of bucket, key and value to the main sheet.
     ''' </summary>
     Public Sub Add2Stocks(ByRef arrBuckets As Object)
@@ -16,7 +16,7 @@ Partial Public Class UserFormBuildRollingPlan
             Dim xlWorksheet_ref As Excel.Worksheet
             Dim xlWorksheet_stock As Excel.Worksheet
             Dim arrMonth(,) As Object
-            Dim arrRecrods(,) As Object
+            Dim arrRecords(,) As Object
             Dim RowId As Integer
             Dim Row As Integer
             Dim rngResult As Excel.Range
@@ -78,9 +78,9 @@ Partial Public Class UserFormBuildRollingPlan
                                                 xlRange = .Range(.Cells(2, 1), .Cells(CLng(keyCount), 3))
                                                 If xlRange Is Nothing = False Then
                                                     xlRange.Name = "rngChache1"
-                                                    ' Source type 1 is xlDatabase, reading the data
-                                                    ' through the name just assigned.
-                                                    xlPivotCache = xlApp.ActiveWorkbook.PivotCaches.Add(1, "rngChache1")
+                                                    ' The cache reads the data through the name just
+                                                    ' assigned.
+                                                    xlPivotCache = xlApp.ActiveWorkbook.PivotCaches.Add(Excel.XlPivotTableSourceType.xlDatabase, "rngChache1")
                                                     If xlPivotCache Is Nothing = False Then
                                                         xlPivotCell = xlWorksheet_stock.Range(xlWorksheet_stock.Cells(4, 1), xlWorksheet_stock.Cells(4, 1))
                                                         If xlPivotCell Is Nothing = False Then
@@ -113,7 +113,7 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                 With xlPivot
                                                                     ' Tabular layout puts each row field in its own
-                                                                    ' column, so arrRecrods column 1 holds the first row
+                                                                    ' column, so arrRecords column 1 holds the first row
                                                                     ' field and column 2 the second.
                                                                     .InGridDropZones = True
                                                                     .RowAxisLayout(Excel.XlLayoutRowType.xlTabularRow)
@@ -164,7 +164,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                 ' This cache takes the Range object itself, seven
                                                                                                 ' columns wide, though only columns 2 and 3 become
                                                                                                 ' fields.
-                                                                                                xlPivotCache_pv = xlApp.ActiveWorkbook.PivotCaches.Add(1, xlrngBrands)
+                                                                                                xlPivotCache_pv = xlApp.ActiveWorkbook.PivotCaches.Add(Excel.XlPivotTableSourceType.xlDatabase, xlrngBrands)
                                                                                                 If xlPivotCache_pv Is Nothing = False Then
                                                                                                     ' Deletes the first pivot table, which is already
                                                                                                     ' copied into arrMonth. This frees anchor cell A4
@@ -226,16 +226,16 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                         rngAgingReportCount_pv.Calculate()
                                                                                                                         rngAgingReportKeys_pv.Calculate()
 
-                                                                                                                        arrRecrods = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
+                                                                                                                        arrRecords = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
 
-                                                                                                                        If arrRecrods Is Nothing = False Then
-                                                                                                                            If arrRecrods.GetUpperBound(0) > 0 Then
-                                                                                                                                Dim startPostion As Object
+                                                                                                                        If arrRecords Is Nothing = False Then
+                                                                                                                            If arrRecords.GetUpperBound(0) > 0 Then
+                                                                                                                                Dim startPosition As Object
                                                                                                                                 ' Appending starts on the first row below the main
                                                                                                                                 ' sheet's data; with data ending at row 10, the
                                                                                                                                 ' first written row is 11. Written rows extend
                                                                                                                                 ' column B, so the next call's count includes them.
-                                                                                                                                startPostion = keyCount + 1
+                                                                                                                                startPosition = keyCount + 1
                                                                                                                                 Dim i As Integer
 
                                                                                                                                 For i = LBound(arrBuckets) To UBound(arrBuckets)
@@ -243,25 +243,25 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                                     ' Arrays from Range.Value are 1-based, so starting
                                                                                                                                     ' at lower bound + 1 skips sheet row 5, the pivot's
                                                                                                                                     ' header row.
-                                                                                                                                    For j = arrRecrods.GetLowerBound(0) + 1 To arrRecrods.GetUpperBound(0)
+                                                                                                                                    For j = arrRecords.GetLowerBound(0) + 1 To arrRecords.GetUpperBound(0)
                                                                                                                                         ' A blank key cell is a later row of the key above,
                                                                                                                                         ' so it takes that key.
-                                                                                                                                        If IsNothing(arrRecrods(j, 1)) Then arrRecrods(j, 1) = arrRecrods(j - 1, 1)
+                                                                                                                                        If IsNothing(arrRecords(j, 1)) Then arrRecords(j, 1) = arrRecords(j - 1, 1)
                                                                                                                                         ' Each bucket gets one row for every record it does
                                                                                                                                         ' not cover. Output is grouped by bucket and can
                                                                                                                                         ' reach buckets times records rows.
-                                                                                                                                        If IsInConstraints(arrBuckets(i), arrRecrods(j, 1), arrMonth) = False Then
-                                                                                                                                            xlWorksheet.Cells(startPostion, 1) = arrBuckets(i)
+                                                                                                                                        If IsInConstraints(arrBuckets(i), arrRecords(j, 1), arrMonth) = False Then
+                                                                                                                                            xlWorksheet.Cells(startPosition, 1) = arrBuckets(i)
                                                                                                                                             ' A blank key was taken from the row above, so the
                                                                                                                                             ' marker holding the row number in place of the key,
                                                                                                                                             ' e.g. "---Err-15", is not reached.
-                                                                                                                                            If Not IsNothing(arrRecrods(j, 1)) Then
-                                                                                                                                                xlWorksheet.Cells(startPostion, 2) = arrRecrods(j, 1)
+                                                                                                                                            If Not IsNothing(arrRecords(j, 1)) Then
+                                                                                                                                                xlWorksheet.Cells(startPosition, 2) = arrRecords(j, 1)
                                                                                                                                             Else
-                                                                                                                                                xlWorksheet.Cells(startPostion, 2) = "---Err-" & startPostion
+                                                                                                                                                xlWorksheet.Cells(startPosition, 2) = "---Err-" & startPosition
                                                                                                                                             End If
-                                                                                                                                            xlWorksheet.Cells(startPostion, 3) = arrRecrods(j, 2)
-                                                                                                                                            startPostion += 1
+                                                                                                                                            xlWorksheet.Cells(startPosition, 3) = arrRecords(j, 2)
+                                                                                                                                            startPosition += 1
                                                                                                                                         End If
                                                                                                                                     Next
                                                                                                                                 Next
@@ -329,7 +329,7 @@ Partial Public Class UserFormBuildRollingPlan
                             ' arrBuckets(0) is Nothing. Nothing built on it is kept.
                             xlWorksheet_stock.Cells.Delete()
                             ReleaseComObject(xlWorksheet_stock)
-                            arrRecrods = Nothing
+                            arrRecords = Nothing
                             arrMonth = Nothing
                             ' Collecting and waiting for finalizers frees wrappers that were never
                             ' released explicitly, such as the intermediate Cells and Range
