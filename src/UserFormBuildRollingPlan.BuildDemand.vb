@@ -11,7 +11,7 @@ Partial Public Class UserFormBuildRollingPlan
     ''' </summary>
     Private Function IsInConstraints(ByVal BucketID As Object, ByVal wcName As Object, ByRef constrArr As Object) As Boolean
         Dim i, j As Object
-        Dim WifiName As String
+        Dim headerName As String
         Dim BucketId_str As String
         Dim found As Boolean
         Dim wcEntry_0, wcEntry_1, lb, ub As Object
@@ -19,7 +19,7 @@ Partial Public Class UserFormBuildRollingPlan
         Try
             found = False
             BucketId_str = ""
-            WifiName = ""
+            headerName = ""
 
             If Not constrArr Is Nothing Then
 
@@ -34,13 +34,13 @@ Partial Public Class UserFormBuildRollingPlan
                         ' Numeric headers become whole-number text, so a cell read as 1001.0
                         ' matches "1001". CLng rounds, so 12.6 compares as "13".
                         If IsNumeric(constrArr(1, i)) Then
-                            WifiName = CStr(CLng(constrArr(1, i)))
+                            headerName = CStr(CLng(constrArr(1, i)))
 
                         Else
-                            WifiName = CStr(constrArr(1, i))
+                            headerName = CStr(constrArr(1, i))
                         End If
 
-                        If WifiName = wcName Then
+                        If headerName = wcName Then
 
                             'Count number of columns ("Group 01,...) in contraints area 
                             lb = constrArr.GetLowerBound(0)
@@ -79,7 +79,7 @@ Partial Public Class UserFormBuildRollingPlan
                             Next
 
 
-                            Exit For  'for i guaranteed only one WIFI per constraint
+                            Exit For  'for i guaranteed only one header per constraint
                         End If
                     End If
 
@@ -101,7 +101,7 @@ Partial Public Class UserFormBuildRollingPlan
     ''' Looks for BucketID in column 1 only, skipping row 1. Any match returns True, whatever the
     ''' other columns hold.
     ''' </summary>
-    Private Function IsInConstraints1(ByVal BucketID As Object, ByRef constrArr As Object) As Boolean
+    Private Function IsBucketInConstraints(ByVal BucketID As Object, ByRef constrArr As Object) As Boolean
         Dim i As Object
         Dim BucketId_str As String
         Dim found As Boolean
@@ -133,7 +133,7 @@ Partial Public Class UserFormBuildRollingPlan
 
             Next
 
-            IsInConstraints1 = found
+            IsBucketInConstraints = found
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Add Constraints")

@@ -149,7 +149,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                         ' arrRows is not updated inside this loop, so a
                                                                         ' bucket that repeats in arrBuckets but is absent
                                                                         ' from the sheet is appended once per repeat.
-                                                                        If Not (IsInConstraints1(arrBuckets(bucketIndex), arrRows)) Then
+                                                                        If Not (IsBucketInConstraints(arrBuckets(bucketIndex), arrRows)) Then
                                                                             xlWorkSheet.Cells(r, 1) = arrBuckets(bucketIndex)
                                                                             xlWorkSheet.Cells(r, 2) = constr
                                                                             r = r + 1
