@@ -26,7 +26,7 @@ Partial Public Class UserFormBuildRollingPlan
         Dim pivotCaches As Excel.PivotCache
         Dim rngPivotTarget As Excel.Range
         Dim pivotTables As Excel.PivotTable
-        Dim pivottblFields, pivottblFileds2, pivottblFileds3 As Object
+        Dim pivottblFields, pivottblFields2 As Object
         Dim pivotfield As Excel.PivotField
         Dim rngOper2, rngMilestones, rng2 As Excel.Range
         Dim cellsCount2 As Object
@@ -102,10 +102,9 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                 ' Field names are taken from the header cells in row
                                                                 ' 2, so the pivot follows whatever headers columns A
-                                                                ' to C carry.
+                                                                ' and B carry.
                                                                 pivottblFields = rngCacheData.Cells(1, 1).value
-                                                                pivottblFileds2 = rngCacheData.Cells(1, 2).Value
-                                                                pivottblFileds3 = rngCacheData.Cells(1, 3).value
+                                                                pivottblFields2 = rngCacheData.Cells(1, 2).Value
 
                                                                 'Add pivottable's fields to row field
                                                                 With pivotTables.PivotFields(pivottblFields)
@@ -116,12 +115,12 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 ' Field 2 is both the column field and the counted
                                                                 ' data field. The demand pivot therefore counts rows
                                                                 ' for each pair of field 1 and field 2.
-                                                                With pivotTables.PivotFields(pivottblFileds2)
+                                                                With pivotTables.PivotFields(pivottblFields2)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlColumnField
                                                                     .Position = 1
                                                                 End With
 
-                                                                With pivotTables.PivotFields(pivottblFileds2)
+                                                                With pivotTables.PivotFields(pivottblFields2)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                     .function = Excel.XlConsolidationFunction.xlCount
                                                                 End With
@@ -200,13 +199,13 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                         pivotTables3 = pivotCaches3.CreatePivotTable("TargetRange", "PivotTable3")
                                                                                                         If Not pivotTables3 Is Nothing Then
 
-                                                                                                            pivottblFileds2 = rngCacheData2.Cells(1, 2).value
+                                                                                                            pivottblFields2 = rngCacheData2.Cells(1, 2).value
                                                                                                             pivottblFields3 = rngCacheData2.Cells(1, 3).Value
 
                                                                                                             ' On the reference sheet, field 2 is the outer row
                                                                                                             ' field and field 3 the inner one. Each pivot row is
                                                                                                             ' one pair of these values.
-                                                                                                            With pivotTables3.PivotFields(pivottblFileds2)
+                                                                                                            With pivotTables3.PivotFields(pivottblFields2)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                                                                 .Position = 1
                                                                                                             End With
@@ -216,7 +215,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                 .Position = 2
                                                                                                             End With
 
-                                                                                                            With pivotTables3.PivotFields(pivottblFileds2)
+                                                                                                            With pivotTables3.PivotFields(pivottblFields2)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                                                                 .function = Excel.XlConsolidationFunction.xlCount
                                                                                                             End With
