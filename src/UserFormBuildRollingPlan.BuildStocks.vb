@@ -5,9 +5,6 @@ Imports AddinExpress.MSO
 Partial Public Class UserFormBuildRollingPlan
     Inherits System.Windows.Forms.Form
 
-#Region "Kod for norsk og engelsk versjon"
-#End Region
-
 
     ''' <summary>
     ''' Fills the plan sheet from row 3, one row per bucket and pivot row: the bucket in column A
