@@ -12,15 +12,15 @@ Partial Public Class UserFormBuildRollingPlan
     ''' </summary>
     Public Sub BuildStocks(ByRef arrBuckets)
         Try
-            Dim wbReference As Excel.Application = AddinRollingPlan.CurrentInstance.ExcelApp
-            If wbReference IsNot Nothing Then
+            Dim xlApp As Excel.Application = AddinRollingPlan.CurrentInstance.ExcelApp
+            If xlApp IsNot Nothing Then
                 ' A sheet name that does not exist raises an error rather than returning Nothing,
                 ' and that error lands in the Catch.
-                Dim wsReference = CType(wbReference.ActiveWorkbook.Worksheets(_ref_Worksheet_Name), Excel.Worksheet)
+                Dim wsReference = CType(xlApp.ActiveWorkbook.Worksheets(_ref_Worksheet_Name), Excel.Worksheet)
                 If wsReference IsNot Nothing Then
-                    Dim ws = CType(wbReference.ActiveWorkbook.Worksheets(_Worksheet_Name), Excel.Worksheet)
+                    Dim ws = CType(xlApp.ActiveWorkbook.Worksheets(_Worksheet_Name), Excel.Worksheet)
                     If ws IsNot Nothing Then
-                        Dim wsStock = CType(wbReference.ActiveWorkbook.Worksheets(_Worksheet_Worksheet_Name), Excel.Worksheet)
+                        Dim wsStock = CType(xlApp.ActiveWorkbook.Worksheets(_Worksheet_Worksheet_Name), Excel.Worksheet)
                         If wsStock IsNot Nothing Then
                             Dim rtnArray() As Object
                             Dim iRow As Int32 = 3
@@ -55,7 +55,7 @@ Partial Public Class UserFormBuildRollingPlan
                                             If rng IsNot Nothing Then
                                                 rng.Name = "rngChache"
                                                 Dim PivotCache1 As Excel.PivotCache
-                                                PivotCache1 = wbReference.ActiveWorkbook.PivotCaches.Add( _
+                                                PivotCache1 = xlApp.ActiveWorkbook.PivotCaches.Add( _
                                                 SourceType:=Excel.XlPivotTableSourceType.xlDatabase, _
                                                     SourceData:="rngChache")
                                                 If PivotCache1 IsNot Nothing Then
@@ -180,8 +180,8 @@ Partial Public Class UserFormBuildRollingPlan
                     End If
                     ReleaseComObject(wsReference)
                 End If
-                ReleaseComObject(wbReference)
-                wbReference = Nothing
+                ReleaseComObject(xlApp)
+                xlApp = Nothing
             End If
         Catch ex As Exception
             ' On any error, objects not yet released are left to the garbage collection below.
