@@ -25,7 +25,7 @@ Partial Public Class UserFormBuildRollingPlan
                         Dim xlTempWorksheet As EXCEL.Worksheet
                         Dim val As Object
                         Dim xlRangeLastRow As EXCEL.Range
-                        Dim arrBallance As Object(,)
+                        Dim arrPivotRows As Object(,)
                         Dim measRow As Integer
                         Dim measColumn As Integer
 
@@ -40,20 +40,17 @@ Partial Public Class UserFormBuildRollingPlan
                             Dim pivotFieldSU As Object
                             Dim pivotFieldBucket As Object
                             Dim pivotFieldSA As Object
-                            Dim sdcnfield As Object
+                            Dim rowFieldName1 As Object
                             Dim cntOfCal As Integer
-                            Dim bddbkcode As Object
+                            Dim rowFieldName2 As Object
                             Dim cntBucket As Integer
                             Dim cntSubCal As Integer
-
-
-                            Const xlDirectionUp As EXCEL.XlDirection = EXCEL.XlDirection.xlUp
 
                             measRow = 3
                             measColumn = 1
                             ' Empties the scratch sheet first so that the COUNTA formulas written
                             ' into it later count only the pivot output.
-                            xlTempWorksheet.Cells.Delete(xlDirectionUp)
+                            xlTempWorksheet.Cells.Delete(EXCEL.XlDirection.xlUp)
                             ' Only the first element is tested; if it is Nothing nothing is
                             ' written, but the scratch sheet is still cleared and the columns
                             ' still autofit.
@@ -100,22 +97,22 @@ Partial Public Class UserFormBuildRollingPlan
                                                         ' The header texts in B2 and C2 are the pivot field
                                                         ' names; the item field is used both as a row field
                                                         ' and as the counted data field.
-                                                        sdcnfield = xlRangeCache.Cells(1, 2).value
-                                                        bddbkcode = xlRangeCache.Cells(1, 3).Value
+                                                        rowFieldName1 = xlRangeCache.Cells(1, 2).value
+                                                        rowFieldName2 = xlRangeCache.Cells(1, 3).Value
 
                                                         'definte Filed formatt data
-                                                        pivotFieldSU = xlPTAllocation.PivotFields(sdcnfield)
+                                                        pivotFieldSU = xlPTAllocation.PivotFields(rowFieldName1)
                                                         With pivotFieldSU
                                                             .Orientation = EXCEL.XlPivotFieldOrientation.xlRowField
                                                             .Position = 1
                                                         End With
-                                                        pivotFieldBucket = xlPTAllocation.PivotFields(bddbkcode)
+                                                        pivotFieldBucket = xlPTAllocation.PivotFields(rowFieldName2)
                                                         With pivotFieldBucket
                                                             .Orientation = EXCEL.XlPivotFieldOrientation.xlRowField
                                                             .Position = 2
                                                         End With
 
-                                                        pivotFieldSA = xlPTAllocation.PivotFields(sdcnfield)
+                                                        pivotFieldSA = xlPTAllocation.PivotFields(rowFieldName1)
                                                         With pivotFieldSA
                                                             .Orientation = EXCEL.XlPivotFieldOrientation.xlDataField
                                                             .function = EXCEL.XlConsolidationFunction.xlCount
@@ -152,11 +149,11 @@ Partial Public Class UserFormBuildRollingPlan
                                                                     ' sheet row 5. Column 1 is the item and column 2 the
                                                                     ' bucket, matching the row field positions set
                                                                     ' above.
-                                                                    arrBallance = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).Value(EXCEL.XlRangeValueDataType.xlRangeValueDefault)
+                                                                    arrPivotRows = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).Value(EXCEL.XlRangeValueDataType.xlRangeValueDefault)
 
                                                                     'list is not empty
-                                                                    If Not arrBallance Is Nothing AndAlso _
-                                                                       arrBallance.GetUpperBound(0) > 0 Then
+                                                                    If Not arrPivotRows Is Nothing AndAlso _
+                                                                       arrPivotRows.GetUpperBound(0) > 0 Then
 
                                                                         cntOfCal = measRow
 
@@ -164,7 +161,7 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                             ' Starts one past the lower bound, so sheet row 5 is
                                                                             ' never copied.
-                                                                            For cntSubCal = arrBallance.GetLowerBound(0) + 1 To arrBallance.GetUpperBound(0)
+                                                                            For cntSubCal = arrPivotRows.GetLowerBound(0) + 1 To arrPivotRows.GetUpperBound(0)
 
                                                                                 xlWorksheet.Cells(cntOfCal, 1) = arrBuckets(cntBucket)
 
@@ -172,13 +169,13 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                 ' so it takes that item. The marker carrying the
                                                                                 ' target row, e.g. "---Err-7" for row 7, is then not
                                                                                 ' reached.
-                                                                                If IsNothing(arrBallance(cntSubCal, 1)) Then arrBallance(cntSubCal, 1) = arrBallance(cntSubCal - 1, 1)
-                                                                                If Not IsNothing(arrBallance(cntSubCal, 1)) Then
-                                                                                    xlWorksheet.Cells(cntOfCal, measColumn + 1) = arrBallance(cntSubCal, 1)
+                                                                                If IsNothing(arrPivotRows(cntSubCal, 1)) Then arrPivotRows(cntSubCal, 1) = arrPivotRows(cntSubCal - 1, 1)
+                                                                                If Not IsNothing(arrPivotRows(cntSubCal, 1)) Then
+                                                                                    xlWorksheet.Cells(cntOfCal, measColumn + 1) = arrPivotRows(cntSubCal, 1)
                                                                                 Else
                                                                                     xlWorksheet.Cells(cntOfCal, measColumn + 1) = "---Err-" + CStr(cntOfCal)
                                                                                 End If
-                                                                                xlWorksheet.Cells(cntOfCal, measColumn + 2) = arrBallance(cntSubCal, 2)
+                                                                                xlWorksheet.Cells(cntOfCal, measColumn + 2) = arrPivotRows(cntSubCal, 2)
 
                                                                                 cntOfCal = cntOfCal + 1
                                                                             Next
@@ -214,7 +211,7 @@ Partial Public Class UserFormBuildRollingPlan
                             xlTempWorksheet.Cells.Delete()
 
                             ReleaseComObject(xlTempWorksheet)
-                            arrBallance = Nothing
+                            arrPivotRows = Nothing
 
                             ' Releases the remaining runtime wrappers, such as those from Cells
                             ' and PivotFields calls, that were not released explicitly.
