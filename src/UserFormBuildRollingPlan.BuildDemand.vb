@@ -161,7 +161,7 @@ Partial Public Class UserFormBuildRollingPlan
         Dim rngSupplyTable As Excel.Range = Nothing
 
         Dim rngDemandTargetCell As Excel.Range = Nothing
-        Dim pash As Excel.PivotTable = Nothing
+        Dim pvtTable As Excel.PivotTable = Nothing
         Dim objPivotCache As Excel.PivotCache = Nothing
 
         Dim rngCJplusAdjColumnNames As Excel.Range = Nothing
@@ -170,7 +170,7 @@ Partial Public Class UserFormBuildRollingPlan
 
         Dim arrNewDemandData As Object(,)
         Dim newDemand_lastRow, nOfdate_Cols As Long
-        Dim newDemand_date_col As Object, newDemand_qty_col As Integer
+        Dim newDemand_date_col As Object, newDemand_row As Integer
         Dim constraintColStr As String
         Dim rngDemand_lastRow, rngDemand_lastCol As Excel.Range
         Dim thesePivotFields As Object
@@ -262,22 +262,22 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                         rngDemandTargetCell.Name = "TargetRange"
 
-                                                        pash = objPivotCache.CreatePivotTable("TargetRange", "PivotTable3")
-                                                        If Not pash Is Nothing Then
+                                                        pvtTable = objPivotCache.CreatePivotTable("TargetRange", "PivotTable3")
+                                                        If Not pvtTable Is Nothing Then
 
 
                                                             ' Set the rowfieldss
                                                             Dim fRegion = rngSupplyTable.Cells(1, 2).value
                                                             Dim fOrder = rngSupplyTable.Cells(1, 3).Value
 
-                                                            thesePivotFields = pash.PivotFields(fRegion)
+                                                            thesePivotFields = pvtTable.PivotFields(fRegion)
                                                             With thesePivotFields
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                 .Position = 1
                                                             End With
                                                             thesePivotFields = Nothing
 
-                                                            thesePivotFields = pash.PivotFields(fOrder)
+                                                            thesePivotFields = pvtTable.PivotFields(fOrder)
                                                             With thesePivotFields
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                 .Position = 2
@@ -285,13 +285,13 @@ Partial Public Class UserFormBuildRollingPlan
                                                             thesePivotFields = Nothing
 
 
-                                                            thesePivotFields = pash.PivotFields(fRegion)
+                                                            thesePivotFields = pvtTable.PivotFields(fRegion)
                                                             With thesePivotFields
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                 .function = Excel.XlConsolidationFunction.xlSum
                                                             End With
                                                             thesePivotFields = Nothing
-                                                            With pash
+                                                            With pvtTable
                                                                 .InGridDropZones = True
                                                                 ' 1 selects tabular layout, which gives region and
                                                                 ' order their own columns. The copy loop below reads
@@ -299,7 +299,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 .RowAxisLayout(1)
 
                                                                 ' Hide subtotals
-                                                                For Each pivotfield In pash.PivotFields
+                                                                For Each pivotfield In pvtTable.PivotFields
                                                                     ' Index 1 is the automatic subtotal. Switching it
                                                                     ' off keeps subtotal rows out of the data copied
                                                                     ' below.
@@ -342,7 +342,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                 ' row per record. Cells already in those rows are
                                                                                 ' overwritten, and rows below the last write are
                                                                                 ' left as they are.
-                                                                                newDemand_qty_col = demand_last_row 'last record ( blank row)
+                                                                                newDemand_row = demand_last_row 'last record ( blank row)
 
                                                                                 ' Every bucket gets a copy of every pivot row. For
                                                                                 ' example, 3 buckets and 4 pivot rows write 12 rows,
@@ -353,25 +353,25 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                     ' the pivot's header row.
                                                                                     For i = arrNewDemandData.GetLowerBound(0) + 1 To arrNewDemandData.GetUpperBound(0)
 
-                                                                                        wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne) = arrBuckets(j)
+                                                                                        wsSupply.Cells(newDemand_row, constr_Start_Col_index_minusOne) = arrBuckets(j)
 
                                                                                         ' A blank region cell is a later row of the region
                                                                                         ' above, so it takes that region.
                                                                                         If IsNothing(arrNewDemandData(i, constr_Start_Col_index_minusOne)) Then arrNewDemandData(i, constr_Start_Col_index_minusOne) = arrNewDemandData(i - 1, constr_Start_Col_index_minusOne)
                                                                                         If Not IsNothing(arrNewDemandData(i, constr_Start_Col_index_minusOne)) Then
-                                                                                            wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne + 1) = arrNewDemandData(i, constr_Start_Col_index_minusOne)
+                                                                                            wsSupply.Cells(newDemand_row, constr_Start_Col_index_minusOne + 1) = arrNewDemandData(i, constr_Start_Col_index_minusOne)
                                                                                         Else
                                                                                             ' Not reached now that a blank takes the region above:
                                                                                             ' a marker carrying the supply row number, e.g.
                                                                                             ' ---Err-7 on row 7.
-                                                                                            wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne + 1) = "---Err-" & CStr(newDemand_qty_col)
+                                                                                            wsSupply.Cells(newDemand_row, constr_Start_Col_index_minusOne + 1) = "---Err-" & CStr(newDemand_row)
                                                                                         End If
 
-                                                                                        wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne + 2) = arrNewDemandData(i, constr_Start_Col_index_minusOne + 1)
+                                                                                        wsSupply.Cells(newDemand_row, constr_Start_Col_index_minusOne + 2) = arrNewDemandData(i, constr_Start_Col_index_minusOne + 1)
 
-                                                                                        wsSupply.Cells(newDemand_qty_col, 5) = constr
+                                                                                        wsSupply.Cells(newDemand_row, 5) = constr
 
-                                                                                        newDemand_qty_col = newDemand_qty_col + 1
+                                                                                        newDemand_row = newDemand_row + 1
 
                                                                                     Next
 
@@ -395,7 +395,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                             End With
 
 
-                                                            ReleaseComObject(pash)
+                                                            ReleaseComObject(pvtTable)
 
                                                         End If
 
