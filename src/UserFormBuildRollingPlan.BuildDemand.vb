@@ -253,7 +253,7 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                 ' Source type 1 is a worksheet range, read through
                                                 ' the workbook name set just above.
-                                                objPivotCache = objXL.ActiveWorkbook.PivotCaches.Add(1, "rngChache")
+                                                objPivotCache = objXL.ActiveWorkbook.PivotCaches.Add(Excel.XlPivotTableSourceType.xlDatabase, "rngChache")
 
                                                 If Not objPivotCache Is Nothing Then
                                                     rngDemandTargetCell = wsDemand.Range(wsDemand.Cells(4, 1), wsDemand.Cells(4, 1))
@@ -296,7 +296,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 ' 1 selects tabular layout, which gives region and
                                                                 ' order their own columns. The copy loop below reads
                                                                 ' those as columns 1 and 2.
-                                                                .RowAxisLayout(1)
+                                                                .RowAxisLayout(Excel.XlLayoutRowType.xlTabularRow)
 
                                                                 ' Hide subtotals
                                                                 For Each pivotfield In pvtTable.PivotFields
