@@ -653,7 +653,7 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                             Dim aRange5 As Microsoft.Office.Interop.Excel.Range
                                                             aRange5 = objRollingPlansheet.Range(objRollingPlansheet.Cells(FirstRow - 3, finalcolumn + 1), objRollingPlansheet.Cells(FirstRow - 3, finalcolumn + 1))
-                                                            Dim rngAdress As String = aRange5.Address(, , XlReferenceStyle.xlA1)
+                                                            Dim rngAddress As String = aRange5.Address(, , XlReferenceStyle.xlA1)
 
                                                             If aRange5 IsNot Nothing Then
                                                                 ' The address "$L$2" loses its first character and
@@ -662,13 +662,13 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 ' =F$2, so it mirrors the bucket label, and both the
                                                                 ' demand and work-centre formulas look the bucket up
                                                                 ' through it.
-                                                                rngAdress = Mid(rngAdress, 2, Len(rngAdress))
-                                                                objRollingPlansheet.Range(rngAdress).Formula = "=F$2"
+                                                                rngAddress = Mid(rngAddress, 2, Len(rngAddress))
+                                                                objRollingPlansheet.Range(rngAddress).Formula = "=F$2"
 
                                                                 ' The second capacity column takes column F of the
                                                                 ' demand sheet for this bucket label and item. It
                                                                 ' shows 0 when the sum is not above 0 or on error.
-                                                                arrFormula(8) = "=IFERROR(IF(SUMIFS(" & _Demand_Worksheet_Name & "!$F:$F" & LD & _Demand_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAdress & LD & _Demand_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$B" & (FirstRow + 1) & ")>0" & LD & "SUMIFS(" & _Demand_Worksheet_Name & "!$F:$F" & LD & _Demand_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAdress & LD & _Demand_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$B" & (FirstRow + 1) & ")" & LD & "0)" & LD & "0)"
+                                                                arrFormula(8) = "=IFERROR(IF(SUMIFS(" & _Demand_Worksheet_Name & "!$F:$F" & LD & _Demand_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAddress & LD & _Demand_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$B" & (FirstRow + 1) & ")>0" & LD & "SUMIFS(" & _Demand_Worksheet_Name & "!$F:$F" & LD & _Demand_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAddress & LD & _Demand_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$B" & (FirstRow + 1) & ")" & LD & "0)" & LD & "0)"
 
                                                                 ReleaseComObject(aRange5)
                                                             End If
@@ -690,7 +690,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                         ' column C of the work-centre constraints sheet,
                                                                         ' where column A is the bucket label and column B is
                                                                         ' the group's column A value on its total row.
-                                                                        arrFormula(9) = "=IFERROR(IF(SUMIFS(" & _WorkcentersConstraints_Worksheet_Name & "!$C:$C" & LD & _WorkcentersConstraints_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAdress & LD & _WorkcentersConstraints_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$A" & arrRows(LBound(arrRows)) & ")>0" & LD & "SUMIFS(" & _WorkcentersConstraints_Worksheet_Name & "!$C:$C" & LD & _WorkcentersConstraints_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAdress & LD & _WorkcentersConstraints_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$A" & arrRows(LBound(arrRows)) & ")" & LD & "0)" & LD & "0)"
+                                                                        arrFormula(9) = "=IFERROR(IF(SUMIFS(" & _WorkcentersConstraints_Worksheet_Name & "!$C:$C" & LD & _WorkcentersConstraints_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAddress & LD & _WorkcentersConstraints_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$A" & arrRows(LBound(arrRows)) & ")>0" & LD & "SUMIFS(" & _WorkcentersConstraints_Worksheet_Name & "!$C:$C" & LD & _WorkcentersConstraints_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAddress & LD & _WorkcentersConstraints_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$A" & arrRows(LBound(arrRows)) & ")" & LD & "0)" & LD & "0)"
                                                                         ' The address has its "$" removed, e.g. "L6:L8", so
                                                                         ' the SUM shifts with later copies like the rest of
                                                                         ' the block.
@@ -722,7 +722,7 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                         objRollingPlansheet.Range(objRollingPlansheet.Cells(arrRows(k - 1) + 1, newcolumn), objRollingPlansheet.Cells(arrRows(k) - 1, newcolumn + 1)).PasteSpecial(Paste:=XlPasteType.xlPasteFormulas, Operation:=XlPasteSpecialOperation.xlPasteSpecialOperationNone)
 
-                                                                        arrFormula(9) = "=IFERROR(SUMIFS(" & _WorkcentersConstraints_Worksheet_Name & "!$C:$C" & LD & _WorkcentersConstraints_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAdress & LD & _WorkcentersConstraints_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$A" & arrRows(k) & ")" & LD & "0)"
+                                                                        arrFormula(9) = "=IFERROR(SUMIFS(" & _WorkcentersConstraints_Worksheet_Name & "!$C:$C" & LD & _WorkcentersConstraints_Worksheet_Name & "!$A:$A" & LD & _Worksheet_Name & "!" & rngAddress & LD & _WorkcentersConstraints_Worksheet_Name & "!$B:$B" & LD & _Worksheet_Name & "!$A" & arrRows(k) & ")" & LD & "0)"
 
                                                                         objRollingPlansheet.Range(objRollingPlansheet.Cells(arrRows(k), newcolumn + 1), objRollingPlansheet.Cells(arrRows(k), newcolumn + 1)).Formula = arrFormula(9)
 
