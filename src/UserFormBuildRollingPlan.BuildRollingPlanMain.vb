@@ -126,9 +126,9 @@ Partial Public Class UserFormBuildRollingPlan
                                                 o = .Cells(1, 1).Value
                                             End With
                                         End If
-                                        Dim cpsku As String
-                                        Dim cpline As String
-                                        Dim fstcl As String
+                                        Dim skuDescriptionCaption As String
+                                        Dim skuCaption As String
+                                        Dim workCenterCaption As String
 
                                         If IsNumeric(o) AndAlso o > 2 Then
                                             ' Rows past SKUS_AND_LINES_LIMIT are left out of the
@@ -139,9 +139,9 @@ Partial Public Class UserFormBuildRollingPlan
                                             ' Row 2 of the reference sheet is the header row. Its
                                             ' texts are the pivot field names, and both the pivot
                                             ' source and arrMappedLines start there.
-                                            cpsku = objRefsheet.Cells(2, 3).value
-                                            cpline = objRefsheet.Cells(2, 2).value
-                                            fstcl = objRefsheet.Cells(2, 1).value
+                                            skuDescriptionCaption = objRefsheet.Cells(2, 3).value
+                                            skuCaption = objRefsheet.Cells(2, 2).value
+                                            workCenterCaption = objRefsheet.Cells(2, 1).value
 
                                             aRange = objRefsheet.Range(objRefsheet.Cells(2, 1), objRefsheet.Cells(o, 3))
 
@@ -184,19 +184,19 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 objPivotTable.EnableFieldList = False
 
                                                                 ' CREATE ROW FIELDS
-                                                                With objPivotTable.PivotFields(cpline)
+                                                                With objPivotTable.PivotFields(skuCaption)
                                                                     .Orientation = Microsoft.Office.Interop.Excel.XlPivotFieldOrientation.xlRowField
                                                                     .Position = 1
                                                                 End With
 
                                                                 ' CREATE COLUMN FIELDS
-                                                                With objPivotTable.PivotFields(fstcl)
+                                                                With objPivotTable.PivotFields(workCenterCaption)
                                                                     .Orientation = Microsoft.Office.Interop.Excel.XlPivotFieldOrientation.xlColumnField
                                                                     .Position = 1
                                                                 End With
 
                                                                 ' CREATE DATA FIELD
-                                                                With objPivotTable.PivotFields(cpline)
+                                                                With objPivotTable.PivotFields(skuCaption)
                                                                     .Orientation = Microsoft.Office.Interop.Excel.XlPivotFieldOrientation.xlDataField
                                                                     .Function = Microsoft.Office.Interop.Excel.XlConsolidationFunction.xlCount
                                                                 End With
@@ -278,7 +278,7 @@ Partial Public Class UserFormBuildRollingPlan
                                             If arrCurrentSKUsCurrentRows IsNot Nothing Then
                                                 Dim currentSKUsLines As Long
                                                 Dim indexArray As Long = UBound(arrCurrentSKUsCurrentRows, 1)
-                                                Dim lrow As Long = UBound(arrCurrentSKUsCurrentRows, 2)
+                                                Dim totalCol As Long = UBound(arrCurrentSKUsCurrentRows, 2)
                                                 ' The last column of the sorted block holds the
                                                 ' pivot's grand total per column B value. Since
                                                 ' duplicate column A and column B pairs were
@@ -288,8 +288,8 @@ Partial Public Class UserFormBuildRollingPlan
                                                 ' values shared by several groups. currentSKUsLines
                                                 ' ends as the array index of the last of them.
                                                 For i As Integer = LBound(arrCurrentSKUsCurrentRows, 1) + 1 To UBound(arrCurrentSKUsCurrentRows, 1)
-                                                    If Not arrCurrentSKUsCurrentRows(i, lrow) Is Nothing Then
-                                                        If arrCurrentSKUsCurrentRows(i, lrow) < 2 Then
+                                                    If Not arrCurrentSKUsCurrentRows(i, totalCol) Is Nothing Then
+                                                        If arrCurrentSKUsCurrentRows(i, totalCol) < 2 Then
                                                             indexArray = i - 1
                                                             Exit For
                                                         End If
@@ -308,10 +308,10 @@ Partial Public Class UserFormBuildRollingPlan
                                                             objRollingPlansheet.Cells(lrowRollingPlan, 3) = arrMappedLines(LBound(arrMappedLines, 1) + 1, 3)
 
                                                             MarkCurrentSKU(arrCurrentSKUsCurrentRows, arrMappedLines(2, 2), arrMappedLines(2, 1), currentSKUsLines, lrowRollingPlan)
-                                                            ' currentSKU is read back from the sheet, so the
-                                                            ' group comparison uses the value as it is stored in
-                                                            ' the cell.
-                                                            Dim currentSKU = objRollingPlansheet.Cells(lrowRollingPlan, 1).value
+                                                            ' currentWorkCenter is read back from the sheet, so
+                                                            ' the group comparison uses the value as it is stored
+                                                            ' in the cell.
+                                                            Dim currentWorkCenter = objRollingPlansheet.Cells(lrowRollingPlan, 1).value
                                                             lrowRollingPlan = lrowRollingPlan + 1
 
                                                             ReDim arrRows(0)
@@ -321,13 +321,13 @@ Partial Public Class UserFormBuildRollingPlan
                                                             ' previous row's, so a value that comes back later
                                                             ' starts a second group with its own total.
                                                             For k As Integer = LBound(arrMappedLines, 1) + 2 To UBound(arrMappedLines, 1)
-                                                                If arrMappedLines(k, 1) = currentSKU Then
+                                                                If arrMappedLines(k, 1) = currentWorkCenter Then
                                                                     objRollingPlansheet.Cells(lrowRollingPlan, 1) = arrMappedLines(k, 1)
                                                                     objRollingPlansheet.Cells(lrowRollingPlan, 2) = arrMappedLines(k, 2)
                                                                     objRollingPlansheet.Cells(lrowRollingPlan, 3) = arrMappedLines(k, 3)
 
                                                                     MarkCurrentSKU(arrCurrentSKUsCurrentRows, arrMappedLines(k, 2), arrMappedLines(k, 1), currentSKUsLines, lrowRollingPlan)
-                                                                    currentSKU = objRollingPlansheet.Cells(lrowRollingPlan, 1).value
+                                                                    currentWorkCenter = objRollingPlansheet.Cells(lrowRollingPlan, 1).value
                                                                     lrowRollingPlan = lrowRollingPlan + 1
                                                                 Else
                                                                     ' arrRows keeps the total-row numbers in ascending
@@ -350,7 +350,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                     objRollingPlansheet.Cells(lrowRollingPlan, 3) = arrMappedLines(k, 3)
 
                                                                     MarkCurrentSKU(arrCurrentSKUsCurrentRows, arrMappedLines(k, 2), arrMappedLines(k, 1), currentSKUsLines, lrowRollingPlan)
-                                                                    currentSKU = objRollingPlansheet.Cells(lrowRollingPlan, 1).value
+                                                                    currentWorkCenter = objRollingPlansheet.Cells(lrowRollingPlan, 1).value
                                                                     lrowRollingPlan = lrowRollingPlan + 1
                                                                 End If
                                                             Next
