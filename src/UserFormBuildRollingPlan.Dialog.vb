@@ -9,7 +9,7 @@ Partial Public Class UserFormBuildRollingPlan
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         Dim xlApp As Microsoft.Office.Interop.Excel.Application
         Dim day_OK As Boolean
-        Dim var_OK As Boolean
+        Dim number_of_buckets_OK As Boolean
         Dim default_value_OK As Boolean
         Dim this_day_from As Integer
         Dim this_var_from As Integer
@@ -25,7 +25,7 @@ Partial Public Class UserFormBuildRollingPlan
                 ' Flags start false on every click, so a previous successful check does not carry
                 ' over.
                 day_OK = False
-                var_OK = False
+                number_of_buckets_OK = False
                 default_value_OK = False
 
                 '***  we have 2 part where we will use xlApp object
@@ -76,8 +76,8 @@ Partial Public Class UserFormBuildRollingPlan
                                         ' the column it counts.
                                         oRng4_dest.Formula = "=COUNTA(" & my_col & ":" & my_col & ")+1"
                                         oRng4_dest.Calculate()
-                                        Dim number_of_buckets_of_this_ws = oRng4_dest.Cells(1, 1).value
-                                        If IsNumeric(number_of_buckets_of_this_ws) Then
+                                        Dim no_of_rows_of_this_ws = oRng4_dest.Cells(1, 1).value
+                                        If IsNumeric(no_of_rows_of_this_ws) Then
                                             Dim max_Row = oWorksheet_dest.Rows.CountLarge
                                             If Not (max_Row Is Nothing) Then
                                                 If max_Row > 0 Then
@@ -86,7 +86,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                     ' example: 1,048,576 rows, 1,040,000 used and 51 per
                                                     ' bucket give 8576 / 51 = 168.16. Assigning that
                                                     ' Double to a Long rounds it to 168.
-                                                    number_of_buckets = (max_Row - number_of_buckets_of_this_ws) / no_of_rows_in_col
+                                                    number_of_buckets = (max_Row - no_of_rows_of_this_ws) / no_of_rows_in_col
                                                     ' Results are capped at 1000 buckets. A count under
                                                     ' 1 is forced to 0 so that the bucket-count check
                                                     ' below rejects every entry.
@@ -137,18 +137,18 @@ Partial Public Class UserFormBuildRollingPlan
                             this_col = CInt(.TextBoxNumberOfBuckets.Text)
                             .LabelNumberOfBuckets.Text = "Number of Buckets"
                             .TextBoxNumberOfBuckets.BackColor = Color.White
-                            var_OK = True
+                            number_of_buckets_OK = True
                         Else
                             .LabelNumberOfBuckets.Text = "Number of Buckets"
                             ' Shows the computed maximum so the user can see the allowed upper
                             ' bound.
                             .LabelNumberOfBuckets.Text = .LabelNumberOfBuckets.Text & "(Max. " & number_of_buckets & ")"
                             .TextBoxNumberOfBuckets.BackColor = Color.Red
-                            var_OK = False
+                            number_of_buckets_OK = False
                         End If
                     Else
                         .TextBoxNumberOfBuckets.BackColor = Color.Red
-                        var_OK = False
+                        number_of_buckets_OK = False
                     End If
                     Select Case .ComboBoxTimeBucket.SelectedIndex
                         Case 0 '* case YEAR only
@@ -366,7 +366,7 @@ Partial Public Class UserFormBuildRollingPlan
                     End If
 
                     '* finish here
-                    If day_OK And var_OK And default_value_OK Then
+                    If day_OK And number_of_buckets_OK And default_value_OK Then
                         ' For index 0 the middle and day values stay 0, and for indexes 1 to 4 the
                         ' day value stays 0. GetTimePeriod receives them as such.
                         Dim time_period = GetTimePeriod(.ComboBoxTimeBucket.SelectedIndex, this_year_from, this_var_from, this_day_from, this_col)
