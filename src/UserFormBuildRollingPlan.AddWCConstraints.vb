@@ -71,29 +71,29 @@ Partial Public Class UserFormBuildRollingPlan
                                                             Dim objPivotTable As Excel.PivotTable = objPivotCacheTable.CreatePivotTable("TargetRange1", "PivotTable3")
                                                             If Not (objPivotTable Is Nothing) Then
 
-                                                                Dim objSlicerCache As Object
-                                                                Dim objSlicerCache1 As Object
-                                                                Dim objSlicerCache2 As Object
+                                                                Dim rowFieldName As Object
+                                                                Dim dataFieldName As Object
+                                                                Dim columnFieldName As Object
 
                                                                 '* Populate variables with the field caption names.
-                                                                objSlicerCache = rngWCs.Cells(1, 1).value
-                                                                objSlicerCache2 = rngWCs.Cells(1, 2).Value
-                                                                objSlicerCache1 = rngWCs.Cells(1, 3).value
+                                                                rowFieldName = rngWCs.Cells(1, 1).value
+                                                                columnFieldName = rngWCs.Cells(1, 2).Value
+                                                                dataFieldName = rngWCs.Cells(1, 3).value
 
                                                                 '* First column text field.
-                                                                With objPivotTable.PivotFields(objSlicerCache)
+                                                                With objPivotTable.PivotFields(rowFieldName)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                     .Position = 1
                                                                 End With
 
                                                                 '* Second column as column field.
-                                                                With objPivotTable.PivotFields(objSlicerCache2)
+                                                                With objPivotTable.PivotFields(columnFieldName)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlColumnField
                                                                     .Position = 1
                                                                 End With
 
                                                                 '* Sum the values in column C
-                                                                With objPivotTable.PivotFields(objSlicerCache1)
+                                                                With objPivotTable.PivotFields(dataFieldName)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                     .function = Excel.XlConsolidationFunction.xlSum
                                                                 End With
@@ -159,21 +159,21 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                         Dim objPivotTable_B As Excel.PivotTable = objPivotCacheTable_B.CreatePivotTable("TargetRange", "PivotTable3")
                                                                                                         If Not (objPivotTable_B Is Nothing) Then
 
-                                                                                                            Dim objSlicerCache_B As Object
-                                                                                                            Dim objSlicerCache2_B As Object
+                                                                                                            Dim rowFieldName_B As Object
+                                                                                                            Dim dataFieldName_B As Object
 
                                                                                                             '* Populate variables with the field caption names.
-                                                                                                            objSlicerCache_B = rngWCs_B.Cells(1, 1).value
-                                                                                                            objSlicerCache2_B = rngWCs_B.Cells(1, 2).Value
+                                                                                                            rowFieldName_B = rngWCs_B.Cells(1, 1).value
+                                                                                                            dataFieldName_B = rngWCs_B.Cells(1, 2).Value
 
                                                                                                             '* First column text field.
-                                                                                                            With objPivotTable_B.PivotFields(objSlicerCache_B)
+                                                                                                            With objPivotTable_B.PivotFields(rowFieldName_B)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                                                                 .Position = 1
                                                                                                             End With
 
                                                                                                             '* Count the values in the second column.
-                                                                                                            With objPivotTable_B.PivotFields(objSlicerCache2_B)
+                                                                                                            With objPivotTable_B.PivotFields(dataFieldName_B)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                                                                 .function = Excel.XlConsolidationFunction.xlCount
                                                                                                             End With
