@@ -20,12 +20,11 @@ Partial Public Class UserFormBuildRollingPlan
         Dim timePeriod(0) As String
         Dim i As Object
         Dim maxVar As Object
-        Dim countWeek As Integer
         Dim yearSelected As Integer
         Dim datG As Date
         Dim stdate As Date
         Dim firstFlag As Boolean
-        Dim curweekPos As Integer
+        Dim curWeekPos As Integer
         Dim nxtWeekPos As Integer
         Dim firstFlagM As Boolean
         Dim curMonthPos As Integer
@@ -68,14 +67,12 @@ Partial Public Class UserFormBuildRollingPlan
                 Case 4 'Weekly
                     If IsNumeric(iniYear) And IsNumeric(iniVar) And IsNumeric(numBuckets) Then
 
-                        countWeek = Weekday(DateSerial(iniYear, 1, 1), 1)
-
-                        ' Weekday with 2 counts Monday as 1, so day 5 minus the weekday of 4 January
-                        ' is the Monday of the week holding 4 January, which is week 1 (the first
-                        ' week with at least four days in the new year). DateSerial rolls day
+                        ' Weekday with vbMonday counts Monday as 1, so day 5 minus the weekday of 4
+                        ' January is the Monday of the week holding 4 January, which is week 1 (the
+                        ' first week with at least four days in the new year). DateSerial rolls day
                         ' numbers below 1 back into December: if 4 January is a Sunday (7), week 1
                         ' starts at day -2, which is 29 December of the year before.
-                        stdate = DateSerial(iniYear, 1, ((((iniVar - 1) * 7) + 5) - Weekday(DateSerial(iniYear, 1, 4), 2)))
+                        stdate = DateSerial(iniYear, 1, ((((iniVar - 1) * 7) + 5) - Weekday(DateSerial(iniYear, 1, 4), vbMonday)))
 
 
                         firstFlagM = True
