@@ -5,7 +5,7 @@ Partial Public Class UserFormBuildRollingPlan
 
     ''' <summary>
     ''' Builds two pivot tables on the scratch sheet. The first comes from the main sheet (columns A
-    ''' to C) and is read into arrMonth. The second comes from the reference sheet (columns A to G)
+    ''' to C) and is read into arrStocks. The second comes from the reference sheet (columns A to G)
     ''' and is read into arrRecords. Then, for each bucket and each record that IsInConstraints
     ''' reports as not covered, it appends a row of bucket, key and value to the main sheet.
     ''' </summary>
@@ -15,23 +15,23 @@ Partial Public Class UserFormBuildRollingPlan
             Dim xlWorksheet As Excel.Worksheet
             Dim xlWorksheet_ref As Excel.Worksheet
             Dim xlWorksheet_stock As Excel.Worksheet
-            Dim arrMonth(,) As Object
+            Dim arrStocks(,) As Object
             Dim arrRecords(,) As Object
             Dim RowId As Integer
             Dim Row As Integer
             Dim rngResult As Excel.Range
-            Dim rngFormulaResult As Object
+            Dim fieldCaption1 As Object
             Dim keyCount As Object
             Dim xlRange As Excel.Range
-            Dim xlrngBrands As Excel.Range
+            Dim xlRange_ref As Excel.Range
             Dim xlPivotCache As Excel.PivotCache
             Dim xlPivotCell As Excel.Range
             Dim xlPivot As Excel.PivotTable
             Dim xlPivotField As Excel.PivotField
             Dim rngResult_ref As Excel.Range
             Dim keyCount_ref As Object
-            Dim rngResult_pv As Object
-            Dim keyCount_pv As Object
+            Dim fieldCaption2 As Object
+            Dim fieldCaption3 As Object
             Dim xlPivotCache_pv As Excel.PivotCache
             Dim xlPivotCell_pv As Excel.Range
             Dim xlPivot_pv As Excel.PivotTable
@@ -91,14 +91,14 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 ' Field names come from the header cells in row 2.
                                                                 ' Those headers must match the pivot field names, or
                                                                 ' PivotFields raises an error.
-                                                                rngFormulaResult = xlRange.Cells(1, 1).value
-                                                                rngResult_pv = xlRange.Cells(1, 2).Value
-                                                                With xlPivot.PivotFields(rngFormulaResult)
+                                                                fieldCaption1 = xlRange.Cells(1, 1).value
+                                                                fieldCaption2 = xlRange.Cells(1, 2).Value
+                                                                With xlPivot.PivotFields(fieldCaption1)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                     .Position = 1
                                                                 End With
 
-                                                                With xlPivot.PivotFields(rngResult_pv)
+                                                                With xlPivot.PivotFields(fieldCaption2)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlColumnField
                                                                     .Position = 1
                                                                 End With
@@ -106,7 +106,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 ' Setting the same field as a data field adds a
                                                                 ' count of it while it stays the column field. This
                                                                 ' gives counts per row key per column value.
-                                                                With xlPivot.PivotFields(rngResult_pv)
+                                                                With xlPivot.PivotFields(fieldCaption2)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                     .function = Excel.XlConsolidationFunction.xlCount
                                                                 End With
@@ -146,7 +146,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                             ' A single-cell range returns a scalar instead of an
                                                                             ' array. The 2-D variable rejects it, and the Catch
                                                                             ' reports the error.
-                                                                            arrMonth = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
+                                                                            arrStocks = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
 
                                                                             With xlWorksheet_ref
                                                                                 ' Same FilterMode guard as on the main sheet.
@@ -158,16 +158,16 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                     keyCount_ref = rngResult_ref.Cells(1, 1).value
                                                                                     If IsNumeric(keyCount_ref) Then
                                                                                         If keyCount_ref > 2 Then
-                                                                                            xlrngBrands = .Range(.Cells(2, 1), .Cells(CLng(keyCount_ref), 7))
-                                                                                            If xlrngBrands Is Nothing = False Then
-                                                                                                xlrngBrands.Name = "rngChache"
+                                                                                            xlRange_ref = .Range(.Cells(2, 1), .Cells(CLng(keyCount_ref), 7))
+                                                                                            If xlRange_ref Is Nothing = False Then
+                                                                                                xlRange_ref.Name = "rngChache"
                                                                                                 ' This cache takes the Range object itself, seven
                                                                                                 ' columns wide, though only columns 2 and 3 become
                                                                                                 ' fields.
-                                                                                                xlPivotCache_pv = xlApp.ActiveWorkbook.PivotCaches.Add(Excel.XlPivotTableSourceType.xlDatabase, xlrngBrands)
+                                                                                                xlPivotCache_pv = xlApp.ActiveWorkbook.PivotCaches.Add(Excel.XlPivotTableSourceType.xlDatabase, xlRange_ref)
                                                                                                 If xlPivotCache_pv Is Nothing = False Then
                                                                                                     ' Deletes the first pivot table, which is already
-                                                                                                    ' copied into arrMonth. This frees anchor cell A4
+                                                                                                    ' copied into arrStocks. This frees anchor cell A4
                                                                                                     ' and the name "PivotTable3" for the second table.
                                                                                                     xlWorksheet_stock.Cells.Delete()
                                                                                                     xlPivotCell_pv = xlWorksheet_stock.Range(xlWorksheet_stock.Cells(4, 1), xlWorksheet_stock.Cells(4, 1))
@@ -178,24 +178,23 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                         xlPivot_pv = xlPivotCache_pv.CreatePivotTable("TargetRange",
                                                                                                                                                "PivotTable3")
                                                                                                         If xlPivot_pv Is Nothing = False Then
-                                                                                                            ' Reuses rngResult_pv, dropping the main sheet
-                                                                                                            ' header it held before. keyCount_pv holds the
-                                                                                                            ' column-3 header, not a count.
-                                                                                                            rngResult_pv = xlrngBrands.Cells(1, 2).value 'rows field
-                                                                                                            keyCount_pv = xlrngBrands.Cells(1, 3).Value
+                                                                                                            ' Reuses fieldCaption2, dropping the main sheet
+                                                                                                            ' header it held before.
+                                                                                                            fieldCaption2 = xlRange_ref.Cells(1, 2).value 'rows field
+                                                                                                            fieldCaption3 = xlRange_ref.Cells(1, 3).Value
 
-                                                                                                            With xlPivot_pv.PivotFields(rngResult_pv)
+                                                                                                            With xlPivot_pv.PivotFields(fieldCaption2)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                                                                 .Position = 1
                                                                                                             End With
 
-                                                                                                            With xlPivot_pv.PivotFields(keyCount_pv)
+                                                                                                            With xlPivot_pv.PivotFields(fieldCaption3)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                                                                 .Position = 2
                                                                                                             End With
 
 
-                                                                                                            With xlPivot_pv.PivotFields(rngResult_pv)
+                                                                                                            With xlPivot_pv.PivotFields(fieldCaption2)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                                                                 .function = Excel.XlConsolidationFunction.xlCount
                                                                                                             End With
@@ -250,7 +249,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                                         ' Each bucket gets one row for every record it does
                                                                                                                                         ' not cover. Output is grouped by bucket and can
                                                                                                                                         ' reach buckets times records rows.
-                                                                                                                                        If IsInConstraints(arrBuckets(i), arrRecords(j, 1), arrMonth) = False Then
+                                                                                                                                        If IsInConstraints(arrBuckets(i), arrRecords(j, 1), arrStocks) = False Then
                                                                                                                                             xlWorksheet.Cells(startPosition, 1) = arrBuckets(i)
                                                                                                                                             ' A blank key was taken from the row above, so the
                                                                                                                                             ' marker holding the row number in place of the key,
@@ -287,7 +286,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                     ReleaseComObject(xlPivotCache_pv)
                                                                                                 End If
 
-                                                                                                ReleaseComObject(xlrngBrands)
+                                                                                                ReleaseComObject(xlRange_ref)
                                                                                             End If
                                                                                         End If
                                                                                     End If
@@ -330,7 +329,7 @@ Partial Public Class UserFormBuildRollingPlan
                             xlWorksheet_stock.Cells.Delete()
                             ReleaseComObject(xlWorksheet_stock)
                             arrRecords = Nothing
-                            arrMonth = Nothing
+                            arrStocks = Nothing
                             ' Collecting and waiting for finalizers frees wrappers that were never
                             ' released explicitly, such as the intermediate Cells and Range
                             ' objects.
