@@ -267,17 +267,17 @@ Partial Public Class UserFormBuildRollingPlan
 
 
                                                             ' Set the rowfieldss
-                                                            Dim fRegion = rngSupplyTable.Cells(1, 2).value
-                                                            Dim fOrder = rngSupplyTable.Cells(1, 3).Value
+                                                            Dim rowFieldName1 = rngSupplyTable.Cells(1, 2).value
+                                                            Dim rowFieldName2 = rngSupplyTable.Cells(1, 3).Value
 
-                                                            thesePivotFields = pvtTable.PivotFields(fRegion)
+                                                            thesePivotFields = pvtTable.PivotFields(rowFieldName1)
                                                             With thesePivotFields
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                 .Position = 1
                                                             End With
                                                             thesePivotFields = Nothing
 
-                                                            thesePivotFields = pvtTable.PivotFields(fOrder)
+                                                            thesePivotFields = pvtTable.PivotFields(rowFieldName2)
                                                             With thesePivotFields
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                 .Position = 2
@@ -285,7 +285,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                             thesePivotFields = Nothing
 
 
-                                                            thesePivotFields = pvtTable.PivotFields(fRegion)
+                                                            thesePivotFields = pvtTable.PivotFields(rowFieldName1)
                                                             With thesePivotFields
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                 .function = Excel.XlConsolidationFunction.xlSum
