@@ -125,24 +125,24 @@ Partial Public Class UserFormBuildRollingPlan
                                                                     Next
                                                                 End With
                                                                 With xlWorksheet_stock
-                                                                    Dim rngAgingReportCount As Excel.Range
-                                                                    Dim rngAgingReportKeys As Excel.Range
-                                                                    rngAgingReportCount = .Range(.Cells(3, 2), .Cells(3, 2))
-                                                                    If rngAgingReportCount Is Nothing = False Then
-                                                                        rngAgingReportKeys = .Range(.Cells(3, 3), .Cells(3, 3))
-                                                                        If rngAgingReportKeys Is Nothing = False Then
+                                                                    Dim rngLastRow As Excel.Range
+                                                                    Dim rngLastCol As Excel.Range
+                                                                    rngLastRow = .Range(.Cells(3, 2), .Cells(3, 2))
+                                                                    If rngLastRow Is Nothing = False Then
+                                                                        rngLastCol = .Range(.Cells(3, 3), .Cells(3, 3))
+                                                                        If rngLastCol Is Nothing = False Then
                                                                             ' If column A is filled from row 4 down to row L,
                                                                             ' COUNTA gives L-3 and this cell gives L-1. The read
                                                                             ' below then stops one row above the last filled
                                                                             ' row. Example: labels in A4:A20 give 17, so the
                                                                             ' cell shows 19.
-                                                                            rngAgingReportCount.Formula = "=COUNTA(A:A)+2" 'rows calculate formula
+                                                                            rngLastRow.Formula = "=COUNTA(A:A)+2" 'rows calculate formula
                                                                             ' Counts filled cells in row 5. This equals the last
                                                                             ' column to read only while row 5 is filled from
                                                                             ' column A without gaps.
-                                                                            rngAgingReportKeys.Formula = "=COUNTA(5:5)" 'column calculate formula
-                                                                            rngAgingReportCount.Calculate() 'calculate rows count
-                                                                            rngAgingReportKeys.Calculate() 'calculate column count
+                                                                            rngLastCol.Formula = "=COUNTA(5:5)" 'column calculate formula
+                                                                            rngLastRow.Calculate() 'calculate rows count
+                                                                            rngLastCol.Calculate() 'calculate column count
                                                                             ' A single-cell range returns a scalar instead of an
                                                                             ' array. The 2-D variable rejects it, and the Catch
                                                                             ' reports the error.
@@ -210,20 +210,20 @@ Partial Public Class UserFormBuildRollingPlan
 
 
                                                                                                             With xlWorksheet_stock
-                                                                                                                Dim rngAgingReportCount_pv As Excel.Range
-                                                                                                                Dim rngAgingReportKeys_pv As Excel.Range
-                                                                                                                rngAgingReportCount_pv = .Range(.Cells(3, 2), .Cells(3, 2))
-                                                                                                                If rngAgingReportCount_pv Is Nothing = False Then
-                                                                                                                    rngAgingReportKeys_pv = .Range(.Cells(3, 3), .Cells(3, 3))
-                                                                                                                    If rngAgingReportKeys_pv Is Nothing = False Then
+                                                                                                                Dim rngLastRow_pv As Excel.Range
+                                                                                                                Dim rngLastCol_pv As Excel.Range
+                                                                                                                rngLastRow_pv = .Range(.Cells(3, 2), .Cells(3, 2))
+                                                                                                                If rngLastRow_pv Is Nothing = False Then
+                                                                                                                    rngLastCol_pv = .Range(.Cells(3, 3), .Cells(3, 3))
+                                                                                                                    If rngLastCol_pv Is Nothing = False Then
                                                                                                                         ' Column B shows the inner field on every pivot row
                                                                                                                         ' (column A a key only on its first row), so its
                                                                                                                         ' count from row 6 plus 5 is the last row read and
                                                                                                                         ' the grand-total row is left out.
-                                                                                                                        rngAgingReportCount_pv.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5" 'rows
-                                                                                                                        rngAgingReportKeys_pv.Formula = "=COUNTA(5:5)"  'columns
-                                                                                                                        rngAgingReportCount_pv.Calculate()
-                                                                                                                        rngAgingReportKeys_pv.Calculate()
+                                                                                                                        rngLastRow_pv.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5" 'rows
+                                                                                                                        rngLastCol_pv.Formula = "=COUNTA(5:5)"  'columns
+                                                                                                                        rngLastRow_pv.Calculate()
+                                                                                                                        rngLastCol_pv.Calculate()
 
                                                                                                                         arrRecords = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
 
@@ -269,10 +269,10 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                         End If
                                                                                                                         ' Releases run innermost first, each only on the
                                                                                                                         ' path where its object was obtained.
-                                                                                                                        ReleaseComObject(rngAgingReportKeys_pv)
+                                                                                                                        ReleaseComObject(rngLastCol_pv)
                                                                                                                     End If
 
-                                                                                                                    ReleaseComObject(rngAgingReportCount_pv)
+                                                                                                                    ReleaseComObject(rngLastRow_pv)
 
                                                                                                                 End If
                                                                                                             End With
@@ -295,10 +295,10 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                 End If
                                                                             End With
 
-                                                                            ReleaseComObject(rngAgingReportKeys)
+                                                                            ReleaseComObject(rngLastCol)
                                                                         End If
 
-                                                                        ReleaseComObject(rngAgingReportCount)
+                                                                        ReleaseComObject(rngLastRow)
                                                                     End If
                                                                 End With
 
