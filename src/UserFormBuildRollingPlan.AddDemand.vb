@@ -28,7 +28,7 @@ Partial Public Class UserFormBuildRollingPlan
         Dim pivotTables As Excel.PivotTable
         Dim pivottblFields, pivottblFields2 As Object
         Dim pivotfield As Excel.PivotField
-        Dim rngOper2, rngMilestones, rng2 As Excel.Range
+        Dim rngLastRow, rngLastCol, rng2 As Excel.Range
         Dim cellsCount2 As Object
         Dim rngCacheData2 As Excel.Range
         Dim pivotCaches3 As Excel.PivotCache
@@ -36,7 +36,7 @@ Partial Public Class UserFormBuildRollingPlan
         Dim pivotTables3 As Excel.PivotTable
         Dim pivottblFields3 As Object
         Dim pivotfield3 As Excel.PivotField
-        Dim rngOper23, rngMilestones3 As Excel.Range
+        Dim rngLastRow3, rngLastCol3 As Excel.Range
         Dim row3 As Object
         Dim idx1, idx2 As Integer
 
@@ -142,18 +142,18 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 Next
 
                                                                 With wksh4Demand
-                                                                    rngOper2 = .Range(.Cells(3, 2), .Cells(3, 2))
-                                                                    If Not rngOper2 Is Nothing Then
-                                                                        rngMilestones = .Range(.Cells(3, 3), .Cells(3, 3))
-                                                                        If Not rngMilestones Is Nothing Then
+                                                                    rngLastRow = .Range(.Cells(3, 2), .Cells(3, 2))
+                                                                    If Not rngLastRow Is Nothing Then
+                                                                        rngLastCol = .Range(.Cells(3, 3), .Cells(3, 3))
+                                                                        If Not rngLastCol Is Nothing Then
                                                                             ' B3 and C3 sit above the pivot at A4 and outside
                                                                             ' column A and row 5, so the counts never include
                                                                             ' themselves. B3 gives the last row to read and C3
                                                                             ' gives the column count of the pivot.
-                                                                            rngOper2.Formula = "=COUNTA(A:A)+2"
-                                                                            rngMilestones.Formula = "=COUNTA(5:5)"
-                                                                            rngOper2.Calculate()
-                                                                            rngMilestones.Calculate()
+                                                                            rngLastRow.Formula = "=COUNTA(A:A)+2"
+                                                                            rngLastCol.Formula = "=COUNTA(5:5)"
+                                                                            rngLastRow.Calculate()
+                                                                            rngLastCol.Calculate()
                                                                             ' This is a 2-D array read from row 5 down, holding
                                                                             ' the first pivot as values. It is read before the
                                                                             ' sheet is cleared again.
@@ -230,17 +230,17 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                             Next
 
                                                                                                             With wksh4Demand
-                                                                                                                rngOper23 = .Range(.Cells(3, 2), .Cells(3, 2))
-                                                                                                                If Not rngOper23 Is Nothing Then
-                                                                                                                    rngMilestones3 = .Range(.Cells(3, 3), .Cells(3, 3))
-                                                                                                                    If Not rngMilestones3 Is Nothing Then
+                                                                                                                rngLastRow3 = .Range(.Cells(3, 2), .Cells(3, 2))
+                                                                                                                If Not rngLastRow3 Is Nothing Then
+                                                                                                                    rngLastCol3 = .Range(.Cells(3, 3), .Cells(3, 3))
+                                                                                                                    If Not rngLastCol3 Is Nothing Then
                                                                                                                         ' Column B shows the inner field on every pivot row
                                                                                                                         ' (column A an operation only on its first row), so
                                                                                                                         ' its count from row 6 plus 5 is the last row.
-                                                                                                                        rngOper23.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5"
-                                                                                                                        rngMilestones3.Formula = "=COUNTA(5:5)"
-                                                                                                                        rngOper23.Calculate()
-                                                                                                                        rngMilestones3.Calculate()
+                                                                                                                        rngLastRow3.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5"
+                                                                                                                        rngLastCol3.Formula = "=COUNTA(5:5)"
+                                                                                                                        rngLastRow3.Calculate()
+                                                                                                                        rngLastCol3.Calculate()
 
                                                                                                                         arrMatrix = .Range(.Cells(5, 1), _
                                                                                                                                             .Cells(.Cells(3, 2).value, _
@@ -289,9 +289,9 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                         End If
                                                                                                                         ' COM references are released from the innermost
                                                                                                                         ' object outward, each only after it was created.
-                                                                                                                        ReleaseComObject(rngMilestones3)
+                                                                                                                        ReleaseComObject(rngLastCol3)
                                                                                                                     End If
-                                                                                                                    ReleaseComObject(rngOper23)
+                                                                                                                    ReleaseComObject(rngLastRow3)
                                                                                                                 End If
                                                                                                             End With
                                                                                                             ReleaseComObject(pivotTables3)
@@ -308,9 +308,9 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                     ReleaseComObject(rng2)
                                                                                 End If
                                                                             End With
-                                                                            ReleaseComObject(rngMilestones)
+                                                                            ReleaseComObject(rngLastCol)
                                                                         End If
-                                                                        ReleaseComObject(rngOper2)
+                                                                        ReleaseComObject(rngLastRow)
                                                                     End If
                                                                 End With
                                                                 ReleaseComObject(pivotTables)
