@@ -24,7 +24,7 @@ Partial Public Class UserFormBuildRollingPlan
         'the columns of pivot table are: (BackOrder	DelReq	DefQty WC)
         'thePivotFields are displayed below these header on rows 3 and 4
 
-        Dim RngB2N2To As Excel.Range
+        Dim rngSource As Excel.Range
         Dim ItemsRng2D(,) As Object  'the range converted to an array base 1
 
         Try
@@ -69,32 +69,32 @@ Partial Public Class UserFormBuildRollingPlan
                                 If wsRef.FilterMode Then wsRef.ShowAllData()
 
                                 'the range of the rngcache and put count the rows    - the cache range can not be used because it has blank rows
-                                Dim TargetRangeB2N2 As Excel.Range 'CreateTargetRange.Range("B2:N2")
+                                Dim rngRowCount As Excel.Range
 
-                                TargetRangeB2N2 = wsRef.Range(wsRef.Cells(1, 1), wsRef.Cells(1, 1)) 'get a range on the current worksheet
+                                rngRowCount = wsRef.Range(wsRef.Cells(1, 1), wsRef.Cells(1, 1)) 'get a range on the current worksheet
 
-                                If Not TargetRangeB2N2 Is Nothing Then
+                                If Not rngRowCount Is Nothing Then
                                     ' A1 of the reference sheet is overwritten with a row count.
                                     ' With 10 filled cells in column B from row 2 on, rowCount is
                                     ' 11, so the range is A2:G11.
-                                    TargetRangeB2N2.Cells(1, 1).Formula = "=COUNTA(B:B)+1" 'count the rows 
-                                    TargetRangeB2N2.Calculate()
+                                    rngRowCount.Cells(1, 1).Formula = "=COUNTA(B:B)+1" 'count the rows 
+                                    rngRowCount.Calculate()
 
                                     'the count result
-                                    Dim rowCount = TargetRangeB2N2.Cells(1, 1).value
+                                    Dim rowCount = rngRowCount.Cells(1, 1).value
                                     ' A count above 2 means the range holds the header row plus at
                                     ' least one data row.
                                     If IsNumeric(rowCount) AndAlso rowCount > 2 Then
 
                                         'create the range from the RngChache
-                                        RngB2N2To = wsRef.Range(wsRef.Cells(2, 1), wsRef.Cells(CLng(rowCount), 7)) 'the range to populate
+                                        rngSource = wsRef.Range(wsRef.Cells(2, 1), wsRef.Cells(CLng(rowCount), 7)) 'the range to populate
                                         'this range has the name rngChache
 
-                                        If Not RngB2N2To Is Nothing Then
+                                        If Not rngSource Is Nothing Then
 
                                             ' The pivot cache below refers to this range by its
                                             ' name, so the two names must match.
-                                            RngB2N2To.Name = "rngChache" 'for the next steps
+                                            rngSource.Name = "rngChache" 'for the next steps
                                             'PivotCache from the rngChache
                                             Dim pvtCch As Excel.PivotCache
                                             pvtCch = xlApp.ActiveWorkbook.PivotCaches().Add(Excel.XlPivotTableSourceType.xlDatabase, "rngChache")
@@ -120,8 +120,8 @@ Partial Public Class UserFormBuildRollingPlan
                                                         ' first two columns. Column A becomes the row field
                                                         ' and column B is counted. An empty or unknown
                                                         ' header makes the PivotFields lookup throw.
-                                                        pivotfield1 = RngB2N2To.Cells(1, 1).value '"Back Order"
-                                                        pivotfield2 = RngB2N2To.Cells(1, 2).Value '"DelReq"
+                                                        pivotfield1 = rngSource.Cells(1, 1).value '"Back Order"
+                                                        pivotfield2 = rngSource.Cells(1, 2).Value '"DelReq"
 
                                                         With pvtTbl.PivotFields(pivotfield1) ' stands for Back Order column
                                                             .Orientation = Excel.XlPivotFieldOrientation.xlRowField
@@ -211,12 +211,12 @@ Partial Public Class UserFormBuildRollingPlan
                                                 ReleaseComObject(pvtCch)
                                             End If
 
-                                            ReleaseComObject(RngB2N2To)
+                                            ReleaseComObject(rngSource)
                                         End If
 
                                     End If
 
-                                    ReleaseComObject(TargetRangeB2N2)
+                                    ReleaseComObject(rngRowCount)
                                 End If
 
                             End If
