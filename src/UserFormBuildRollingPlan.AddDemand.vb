@@ -26,9 +26,9 @@ Partial Public Class UserFormBuildRollingPlan
         Dim pivotCaches As Excel.PivotCache
         Dim rngPivotTarget As Excel.Range
         Dim pivotTables As Excel.PivotTable
-        Dim pivottblFields, pivottblFileds2, pivottblFileds3 As Object
+        Dim pivottblFields, pivottblFields2 As Object
         Dim pivotfield As Excel.PivotField
-        Dim rngOper2, rngMilestones, rng2 As Excel.Range
+        Dim rngLastRow, rngLastCol, rng2 As Excel.Range
         Dim cellsCount2 As Object
         Dim rngCacheData2 As Excel.Range
         Dim pivotCaches3 As Excel.PivotCache
@@ -36,7 +36,7 @@ Partial Public Class UserFormBuildRollingPlan
         Dim pivotTables3 As Excel.PivotTable
         Dim pivottblFields3 As Object
         Dim pivotfield3 As Excel.PivotField
-        Dim rngOper23, rngMilestones3 As Excel.Range
+        Dim rngLastRow3, rngLastCol3 As Excel.Range
         Dim row3 As Object
         Dim idx1, idx2 As Integer
 
@@ -102,10 +102,9 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                                 ' Field names are taken from the header cells in row
                                                                 ' 2, so the pivot follows whatever headers columns A
-                                                                ' to C carry.
+                                                                ' and B carry.
                                                                 pivottblFields = rngCacheData.Cells(1, 1).value
-                                                                pivottblFileds2 = rngCacheData.Cells(1, 2).Value
-                                                                pivottblFileds3 = rngCacheData.Cells(1, 3).value
+                                                                pivottblFields2 = rngCacheData.Cells(1, 2).Value
 
                                                                 'Add pivottable's fields to row field
                                                                 With pivotTables.PivotFields(pivottblFields)
@@ -116,12 +115,12 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 ' Field 2 is both the column field and the counted
                                                                 ' data field. The demand pivot therefore counts rows
                                                                 ' for each pair of field 1 and field 2.
-                                                                With pivotTables.PivotFields(pivottblFileds2)
+                                                                With pivotTables.PivotFields(pivottblFields2)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlColumnField
                                                                     .Position = 1
                                                                 End With
 
-                                                                With pivotTables.PivotFields(pivottblFileds2)
+                                                                With pivotTables.PivotFields(pivottblFields2)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                     .function = Excel.XlConsolidationFunction.xlCount
                                                                 End With
@@ -143,18 +142,18 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 Next
 
                                                                 With wksh4Demand
-                                                                    rngOper2 = .Range(.Cells(3, 2), .Cells(3, 2))
-                                                                    If Not rngOper2 Is Nothing Then
-                                                                        rngMilestones = .Range(.Cells(3, 3), .Cells(3, 3))
-                                                                        If Not rngMilestones Is Nothing Then
+                                                                    rngLastRow = .Range(.Cells(3, 2), .Cells(3, 2))
+                                                                    If Not rngLastRow Is Nothing Then
+                                                                        rngLastCol = .Range(.Cells(3, 3), .Cells(3, 3))
+                                                                        If Not rngLastCol Is Nothing Then
                                                                             ' B3 and C3 sit above the pivot at A4 and outside
                                                                             ' column A and row 5, so the counts never include
                                                                             ' themselves. B3 gives the last row to read and C3
                                                                             ' gives the column count of the pivot.
-                                                                            rngOper2.Formula = "=COUNTA(A:A)+2"
-                                                                            rngMilestones.Formula = "=COUNTA(5:5)"
-                                                                            rngOper2.Calculate()
-                                                                            rngMilestones.Calculate()
+                                                                            rngLastRow.Formula = "=COUNTA(A:A)+2"
+                                                                            rngLastCol.Formula = "=COUNTA(5:5)"
+                                                                            rngLastRow.Calculate()
+                                                                            rngLastCol.Calculate()
                                                                             ' This is a 2-D array read from row 5 down, holding
                                                                             ' the first pivot as values. It is read before the
                                                                             ' sheet is cleared again.
@@ -200,13 +199,13 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                         pivotTables3 = pivotCaches3.CreatePivotTable("TargetRange", "PivotTable3")
                                                                                                         If Not pivotTables3 Is Nothing Then
 
-                                                                                                            pivottblFileds2 = rngCacheData2.Cells(1, 2).value
+                                                                                                            pivottblFields2 = rngCacheData2.Cells(1, 2).value
                                                                                                             pivottblFields3 = rngCacheData2.Cells(1, 3).Value
 
                                                                                                             ' On the reference sheet, field 2 is the outer row
                                                                                                             ' field and field 3 the inner one. Each pivot row is
                                                                                                             ' one pair of these values.
-                                                                                                            With pivotTables3.PivotFields(pivottblFileds2)
+                                                                                                            With pivotTables3.PivotFields(pivottblFields2)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                                                                 .Position = 1
                                                                                                             End With
@@ -216,7 +215,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                 .Position = 2
                                                                                                             End With
 
-                                                                                                            With pivotTables3.PivotFields(pivottblFileds2)
+                                                                                                            With pivotTables3.PivotFields(pivottblFields2)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                                                                 .function = Excel.XlConsolidationFunction.xlCount
                                                                                                             End With
@@ -231,17 +230,17 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                             Next
 
                                                                                                             With wksh4Demand
-                                                                                                                rngOper23 = .Range(.Cells(3, 2), .Cells(3, 2))
-                                                                                                                If Not rngOper23 Is Nothing Then
-                                                                                                                    rngMilestones3 = .Range(.Cells(3, 3), .Cells(3, 3))
-                                                                                                                    If Not rngMilestones3 Is Nothing Then
+                                                                                                                rngLastRow3 = .Range(.Cells(3, 2), .Cells(3, 2))
+                                                                                                                If Not rngLastRow3 Is Nothing Then
+                                                                                                                    rngLastCol3 = .Range(.Cells(3, 3), .Cells(3, 3))
+                                                                                                                    If Not rngLastCol3 Is Nothing Then
                                                                                                                         ' Column B shows the inner field on every pivot row
                                                                                                                         ' (column A an operation only on its first row), so
                                                                                                                         ' its count from row 6 plus 5 is the last row.
-                                                                                                                        rngOper23.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5"
-                                                                                                                        rngMilestones3.Formula = "=COUNTA(5:5)"
-                                                                                                                        rngOper23.Calculate()
-                                                                                                                        rngMilestones3.Calculate()
+                                                                                                                        rngLastRow3.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5"
+                                                                                                                        rngLastCol3.Formula = "=COUNTA(5:5)"
+                                                                                                                        rngLastRow3.Calculate()
+                                                                                                                        rngLastCol3.Calculate()
 
                                                                                                                         arrMatrix = .Range(.Cells(5, 1), _
                                                                                                                                             .Cells(.Cells(3, 2).value, _
@@ -290,9 +289,9 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                         End If
                                                                                                                         ' COM references are released from the innermost
                                                                                                                         ' object outward, each only after it was created.
-                                                                                                                        ReleaseComObject(rngMilestones3)
+                                                                                                                        ReleaseComObject(rngLastCol3)
                                                                                                                     End If
-                                                                                                                    ReleaseComObject(rngOper23)
+                                                                                                                    ReleaseComObject(rngLastRow3)
                                                                                                                 End If
                                                                                                             End With
                                                                                                             ReleaseComObject(pivotTables3)
@@ -309,9 +308,9 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                     ReleaseComObject(rng2)
                                                                                 End If
                                                                             End With
-                                                                            ReleaseComObject(rngMilestones)
+                                                                            ReleaseComObject(rngLastCol)
                                                                         End If
-                                                                        ReleaseComObject(rngOper2)
+                                                                        ReleaseComObject(rngLastRow)
                                                                     End If
                                                                 End With
                                                                 ReleaseComObject(pivotTables)

@@ -5,8 +5,8 @@ Partial Public Class UserFormBuildRollingPlan
 
     ''' <summary>
     ''' Builds two pivot tables on the scratch sheet. The first comes from the main sheet (columns A
-    ''' to C) and is read into arrMonth. The second comes from the reference sheet (columns A to G)
-    ''' and is read into arrRecrods. Then, for each bucket and each record that IsInConstraints
+    ''' to C) and is read into arrStocks. The second comes from the reference sheet (columns A to G)
+    ''' and is read into arrRecords. Then, for each bucket and each record that IsInConstraints
     ''' reports as not covered, it appends a row of bucket, key and value to the main sheet.
     ''' </summary>
     Public Sub Add2Stocks(ByRef arrBuckets As Object)
@@ -15,23 +15,23 @@ Partial Public Class UserFormBuildRollingPlan
             Dim xlWorksheet As Excel.Worksheet
             Dim xlWorksheet_ref As Excel.Worksheet
             Dim xlWorksheet_stock As Excel.Worksheet
-            Dim arrMonth(,) As Object
-            Dim arrRecrods(,) As Object
+            Dim arrStocks(,) As Object
+            Dim arrRecords(,) As Object
             Dim RowId As Integer
             Dim Row As Integer
             Dim rngResult As Excel.Range
-            Dim rngFormulaResult As Object
+            Dim fieldCaption1 As Object
             Dim keyCount As Object
             Dim xlRange As Excel.Range
-            Dim xlrngBrands As Excel.Range
+            Dim xlRange_ref As Excel.Range
             Dim xlPivotCache As Excel.PivotCache
             Dim xlPivotCell As Excel.Range
             Dim xlPivot As Excel.PivotTable
             Dim xlPivotField As Excel.PivotField
             Dim rngResult_ref As Excel.Range
             Dim keyCount_ref As Object
-            Dim rngResult_pv As Object
-            Dim keyCount_pv As Object
+            Dim fieldCaption2 As Object
+            Dim fieldCaption3 As Object
             Dim xlPivotCache_pv As Excel.PivotCache
             Dim xlPivotCell_pv As Excel.Range
             Dim xlPivot_pv As Excel.PivotTable
@@ -78,9 +78,9 @@ Partial Public Class UserFormBuildRollingPlan
                                                 xlRange = .Range(.Cells(2, 1), .Cells(CLng(keyCount), 3))
                                                 If xlRange Is Nothing = False Then
                                                     xlRange.Name = "rngChache1"
-                                                    ' Source type 1 is xlDatabase, reading the data
-                                                    ' through the name just assigned.
-                                                    xlPivotCache = xlApp.ActiveWorkbook.PivotCaches.Add(1, "rngChache1")
+                                                    ' The cache reads the data through the name just
+                                                    ' assigned.
+                                                    xlPivotCache = xlApp.ActiveWorkbook.PivotCaches.Add(Excel.XlPivotTableSourceType.xlDatabase, "rngChache1")
                                                     If xlPivotCache Is Nothing = False Then
                                                         xlPivotCell = xlWorksheet_stock.Range(xlWorksheet_stock.Cells(4, 1), xlWorksheet_stock.Cells(4, 1))
                                                         If xlPivotCell Is Nothing = False Then
@@ -91,14 +91,14 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 ' Field names come from the header cells in row 2.
                                                                 ' Those headers must match the pivot field names, or
                                                                 ' PivotFields raises an error.
-                                                                rngFormulaResult = xlRange.Cells(1, 1).value
-                                                                rngResult_pv = xlRange.Cells(1, 2).Value
-                                                                With xlPivot.PivotFields(rngFormulaResult)
+                                                                fieldCaption1 = xlRange.Cells(1, 1).value
+                                                                fieldCaption2 = xlRange.Cells(1, 2).Value
+                                                                With xlPivot.PivotFields(fieldCaption1)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                     .Position = 1
                                                                 End With
 
-                                                                With xlPivot.PivotFields(rngResult_pv)
+                                                                With xlPivot.PivotFields(fieldCaption2)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlColumnField
                                                                     .Position = 1
                                                                 End With
@@ -106,14 +106,14 @@ Partial Public Class UserFormBuildRollingPlan
                                                                 ' Setting the same field as a data field adds a
                                                                 ' count of it while it stays the column field. This
                                                                 ' gives counts per row key per column value.
-                                                                With xlPivot.PivotFields(rngResult_pv)
+                                                                With xlPivot.PivotFields(fieldCaption2)
                                                                     .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                     .function = Excel.XlConsolidationFunction.xlCount
                                                                 End With
 
                                                                 With xlPivot
                                                                     ' Tabular layout puts each row field in its own
-                                                                    ' column, so arrRecrods column 1 holds the first row
+                                                                    ' column, so arrRecords column 1 holds the first row
                                                                     ' field and column 2 the second.
                                                                     .InGridDropZones = True
                                                                     .RowAxisLayout(Excel.XlLayoutRowType.xlTabularRow)
@@ -125,28 +125,28 @@ Partial Public Class UserFormBuildRollingPlan
                                                                     Next
                                                                 End With
                                                                 With xlWorksheet_stock
-                                                                    Dim rngAgingReportCount As Excel.Range
-                                                                    Dim rngAgingReportKeys As Excel.Range
-                                                                    rngAgingReportCount = .Range(.Cells(3, 2), .Cells(3, 2))
-                                                                    If rngAgingReportCount Is Nothing = False Then
-                                                                        rngAgingReportKeys = .Range(.Cells(3, 3), .Cells(3, 3))
-                                                                        If rngAgingReportKeys Is Nothing = False Then
+                                                                    Dim rngLastRow As Excel.Range
+                                                                    Dim rngLastCol As Excel.Range
+                                                                    rngLastRow = .Range(.Cells(3, 2), .Cells(3, 2))
+                                                                    If rngLastRow Is Nothing = False Then
+                                                                        rngLastCol = .Range(.Cells(3, 3), .Cells(3, 3))
+                                                                        If rngLastCol Is Nothing = False Then
                                                                             ' If column A is filled from row 4 down to row L,
                                                                             ' COUNTA gives L-3 and this cell gives L-1. The read
                                                                             ' below then stops one row above the last filled
                                                                             ' row. Example: labels in A4:A20 give 17, so the
                                                                             ' cell shows 19.
-                                                                            rngAgingReportCount.Formula = "=COUNTA(A:A)+2" 'rows calculate formula
+                                                                            rngLastRow.Formula = "=COUNTA(A:A)+2" 'rows calculate formula
                                                                             ' Counts filled cells in row 5. This equals the last
                                                                             ' column to read only while row 5 is filled from
                                                                             ' column A without gaps.
-                                                                            rngAgingReportKeys.Formula = "=COUNTA(5:5)" 'column calculate formula
-                                                                            rngAgingReportCount.Calculate() 'calculate rows count
-                                                                            rngAgingReportKeys.Calculate() 'calculate column count
+                                                                            rngLastCol.Formula = "=COUNTA(5:5)" 'column calculate formula
+                                                                            rngLastRow.Calculate() 'calculate rows count
+                                                                            rngLastCol.Calculate() 'calculate column count
                                                                             ' A single-cell range returns a scalar instead of an
                                                                             ' array. The 2-D variable rejects it, and the Catch
                                                                             ' reports the error.
-                                                                            arrMonth = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
+                                                                            arrStocks = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
 
                                                                             With xlWorksheet_ref
                                                                                 ' Same FilterMode guard as on the main sheet.
@@ -158,16 +158,16 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                     keyCount_ref = rngResult_ref.Cells(1, 1).value
                                                                                     If IsNumeric(keyCount_ref) Then
                                                                                         If keyCount_ref > 2 Then
-                                                                                            xlrngBrands = .Range(.Cells(2, 1), .Cells(CLng(keyCount_ref), 7))
-                                                                                            If xlrngBrands Is Nothing = False Then
-                                                                                                xlrngBrands.Name = "rngChache"
+                                                                                            xlRange_ref = .Range(.Cells(2, 1), .Cells(CLng(keyCount_ref), 7))
+                                                                                            If xlRange_ref Is Nothing = False Then
+                                                                                                xlRange_ref.Name = "rngChache"
                                                                                                 ' This cache takes the Range object itself, seven
                                                                                                 ' columns wide, though only columns 2 and 3 become
                                                                                                 ' fields.
-                                                                                                xlPivotCache_pv = xlApp.ActiveWorkbook.PivotCaches.Add(1, xlrngBrands)
+                                                                                                xlPivotCache_pv = xlApp.ActiveWorkbook.PivotCaches.Add(Excel.XlPivotTableSourceType.xlDatabase, xlRange_ref)
                                                                                                 If xlPivotCache_pv Is Nothing = False Then
                                                                                                     ' Deletes the first pivot table, which is already
-                                                                                                    ' copied into arrMonth. This frees anchor cell A4
+                                                                                                    ' copied into arrStocks. This frees anchor cell A4
                                                                                                     ' and the name "PivotTable3" for the second table.
                                                                                                     xlWorksheet_stock.Cells.Delete()
                                                                                                     xlPivotCell_pv = xlWorksheet_stock.Range(xlWorksheet_stock.Cells(4, 1), xlWorksheet_stock.Cells(4, 1))
@@ -178,24 +178,23 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                         xlPivot_pv = xlPivotCache_pv.CreatePivotTable("TargetRange",
                                                                                                                                                "PivotTable3")
                                                                                                         If xlPivot_pv Is Nothing = False Then
-                                                                                                            ' Reuses rngResult_pv, dropping the main sheet
-                                                                                                            ' header it held before. keyCount_pv holds the
-                                                                                                            ' column-3 header, not a count.
-                                                                                                            rngResult_pv = xlrngBrands.Cells(1, 2).value 'rows field
-                                                                                                            keyCount_pv = xlrngBrands.Cells(1, 3).Value
+                                                                                                            ' Reuses fieldCaption2, dropping the main sheet
+                                                                                                            ' header it held before.
+                                                                                                            fieldCaption2 = xlRange_ref.Cells(1, 2).value 'rows field
+                                                                                                            fieldCaption3 = xlRange_ref.Cells(1, 3).Value
 
-                                                                                                            With xlPivot_pv.PivotFields(rngResult_pv)
+                                                                                                            With xlPivot_pv.PivotFields(fieldCaption2)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                                                                 .Position = 1
                                                                                                             End With
 
-                                                                                                            With xlPivot_pv.PivotFields(keyCount_pv)
+                                                                                                            With xlPivot_pv.PivotFields(fieldCaption3)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                                                                 .Position = 2
                                                                                                             End With
 
 
-                                                                                                            With xlPivot_pv.PivotFields(rngResult_pv)
+                                                                                                            With xlPivot_pv.PivotFields(fieldCaption2)
                                                                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                                                                 .function = Excel.XlConsolidationFunction.xlCount
                                                                                                             End With
@@ -211,31 +210,31 @@ Partial Public Class UserFormBuildRollingPlan
 
 
                                                                                                             With xlWorksheet_stock
-                                                                                                                Dim rngAgingReportCount_pv As Excel.Range
-                                                                                                                Dim rngAgingReportKeys_pv As Excel.Range
-                                                                                                                rngAgingReportCount_pv = .Range(.Cells(3, 2), .Cells(3, 2))
-                                                                                                                If rngAgingReportCount_pv Is Nothing = False Then
-                                                                                                                    rngAgingReportKeys_pv = .Range(.Cells(3, 3), .Cells(3, 3))
-                                                                                                                    If rngAgingReportKeys_pv Is Nothing = False Then
+                                                                                                                Dim rngLastRow_pv As Excel.Range
+                                                                                                                Dim rngLastCol_pv As Excel.Range
+                                                                                                                rngLastRow_pv = .Range(.Cells(3, 2), .Cells(3, 2))
+                                                                                                                If rngLastRow_pv Is Nothing = False Then
+                                                                                                                    rngLastCol_pv = .Range(.Cells(3, 3), .Cells(3, 3))
+                                                                                                                    If rngLastCol_pv Is Nothing = False Then
                                                                                                                         ' Column B shows the inner field on every pivot row
                                                                                                                         ' (column A a key only on its first row), so its
                                                                                                                         ' count from row 6 plus 5 is the last row read and
                                                                                                                         ' the grand-total row is left out.
-                                                                                                                        rngAgingReportCount_pv.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5" 'rows
-                                                                                                                        rngAgingReportKeys_pv.Formula = "=COUNTA(5:5)"  'columns
-                                                                                                                        rngAgingReportCount_pv.Calculate()
-                                                                                                                        rngAgingReportKeys_pv.Calculate()
+                                                                                                                        rngLastRow_pv.Formula = "=COUNTA(B6:B" & .Rows.Count & ")+5" 'rows
+                                                                                                                        rngLastCol_pv.Formula = "=COUNTA(5:5)"  'columns
+                                                                                                                        rngLastRow_pv.Calculate()
+                                                                                                                        rngLastCol_pv.Calculate()
 
-                                                                                                                        arrRecrods = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
+                                                                                                                        arrRecords = .Range(.Cells(5, 1), .Cells(.Cells(3, 2).value, .Cells(3, 3).value)).value(Excel.XlRangeValueDataType.xlRangeValueDefault)
 
-                                                                                                                        If arrRecrods Is Nothing = False Then
-                                                                                                                            If arrRecrods.GetUpperBound(0) > 0 Then
-                                                                                                                                Dim startPostion As Object
+                                                                                                                        If arrRecords Is Nothing = False Then
+                                                                                                                            If arrRecords.GetUpperBound(0) > 0 Then
+                                                                                                                                Dim startPosition As Object
                                                                                                                                 ' Appending starts on the first row below the main
                                                                                                                                 ' sheet's data; with data ending at row 10, the
                                                                                                                                 ' first written row is 11. Written rows extend
                                                                                                                                 ' column B, so the next call's count includes them.
-                                                                                                                                startPostion = keyCount + 1
+                                                                                                                                startPosition = keyCount + 1
                                                                                                                                 Dim i As Integer
 
                                                                                                                                 For i = LBound(arrBuckets) To UBound(arrBuckets)
@@ -243,25 +242,25 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                                     ' Arrays from Range.Value are 1-based, so starting
                                                                                                                                     ' at lower bound + 1 skips sheet row 5, the pivot's
                                                                                                                                     ' header row.
-                                                                                                                                    For j = arrRecrods.GetLowerBound(0) + 1 To arrRecrods.GetUpperBound(0)
+                                                                                                                                    For j = arrRecords.GetLowerBound(0) + 1 To arrRecords.GetUpperBound(0)
                                                                                                                                         ' A blank key cell is a later row of the key above,
                                                                                                                                         ' so it takes that key.
-                                                                                                                                        If IsNothing(arrRecrods(j, 1)) Then arrRecrods(j, 1) = arrRecrods(j - 1, 1)
+                                                                                                                                        If IsNothing(arrRecords(j, 1)) Then arrRecords(j, 1) = arrRecords(j - 1, 1)
                                                                                                                                         ' Each bucket gets one row for every record it does
                                                                                                                                         ' not cover. Output is grouped by bucket and can
                                                                                                                                         ' reach buckets times records rows.
-                                                                                                                                        If IsInConstraints(arrBuckets(i), arrRecrods(j, 1), arrMonth) = False Then
-                                                                                                                                            xlWorksheet.Cells(startPostion, 1) = arrBuckets(i)
+                                                                                                                                        If IsInConstraints(arrBuckets(i), arrRecords(j, 1), arrStocks) = False Then
+                                                                                                                                            xlWorksheet.Cells(startPosition, 1) = arrBuckets(i)
                                                                                                                                             ' A blank key was taken from the row above, so the
                                                                                                                                             ' marker holding the row number in place of the key,
                                                                                                                                             ' e.g. "---Err-15", is not reached.
-                                                                                                                                            If Not IsNothing(arrRecrods(j, 1)) Then
-                                                                                                                                                xlWorksheet.Cells(startPostion, 2) = arrRecrods(j, 1)
+                                                                                                                                            If Not IsNothing(arrRecords(j, 1)) Then
+                                                                                                                                                xlWorksheet.Cells(startPosition, 2) = arrRecords(j, 1)
                                                                                                                                             Else
-                                                                                                                                                xlWorksheet.Cells(startPostion, 2) = "---Err-" & startPostion
+                                                                                                                                                xlWorksheet.Cells(startPosition, 2) = "---Err-" & startPosition
                                                                                                                                             End If
-                                                                                                                                            xlWorksheet.Cells(startPostion, 3) = arrRecrods(j, 2)
-                                                                                                                                            startPostion += 1
+                                                                                                                                            xlWorksheet.Cells(startPosition, 3) = arrRecords(j, 2)
+                                                                                                                                            startPosition += 1
                                                                                                                                         End If
                                                                                                                                     Next
                                                                                                                                 Next
@@ -270,10 +269,10 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                                         End If
                                                                                                                         ' Releases run innermost first, each only on the
                                                                                                                         ' path where its object was obtained.
-                                                                                                                        ReleaseComObject(rngAgingReportKeys_pv)
+                                                                                                                        ReleaseComObject(rngLastCol_pv)
                                                                                                                     End If
 
-                                                                                                                    ReleaseComObject(rngAgingReportCount_pv)
+                                                                                                                    ReleaseComObject(rngLastRow_pv)
 
                                                                                                                 End If
                                                                                                             End With
@@ -287,7 +286,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                                     ReleaseComObject(xlPivotCache_pv)
                                                                                                 End If
 
-                                                                                                ReleaseComObject(xlrngBrands)
+                                                                                                ReleaseComObject(xlRange_ref)
                                                                                             End If
                                                                                         End If
                                                                                     End If
@@ -296,10 +295,10 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                 End If
                                                                             End With
 
-                                                                            ReleaseComObject(rngAgingReportKeys)
+                                                                            ReleaseComObject(rngLastCol)
                                                                         End If
 
-                                                                        ReleaseComObject(rngAgingReportCount)
+                                                                        ReleaseComObject(rngLastRow)
                                                                     End If
                                                                 End With
 
@@ -329,8 +328,8 @@ Partial Public Class UserFormBuildRollingPlan
                             ' arrBuckets(0) is Nothing. Nothing built on it is kept.
                             xlWorksheet_stock.Cells.Delete()
                             ReleaseComObject(xlWorksheet_stock)
-                            arrRecrods = Nothing
-                            arrMonth = Nothing
+                            arrRecords = Nothing
+                            arrStocks = Nothing
                             ' Collecting and waiting for finalizers frees wrappers that were never
                             ' released explicitly, such as the intermediate Cells and Range
                             ' objects.

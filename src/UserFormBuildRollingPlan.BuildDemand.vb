@@ -11,7 +11,7 @@ Partial Public Class UserFormBuildRollingPlan
     ''' </summary>
     Private Function IsInConstraints(ByVal BucketID As Object, ByVal wcName As Object, ByRef constrArr As Object) As Boolean
         Dim i, j As Object
-        Dim WifiName As String
+        Dim headerName As String
         Dim BucketId_str As String
         Dim found As Boolean
         Dim wcEntry_0, wcEntry_1, lb, ub As Object
@@ -19,7 +19,7 @@ Partial Public Class UserFormBuildRollingPlan
         Try
             found = False
             BucketId_str = ""
-            WifiName = ""
+            headerName = ""
 
             If Not constrArr Is Nothing Then
 
@@ -34,13 +34,13 @@ Partial Public Class UserFormBuildRollingPlan
                         ' Numeric headers become whole-number text, so a cell read as 1001.0
                         ' matches "1001". CLng rounds, so 12.6 compares as "13".
                         If IsNumeric(constrArr(1, i)) Then
-                            WifiName = CStr(CLng(constrArr(1, i)))
+                            headerName = CStr(CLng(constrArr(1, i)))
 
                         Else
-                            WifiName = CStr(constrArr(1, i))
+                            headerName = CStr(constrArr(1, i))
                         End If
 
-                        If WifiName = wcName Then
+                        If headerName = wcName Then
 
                             'Count number of columns ("Group 01,...) in contraints area 
                             lb = constrArr.GetLowerBound(0)
@@ -79,7 +79,7 @@ Partial Public Class UserFormBuildRollingPlan
                             Next
 
 
-                            Exit For  'for i guaranteed only one WIFI per constraint
+                            Exit For  'for i guaranteed only one header per constraint
                         End If
                     End If
 
@@ -101,7 +101,7 @@ Partial Public Class UserFormBuildRollingPlan
     ''' Looks for BucketID in column 1 only, skipping row 1. Any match returns True, whatever the
     ''' other columns hold.
     ''' </summary>
-    Private Function IsInConstraints1(ByVal BucketID As Object, ByRef constrArr As Object) As Boolean
+    Private Function IsBucketInConstraints(ByVal BucketID As Object, ByRef constrArr As Object) As Boolean
         Dim i As Object
         Dim BucketId_str As String
         Dim found As Boolean
@@ -133,7 +133,7 @@ Partial Public Class UserFormBuildRollingPlan
 
             Next
 
-            IsInConstraints1 = found
+            IsBucketInConstraints = found
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Add Constraints")
@@ -161,7 +161,7 @@ Partial Public Class UserFormBuildRollingPlan
         Dim rngSupplyTable As Excel.Range = Nothing
 
         Dim rngDemandTargetCell As Excel.Range = Nothing
-        Dim pash As Excel.PivotTable = Nothing
+        Dim pvtTable As Excel.PivotTable = Nothing
         Dim objPivotCache As Excel.PivotCache = Nothing
 
         Dim rngCJplusAdjColumnNames As Excel.Range = Nothing
@@ -170,7 +170,7 @@ Partial Public Class UserFormBuildRollingPlan
 
         Dim arrNewDemandData As Object(,)
         Dim newDemand_lastRow, nOfdate_Cols As Long
-        Dim newDemand_date_col As Object, newDemand_qty_col As Integer
+        Dim newDemand_date_col As Object, newDemand_row As Integer
         Dim constraintColStr As String
         Dim rngDemand_lastRow, rngDemand_lastCol As Excel.Range
         Dim thesePivotFields As Object
@@ -253,7 +253,7 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                 ' Source type 1 is a worksheet range, read through
                                                 ' the workbook name set just above.
-                                                objPivotCache = objXL.ActiveWorkbook.PivotCaches.Add(1, "rngChache")
+                                                objPivotCache = objXL.ActiveWorkbook.PivotCaches.Add(Excel.XlPivotTableSourceType.xlDatabase, "rngChache")
 
                                                 If Not objPivotCache Is Nothing Then
                                                     rngDemandTargetCell = wsDemand.Range(wsDemand.Cells(4, 1), wsDemand.Cells(4, 1))
@@ -262,22 +262,22 @@ Partial Public Class UserFormBuildRollingPlan
 
                                                         rngDemandTargetCell.Name = "TargetRange"
 
-                                                        pash = objPivotCache.CreatePivotTable("TargetRange", "PivotTable3")
-                                                        If Not pash Is Nothing Then
+                                                        pvtTable = objPivotCache.CreatePivotTable("TargetRange", "PivotTable3")
+                                                        If Not pvtTable Is Nothing Then
 
 
                                                             ' Set the rowfieldss
-                                                            Dim fRegion = rngSupplyTable.Cells(1, 2).value
-                                                            Dim fOrder = rngSupplyTable.Cells(1, 3).Value
+                                                            Dim rowFieldName1 = rngSupplyTable.Cells(1, 2).value
+                                                            Dim rowFieldName2 = rngSupplyTable.Cells(1, 3).Value
 
-                                                            thesePivotFields = pash.PivotFields(fRegion)
+                                                            thesePivotFields = pvtTable.PivotFields(rowFieldName1)
                                                             With thesePivotFields
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                 .Position = 1
                                                             End With
                                                             thesePivotFields = Nothing
 
-                                                            thesePivotFields = pash.PivotFields(fOrder)
+                                                            thesePivotFields = pvtTable.PivotFields(rowFieldName2)
                                                             With thesePivotFields
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlRowField
                                                                 .Position = 2
@@ -285,21 +285,21 @@ Partial Public Class UserFormBuildRollingPlan
                                                             thesePivotFields = Nothing
 
 
-                                                            thesePivotFields = pash.PivotFields(fRegion)
+                                                            thesePivotFields = pvtTable.PivotFields(rowFieldName1)
                                                             With thesePivotFields
                                                                 .Orientation = Excel.XlPivotFieldOrientation.xlDataField
                                                                 .function = Excel.XlConsolidationFunction.xlSum
                                                             End With
                                                             thesePivotFields = Nothing
-                                                            With pash
+                                                            With pvtTable
                                                                 .InGridDropZones = True
                                                                 ' 1 selects tabular layout, which gives region and
                                                                 ' order their own columns. The copy loop below reads
                                                                 ' those as columns 1 and 2.
-                                                                .RowAxisLayout(1)
+                                                                .RowAxisLayout(Excel.XlLayoutRowType.xlTabularRow)
 
                                                                 ' Hide subtotals
-                                                                For Each pivotfield In pash.PivotFields
+                                                                For Each pivotfield In pvtTable.PivotFields
                                                                     ' Index 1 is the automatic subtotal. Switching it
                                                                     ' off keeps subtotal rows out of the data copied
                                                                     ' below.
@@ -342,7 +342,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                 ' row per record. Cells already in those rows are
                                                                                 ' overwritten, and rows below the last write are
                                                                                 ' left as they are.
-                                                                                newDemand_qty_col = demand_last_row 'last record ( blank row)
+                                                                                newDemand_row = demand_last_row 'last record ( blank row)
 
                                                                                 ' Every bucket gets a copy of every pivot row. For
                                                                                 ' example, 3 buckets and 4 pivot rows write 12 rows,
@@ -353,25 +353,25 @@ Partial Public Class UserFormBuildRollingPlan
                                                                                     ' the pivot's header row.
                                                                                     For i = arrNewDemandData.GetLowerBound(0) + 1 To arrNewDemandData.GetUpperBound(0)
 
-                                                                                        wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne) = arrBuckets(j)
+                                                                                        wsSupply.Cells(newDemand_row, constr_Start_Col_index_minusOne) = arrBuckets(j)
 
                                                                                         ' A blank region cell is a later row of the region
                                                                                         ' above, so it takes that region.
                                                                                         If IsNothing(arrNewDemandData(i, constr_Start_Col_index_minusOne)) Then arrNewDemandData(i, constr_Start_Col_index_minusOne) = arrNewDemandData(i - 1, constr_Start_Col_index_minusOne)
                                                                                         If Not IsNothing(arrNewDemandData(i, constr_Start_Col_index_minusOne)) Then
-                                                                                            wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne + 1) = arrNewDemandData(i, constr_Start_Col_index_minusOne)
+                                                                                            wsSupply.Cells(newDemand_row, constr_Start_Col_index_minusOne + 1) = arrNewDemandData(i, constr_Start_Col_index_minusOne)
                                                                                         Else
                                                                                             ' Not reached now that a blank takes the region above:
                                                                                             ' a marker carrying the supply row number, e.g.
                                                                                             ' ---Err-7 on row 7.
-                                                                                            wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne + 1) = "---Err-" & CStr(newDemand_qty_col)
+                                                                                            wsSupply.Cells(newDemand_row, constr_Start_Col_index_minusOne + 1) = "---Err-" & CStr(newDemand_row)
                                                                                         End If
 
-                                                                                        wsSupply.Cells(newDemand_qty_col, constr_Start_Col_index_minusOne + 2) = arrNewDemandData(i, constr_Start_Col_index_minusOne + 1)
+                                                                                        wsSupply.Cells(newDemand_row, constr_Start_Col_index_minusOne + 2) = arrNewDemandData(i, constr_Start_Col_index_minusOne + 1)
 
-                                                                                        wsSupply.Cells(newDemand_qty_col, 5) = constr
+                                                                                        wsSupply.Cells(newDemand_row, 5) = constr
 
-                                                                                        newDemand_qty_col = newDemand_qty_col + 1
+                                                                                        newDemand_row = newDemand_row + 1
 
                                                                                     Next
 
@@ -395,7 +395,7 @@ Partial Public Class UserFormBuildRollingPlan
                                                             End With
 
 
-                                                            ReleaseComObject(pash)
+                                                            ReleaseComObject(pvtTable)
 
                                                         End If
 
